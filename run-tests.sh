@@ -1,5 +1,6 @@
 #!/usr/bin/env bash
 # Restores and builds every project, then runs every test project under Mono (inside Xvfb).
+# Mono runs with LD_PRELOAD set to the pseudo-terminal shim that the build makes (stubs/serial/ptyshim.c).
 # The last line is "N passed, N failed"; the exit code is non-zero on any build or test failure.
 set -u
 cd "$(dirname "$0")"
@@ -10,7 +11,7 @@ passed=0; failed=0; rc=0
 mkdir -p tests/results
 for dll in tests/*/bin/Debug/*.Tests.dll; do
   name=$(basename "$dll" .dll)
-  timeout 1800 xvfb-run -a -s "-screen 0 1280x800x24" mono "$runner" "$dll" -noshadow -noappdomain -xml "tests/results/$name.xml" || rc=1
+  timeout 1800 xvfb-run -a -s "-screen 0 1280x800x24" env LD_PRELOAD="$PWD/stubs/serial/bin/libptyshim.so" mono "$runner" "$dll" -noshadow -noappdomain -xml "tests/results/$name.xml" || rc=1
   read -r p f < <(python3 - "tests/results/$name.xml" <<'PY'
 import sys, xml.etree.ElementTree as ET
 try:

@@ -312,13 +312,12 @@ namespace AlreLor.UHF_RFID.DOTR_WIN32
             /// <param name="o">オブジェクト</param>
             private void ReceiveTimeoutCallback(object o)
             {
-                //受信完了を通知する
-                this._resetEvent.Set();
                 //受信タイムアウトの場合
                 if (this._isReceiveTimeout)
                 {
                     // The abort only happens when no data at all arrived since the command was
-                    // sent, because any received data clears the flag.
+                    // sent, because any received data clears the flag. The abort's event wakes the
+                    // caller, after the command's result is in place.
                     lock (_syncObj)
                     {
                         //最終コマンドを中断
@@ -326,6 +325,9 @@ namespace AlreLor.UHF_RFID.DOTR_WIN32
                         _isReceiveTimeout = false;
                     }
                 }
+                else
+                    //受信完了を通知する
+                    this._resetEvent.Set();
             }
 
             /// <summary>
@@ -428,6 +430,8 @@ namespace AlreLor.UHF_RFID.DOTR_WIN32
 
                 try
                 {
+                    // A wake-up left from an earlier command (an extra reply or its timer) is dropped.
+                    _resetEvent.Reset();
                     //コマンドを送信
                     _port.Write(sendBuffer, 0, sendBuffer.Length);
                     // Armed after the write, together with a single 3000 ms timer. If nothing is
@@ -437,6 +441,8 @@ namespace AlreLor.UHF_RFID.DOTR_WIN32
                     _receiveTimer.Change(3000, Timeout.Infinite);
                     //_resetEvent.WaitOneでコマンド完了まで待機
                     _resetEvent.WaitOne();
+                    // The timer is stopped so that it cannot wake or abort a later command.
+                    _receiveTimer.Change(Timeout.Infinite, Timeout.Infinite);
                 }
                 catch (Exception)
                 {
