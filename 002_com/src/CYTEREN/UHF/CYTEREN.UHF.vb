@@ -152,7 +152,7 @@ Partial Public Class UM800L
         With m_oGNetPlus
             ' Any index beyond Hardware is read as Firmware.
             If bIndex > DeviceVersionIndexConstants.Hardware Then bIndex = DeviceVersionIndexConstants.Firmware
-            If .QueryEx(bAddress, 16, bIndex) Then
+            If .QueryEx(bAddress, CByte(16), CByte(bIndex)) Then
                 If .GetReplyValue(szFirmwareVersion) Then
                     ' The version text ends at the first NUL. Nothing is returned if the query or
                     ' reply fails.
@@ -710,7 +710,7 @@ Partial Public Class UM800L
         bMainRegister = Nothing
         Try
             With m_oGNetPlus
-                If .Query(28, &H16) Then
+                If .Query(CByte(28), CByte(&H16)) Then
                     If .GetReplyValue(bMainRegister, -1, 0) Then
                         If (bMainRegister Is Nothing) OrElse (bMainRegister.Length < 3) Then
                             'do nothing

@@ -438,7 +438,7 @@ Public Class GHIDComm
     Public Function EnumCommPortEx(Index As Integer) As String Implements IMSComm.EnumCommPortEx
         Return m_oGHIDIO.EnumCommPortEx(Index)
     End Function
-    Public Function EnumCommPortEx(Index As String) As String
+    Public Function EnumCommPortEx(Index As String) As String Implements IMSComm.EnumCommPortEx
         ' Same stripping as IsMyCommPort before the lookup.
         Index = GetCommPort(Index)
         Return m_oGHIDIO.EnumCommPortEx(Index)

@@ -1173,7 +1173,7 @@ Public Class GNetPlus
         Return szPortName
     End Function
 
-    Public Function EnumCommPortEx(ByVal Index As Integer) As String
+    Public Function EnumCommPortEx(ByVal Index As Integer) As String Implements IMSComm.EnumCommPortEx
         Dim szPortClass As String = Nothing
 
         If (Index = 0) AndAlso (Math.Abs(System.Environment.TickCount - m_iPortListTickCount) > 100) Then NumberOfCommPorts()

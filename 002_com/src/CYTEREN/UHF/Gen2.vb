@@ -101,6 +101,14 @@ Namespace CYTEREN.UHF
         ''' User記憶體庫
         ''' </summary>
         User
+        ''' <summary>
+        ''' The range of bank numbers, and the flags that MultiRead and MultiWrite put over a bank
+        ''' number: a locked bank in a reply, write with check in a request.
+        ''' </summary>
+        Bin00 = Reserved
+        Bin11 = User
+        ReadLock = &H20
+        WriteWithCheckMode = &H80
     End Enum
 
     ''' <summary>
@@ -116,6 +124,7 @@ Namespace CYTEREN.UHF
         ''' SL Flag that is asserted
         ''' </summary>
         Sel
+        SL = Sel
     End Enum
 
     ''' <summary>

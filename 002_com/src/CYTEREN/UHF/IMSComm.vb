@@ -29,10 +29,6 @@ Namespace CYTEREN.UHF
         Property CommPort As String
 
         ' 摘要:
-        '     返回或设置当前串行端口使用的端口号的名称。
-        Property PortName As String
-
-        ' 摘要:
         '     返回一个值指示串行端口上清除发送线路。
         ReadOnly Property CTSHolding As Boolean
 
@@ -188,6 +184,49 @@ Namespace CYTEREN.UHF
         ' Returns:
         '     COM port class name if it is found; otherwise, null.
         Function EnumCommPortEx(szCommPort As String) As String
+
+        Function NumberOfCommPorts() As Integer
+
+        ''' <summary>
+        ''' Plug-in and removal events that OnPort reports.
+        ''' </summary>
+        Enum CommPortEventConstants
+            comEvRemove = 0
+            comEvPlugin = 1
+            comEvRemoveClosed = 2
+        End Enum
+
+        ''' <summary>
+        ''' Errors (1001-1010) and events (1-7, 256) that CommEvent returns.
+        ''' </summary>
+        Enum CommEventConstants
+            comEventBreak = 1001
+            comEventFrame = 1004
+            comEventOverrun = 1006
+            comEventRxOver = 1008
+            comEventRxParity = 1009
+            comEventTxFull = 1010
+            comEvSend = 1
+            comEvReceive = 2
+            comEvCTS = 3
+            comEvDSR = 4
+            comEvCD = 5
+            comEvRing = 6
+            comEvEOF = 7
+            comEvPower = 256
+        End Enum
+
+        Enum HandshakeConstants
+            comNone = 0
+            comXonXoff = 1
+            comRtsCts = 2
+            comBoth = 3
+        End Enum
+
+        Enum InputModeConstants
+            comInputModeText = 0
+            comInputModeBinary = 1
+        End Enum
 
         '
         ' Summary:

@@ -5,7 +5,6 @@ Imports System.Collections.Generic
 Imports System.Runtime.InteropServices
 Imports System.Windows.Forms
 Imports Microsoft.Win32
-Imports CYTEREN.UHF.IMSComm
 
 Namespace CYTEREN.UHF
 ''' <summary>
@@ -418,7 +417,7 @@ Public Class MSComm
     ''' <summary>
     ''' Pass-through Member. Represents the serialized property interacting with SerialPort.PortName Property 
     ''' </summary>
-    Public Property PortName() As String Implements IMSComm.PortName
+    Public Property PortName() As String
         Get
             Return CommPort()
         End Get
@@ -1488,7 +1487,7 @@ Public Class MSComm
     ''' Rescans now, replaces the snapshot and returns its count. The next EnumCommPort(0) reuses
     ''' this snapshot.
     ''' </summary>
-    Public Function NumberOfCommPorts() As Integer
+    Public Function NumberOfCommPorts() As Integer Implements IMSComm.NumberOfCommPorts
         '   sets the port name for the next EnumCommPort request
         Dim iNumberOfComm As Int32 = 0
         Dim oPortInfoList As List(Of PortInfo) = Me.EnumCommPortInfoList()

@@ -26,7 +26,7 @@ Public Class TCPClientComm
     Public Delegate Sub OnErrorHandler(ByVal sender As Object, ByVal source As String, ByVal e As Exception)
     Public Delegate Sub OnReceiveHandler(ByVal sender As Object, ByVal iBytesToReceive As Integer, ByVal bBuffer() As Byte)
 
-    Public Event OnComm() Implements IMSComm.OnComm
+    Public Event OnComm As IMSComm.OnCommEventHandler Implements IMSComm.OnComm
     Public Event OnPort(ByVal sender As Object, ByVal EventType As IMSComm.CommPortEventConstants, ByVal Port As String) Implements IMSComm.OnPort
     Public Event OnError As OnErrorHandler
     ''' <summary>接收事件</summary>
@@ -589,7 +589,7 @@ Public Class TCPClientComm
     ''' without sending. BeginSend uses bBuffer asynchronously, so the caller must not change it
     ''' until the send completes.
     ''' </summary>
-    Public Function Write(ByVal bBuffer() As Byte, ByVal iOffset As Integer, ByVal iLength As Integer) As Integer
+    Public Function Write(ByVal bBuffer() As Byte, ByVal iOffset As Integer, ByVal iLength As Integer) As Integer Implements IMSComm.Write
         Dim iResult As Integer = -1
 
         With Me
@@ -647,7 +647,7 @@ Public Class TCPClientComm
     ''' Caller-facing read from the receive buffer. It returns 0 when nothing is buffered. It locks
     ''' on the m_oEndReceive delegate, the same object appendReceiveDataToBuffer locks on.
     ''' </summary>
-    Public Function Read(ByVal bBuffer() As Byte, ByVal iOffset As Integer, ByVal iLength As Integer) As Integer
+    Public Function Read(ByVal bBuffer() As Byte, ByVal iOffset As Integer, ByVal iLength As Integer) As Integer Implements IMSComm.Read
         SyncLock Me.m_oEndReceive
             If m_iRxBufferCount > 0 Then
                 ' Clamp first to the space left in bBuffer, then to what is buffered.
@@ -688,7 +688,7 @@ Public Class TCPClientComm
         If bIsOverrun Then
             Try
                 m_iCommEvent = IMSComm.CommEventConstants.comEventOverrun
-                RaiseEvent OnComm()
+                RaiseEvent OnComm(Me)
             Catch ex As Exception
                 fireOnError("TCPClientComm.appendReceiveDataToBuffer()", ex)
             End Try
@@ -698,7 +698,7 @@ Public Class TCPClientComm
         If m_iRThreshold > 0 AndAlso m_iRxBufferCount >= m_iRThreshold Then
             Try
                 m_iCommEvent = IMSComm.CommEventConstants.comEvReceive
-                RaiseEvent OnComm()
+                RaiseEvent OnComm(Me)
             Catch ex As Exception
                 fireOnError("TCPClientComm.appendReceiveDataToBuffer()", ex)
             End Try
@@ -865,14 +865,14 @@ Public Class TCPClientComm
         Return EnumCommPortInfo(Index, False)
     End Function
 
-    Public Function EnumCommPortEx(ByVal Index As Integer) As String
+    Public Function EnumCommPortEx(ByVal Index As Integer) As String Implements IMSComm.EnumCommPortEx
         Return EnumCommPortInfo(Index, True)
     End Function
     ''' <summary>
     ''' A numeric string is used as an index. Any other string is matched exactly against each
     ''' device's text, searching from the end. No match gives -1, which returns Nothing.
     ''' </summary>
-    Public Function EnumCommPortEx(ByVal Index As String) As String
+    Public Function EnumCommPortEx(ByVal Index As String) As String Implements IMSComm.EnumCommPortEx
         Dim iIndex As Integer = -1
         If Not Integer.TryParse(Index, iIndex) Then
             iIndex = m_oNetDeviceList.Count - 1

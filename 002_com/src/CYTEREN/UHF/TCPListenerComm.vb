@@ -279,7 +279,7 @@ Namespace CYTEREN.UHF
         ''' 8-byte buffer, offset 5, length 10 and 20 buffered gives 3. Returns 0 when nothing is
         ''' buffered or there are no clients.
         ''' </summary>
-        Public Function Read(ByVal bBuffer() As Byte, ByVal iOffset As Integer, ByVal iLength As Integer) As Integer
+        Public Function Read(ByVal bBuffer() As Byte, ByVal iOffset As Integer, ByVal iLength As Integer) As Integer Implements IMSComm.Read
             Read = Nothing
 
             Dim oTCPClient As TCPClientComm = GetHadInputDataCommPort()
@@ -603,7 +603,7 @@ Namespace CYTEREN.UHF
         ''' The same bytes go to every client, and the largest count any client accepted is
         ''' returned. Returns 0 with no clients.
         ''' </summary>
-        Public Function Write(ByVal bBuffer() As Byte, ByVal iOffset As Integer, ByVal iLength As Integer) As Integer
+        Public Function Write(ByVal bBuffer() As Byte, ByVal iOffset As Integer, ByVal iLength As Integer) As Integer Implements IMSComm.Write
             Dim iNumberOfBytesWrite As Integer, totalNumberOfBytesWrite As Integer = 0
             With m_oTCPClientList
                 For i As Integer = 0 To .Count - 1

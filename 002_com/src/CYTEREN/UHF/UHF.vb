@@ -733,7 +733,7 @@ Public Class UHF
         ' bank range is valid.
         If multiResult.Count > 0 Then
             Dim tag As Gen2.Gen2Tag = multiResult.ToGen2Tag()
-            Dim range As Gen2.MemBankRange = tag.MemBanks.Item(CType(readBank, Gen2.MemBank))
+            Dim range As Gen2.MemBankRange = tag.MemBanks.MemBanks(CType(readBank, Gen2.MemBank))
 
             If range.IsValid = True Then
                 Return range.RangeBankData
@@ -753,7 +753,7 @@ Public Class UHF
         ' contacting the reader.
         If (data.Length And 1) = 0 Then
             Dim memBank As Gen2.MemBank = CType(readBank, Gen2.MemBank)
-            multiMonitor = _um800l.MultiWriteTag(False, passwordHexString, Nothing, memBank, startWordAddress, data)
+            multiMonitor = _um800l.MultiWriteTag(False, passwordHexString, CStr(Nothing), memBank, startWordAddress, data)
             bResult = multiMonitor.IsSuccess
         End If
 

@@ -257,7 +257,7 @@ Namespace CYTEREN.UHF
                     ' Picks a random remaining channel, so the packet order changes from call to
                     ' call. Timer is never negative, so Rnd returns from its sequence instead of
                     ' reseeding. Rnd is below 1, so the index stays within 0 to Count - 1.
-                    Dim oUHFFrequency As UHFFrequency = UHFFrequencies(Int(UHFFrequencies.Count * Rnd(Timer)))
+                    Dim oUHFFrequency As UHFFrequency = UHFFrequencies(Int(UHFFrequencies.Count * Rnd(DateAndTime.Timer)))
                     listBytes = oUHFFrequency.ToBytes(bIsForRegister, bIsRSSIThreshHoldOnHead2)
                     UHFFrequencies.Remove(oUHFFrequency)
 
@@ -694,9 +694,9 @@ Namespace CYTEREN.UHF
                             ' Each position swaps with a random one. A draw of the same index is
                             ' retried once, and if it repeats, that position stays put for this
                             ' pass.
-                            iIndexB = Int(iCount * Rnd(Timer))
+                            iIndexB = Int(iCount * Rnd(DateAndTime.Timer))
                             If iIndexA = iIndexB Then
-                                iIndexB = Int(iCount * Rnd(Timer))
+                                iIndexB = Int(iCount * Rnd(DateAndTime.Timer))
                             End If
 
                             If iIndexA <> iIndexB Then

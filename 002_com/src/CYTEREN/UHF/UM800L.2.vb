@@ -5,10 +5,6 @@ Partial Public Class UM800L
     Inherits System.ComponentModel.Component
 
 
-    ''' <summary>
-    ''' The upper bound for the EPC length accepted by SelectTag(Byte()).
-    ''' </summary>
-    Public Const UHF_PC_EPC_MAX_BYTE_LENGTH As Integer = 64
 
 #Region " GNetPlus Methods Wrapped "
 

@@ -533,7 +533,7 @@ Namespace CYTEREN.UHF
             ' With a Nothing list the function returns the Boolean default, False, without
             ' sending.
             If Not LockInfoList Is Nothing Then
-                Return LockTag(AccessPassword, Nothing, LockInfoList.ToArray)
+                Return LockTag(AccessPassword, CStr(Nothing), LockInfoList.ToArray)
             End If
         End Function
 
@@ -545,7 +545,7 @@ Namespace CYTEREN.UHF
         ''' <returns>Lock tag is successful<br/>是否鎖定標籤成功</returns>
         Public Function LockTag(ByVal ParamArray LockInfos() As Gen2.LockTagInfo) As Boolean
             ' A call with no arguments passes an empty array, which returns False.
-            Return LockTag(Nothing, Nothing, LockInfos)
+            Return LockTag(CStr(Nothing), CStr(Nothing), LockInfos)
         End Function
 
         ''' <summary>
@@ -558,7 +558,7 @@ Namespace CYTEREN.UHF
             ' With a Nothing list the function returns the Boolean default, False, without
             ' sending.
             If Not LockInfoList Is Nothing Then
-                Return LockTag(Nothing, Nothing, LockInfoList.ToArray)
+                Return LockTag(CStr(Nothing), CStr(Nothing), LockInfoList.ToArray)
             End If
         End Function
 
@@ -572,7 +572,7 @@ Namespace CYTEREN.UHF
         ''' <returns>Lock tag is successful<br/>是否鎖定標籤成功</returns>
         Public Function LockTag(ByVal AccessPassword As String, ByVal MemBank As Gen2.LockMemBank, _
                                 ByVal LockAction As Gen2.LockAction) As Boolean
-            Return LockTag(AccessPassword, Nothing, New Gen2.LockTagInfo(MemBank, LockAction))
+            Return LockTag(AccessPassword, CStr(Nothing), New Gen2.LockTagInfo(MemBank, LockAction))
         End Function
 
 #End Region
@@ -588,7 +588,7 @@ Namespace CYTEREN.UHF
         Public Function KillTag(ByVal KillPassword As String) As Boolean
             ' This overload always sends the fixed access password string "00000000" and no EPC
             ' select.
-            Return KillTag("00000000", Nothing, KillPassword)
+            Return KillTag("00000000", CStr(Nothing), KillPassword)
         End Function
 
         ''' <summary>
@@ -599,7 +599,7 @@ Namespace CYTEREN.UHF
         ''' <param name="KillPassword">Kill Password (0x00000000 ~ 0xffffffff)<br/>關閉密碼  (0x00000000 ~ 0xffffffff)</param>
         ''' <returns>Kill Tag is successful<br/>是否關閉標籤成功</returns>
         Public Function KillTag(ByVal AccessPassword As String, ByVal KillPassword As String) As Boolean
-            Return KillTag(AccessPassword, Nothing, KillPassword)
+            Return KillTag(AccessPassword, CStr(Nothing), KillPassword)
         End Function
 
         ''' <summary>
@@ -1041,7 +1041,7 @@ Namespace CYTEREN.UHF
         ''' <param name="bNewMode">New Search mode, no select tag<br/>新搜尋的模式，無須選擇標籤方式</param>
         ''' <returns>start search successfully or not<br/>開始搜尋是否成功</returns>
         Public Function SearchTag(ByVal bNewMode As SearchTagMode) As Boolean
-            Return SearchTag(bNewMode, Nothing)
+            Return SearchTag(CType(bNewMode, SearchTagCommand), CType(Nothing, Gen2.SelectTagInfo))
         End Function
 
         ''' <summary>

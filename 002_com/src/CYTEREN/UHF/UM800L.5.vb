@@ -920,7 +920,7 @@ Partial Public Class UM800L
                                     ' index.
                                     ReDim oRetItems(bRetBuffer.Length - 1)
                                     For iNdx = 0 To bRetBuffer.Length - 1
-                                        oRetItems(iNdx) = New GPIOConfigItem(iNdx, bRetBuffer(iNdx))
+                                        oRetItems(iNdx) = New GPIOConfigItem(CType(iNdx, GPIOPinNoConstants), bRetBuffer(iNdx))
                                     Next
 
                                     m_iGPIOMaxPins = GPIO_DEFAULT_MAX_PINS

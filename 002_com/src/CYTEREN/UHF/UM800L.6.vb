@@ -7,8 +7,6 @@ Namespace CYTEREN.UHF
 Partial Public Class UM800L
     Inherits Component
 
-    Private Const MAX_EEPROM_READ_WRITE_LEN As Integer = &H80
-    Public Const UHF_PC_EPC_MAX_BYTE_LENGTH As Integer = &H40
 
 #Region "GPIO"
     Public Function GPIOSetStatus(ByVal bPinNo As GPIOPinNoConstants, ByVal bStatus As GPIOStatusConstants) As Boolean

@@ -298,7 +298,7 @@ Partial Public Class UM800L
         End Sub
     End Class
     Public Class InventoryTagCountInfo
-        Inherits UHF.UM800L.InventoryInfoBase
+        Inherits UM800L.InventoryInfoBase
         Public ReadOnly TagCount As Integer
         Public ReadOnly MaxAntennas As Integer
         Public Sub New(ByVal bInfoType As InventoryInfoTypeConstants, ByVal iTagCount As Integer, ByVal iMaxAntennas As Integer)
@@ -467,6 +467,16 @@ Partial Public Class UM800L
         SetToRegisterAndEEPROM
         GetFromRegister
         GetFromEEPROM
+        ''' <summary>
+        ''' The older names of the four modes, and the sub-commands after group 0 of the 0xDC
+        ''' command (0 configuration, 1 status, 2 outputs) that GPIOStatus and GPIOSetStatus send.
+        ''' </summary>
+        BATCH_COMMANDS = SetToRegister
+        CONFIGURATION = SetToRegisterAndEEPROM
+        GET_MAX_PINS = GetFromRegister
+        GET_CONFIGURATION = GetFromEEPROM
+        GET_STATUS = 1
+        SET_OUTPUTS = 2
     End Enum
 
     <DebuggerNonUserCode(), DebuggerDisplay("PinNo: {PinNo}, {CircuitOption}, {Level}, {Feature}")> _

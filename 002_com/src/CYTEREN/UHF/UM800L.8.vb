@@ -107,6 +107,9 @@ Namespace CYTEREN.UHF
             StartSearch = &H1
             NewSearch = &H2
             AddSearch = &H3
+            ''' <summary>Single-byte commands like StopSearch; no value is given for them elsewhere, so they take the next free codes.</summary>
+            PauseSearch = &H4
+            ResumeSearch = &H5
             SearchStatus = &HFF
         End Enum
 
@@ -181,6 +184,7 @@ Namespace CYTEREN.UHF
         Enum TriggerActionConstants As Byte
             Clear = 0
             [Set] = 1
+            Start = [Set]
         End Enum
 
         Enum TriggerConfigModeConstants As Byte
@@ -188,6 +192,9 @@ Namespace CYTEREN.UHF
             SetToRegisterAndEEPROM = 1
             GetFromRegister = 2
             GetFromEEPROM = 3
+            ''' <summary>The older names: the EEPROM is the reader's flash.</summary>
+            SetToFlash = SetToRegisterAndEEPROM
+            GetFromFlash = GetFromEEPROM
         End Enum
 
         Enum TriggerIDConstants As Byte
@@ -203,6 +210,7 @@ Namespace CYTEREN.UHF
 
         Enum UM800LErrorCode
             SUCCESS = &H0
+            UM500_NO_ERROR = SUCCESS
 
             ''' <summary>
             ''' This enum has no As clause, so it is Integer and the hex literals are negative:

@@ -16,64 +16,6 @@ Partial Public Class UM800L
     Private MULTI_READ_TAG_REPLY_TIMEOUT As Integer = 1000
     Private MULTI_WRITE_TAG_REPLY_TIMEOUT As Integer = 1000
 
-    Public Enum UM800LErrorCode
-        SUCCESS = CHIP_LIB_SUCCESS
-        UNKNOWN = CHIP_LIB_UNKNOWN
-        NO_MEMORY = CHIP_LIB_NO_MEMORY
-        BUSY = CHIP_LIB_BUSY
-        IO_ERROR = CHIP_LIB_IO_ERROR
-        [TIMEOUT] = CHIP_LIB_TIMEOUT
-        REQUEST = CHIP_LIB_REQUEST
-        NO_MESSAGE = CHIP_LIB_NO_MESSAGE
-        PARAMETER = CHIP_LIB_PARAMETER
-        PROTOCOL = CHIP_LIB_PROTOCOL
-        PROTOCOL_CRC = CHIP_LIB_PROTOCOL_CRC
-        CHIP_NO_RESPONSE = CHIP_LIB_NO_RESPONSE
-        CHIP_HEADER = CHIP_LIB_16BITS_HEADER
-        CHIP_PREAMBLE = CHIP_LIB_PREAMBLE
-        CHIP_RX_COUNT = CHIP_LIB_16BITS_RX_COUNT
-        CHIP_CRC = CHIP_LIB_CRC
-        CHIP_FIFO = CHIP_LIB_FIFO_OVERFLOW
-        CHIP_REFLECTED_POWER = CHIP_LIB_REFLECTED_POWER
-        CHIP_BUS_PINS = CHIP_LIB_BUS_PINS
-        CHIP_ENABLE_PIN = CHIP_LIB_ENABLE_PIN
-        CHIP_CRYSTAL = CHIP_LIB_CRYSTAL
-        CHIP_LOCK_PLL = CHIP_LIB_LOCK_PLL
-        CHIP_RF_POWER_OFF = CHIP_LIB_RF_POWER_OFF
-        GEN2_SELECT = CHIP_LIB_GEN2_SELECT
-        GEN2_ACCESS = CHIP_LIB_GEN2_ACCESS
-        GEN2_REQRN = CHIP_LIB_GEN2_REQRN
-        GEN2_CHANNEL_TIMEOUT = CHIP_LIB_GEN2_CHANNEL_TIMEOUT
-        GEN2_PC_LENGTH_ERROR = CHIP_LIB_GEN2_PC_LENGTH_ERROR
-        GEN2_WRITE_CHECK_ERROR = CHIP_LIB_GEN2_WRITE_CHECK_ERROR
-        GEN2_HANDLE_ERROR = CHIP_LIB_GEN2_HANDLE_ERROR
-        GEN2_ACK_NO_EPC = CHIP_LIB_GEN2_ACK_NO_EPC
-        GEN2_CANNOT_ACCESS_TAG = CHIP_LIB_GEN2_CANNOT_ACCESS_TAG
-        GEN2_NOT_COVERED = CHIP_LIB_GEN2_NOT_COVERED
-        GEN2_NO_SUPPORTED = CHIP_LIB_GEN2_NO_SUPPORTED
-        GEN2_PRIVILEGES = CHIP_LIB_GEN2_INSUFFICIENT_PRIVILEGES
-        GEN2_MEMOORY_OVERRUN = CHIP_LIB_GEN2_MEMOORY_OVERRUN
-        GEN2_MEMORY_LOCK = CHIP_LIB_GEN2_MEMORY_LOCKED
-        GEN2_CRYPTO = CHIP_LIB_GEN2_CRYPTO_SUITE_ERROR
-        GEN2_NOT_ENCAPSULATED = CHIP_LIB_GEN2_COMMAND_IS_NOT_ENCAPSULATED
-        GEN2_BUFFER_OVERFLOW = CHIP_LIB_GEN2_RESPONSE_BUFFER_OVERFLOW
-        GEN2_SECUREITY_TIMEOUT = CHIP_LIB_GEN2_SECUREITY_TIMEOUT
-        GEN2_ERROR_NO_POWER = CHIP_LIB_GEN2_NO_POWER
-        GEN2_ERROR_UNKNOWN = CHIP_LIB_GEN2_ERROR_UNKNOWN
-        SLR900_INVALID_PASSWORD = CHIP_LIB_SLR900_INVALID_PASSWORD
-        SLR900_BATTERY = CHIP_LIB_SLR900_BATTERY
-        SLR900_INVALID_COMMAND = CHIP_LIB_SLR900_INVALID_COMMAND
-        SLR900_EEPROM_BUSY = CHIP_LIB_SLR900_EEPROM_BUSY
-
-        GNETPLUS_UNKNOWN = GNETPLUS_LIB_UNKNOWN
-        GNETPLUS_PORTCLOSE = GNETPLUS_LIB_PORTCLOSE
-        GNETPLUS_TIMEOUT = GNETPLUS_LIB_TIMEOUT
-        GNETPLUS_LOSTBYTE = GNETPLUS_LIB_LOSTBYTE
-        GNETPLUS_OUTOFSIZE = GNETPLUS_LIB_OUTOFSIZE
-        GNETPLUS_GNETCHKERR = GNETPLUS_LIB_GNETCHKERR
-        GNETPLUS_WAITCMDDONE = GNETPLUS_LIB_WAITCMDDONE
-        GNETPLUS_USERCANCEL = GNETPLUS_LIB_USERCANCEL
-    End Enum
 
     Public Const PREVIOUS_EPC As String = "PREVIOUS EPC"
     ''' <summary>
@@ -431,17 +373,6 @@ Partial Public Class UM800L
         End Set
     End Property
 
-    Public Delegate Sub OnNewTagHandler(ByVal sender As Object, ByVal tag As TagInfo, ByVal bIsTagEventSupported As Boolean)
-    Public Delegate Sub OnRemoveTagHandler(ByVal sender As Object, ByVal iDeviceID As Integer, ByVal iTime As Integer)
-
-
-    Public Delegate Sub OnInventoryInfoHandler(ByVal sender As Object, ByVal iDeviceID As Integer, ByVal iAttachedTagCount As Integer, ByVal iTotalAttachedTagCount As Integer, _
-                                                ByVal iTotalDetachedTagCount As Integer, _
-                                                ByVal iTotalDetectedTagCount As Integer, ByVal iInventoryCount As Integer, ByVal iChannelIndex As Integer, _
-                                                ByVal iAntenna As Integer, ByVal iFrequencyKHz As Integer, _
-                                                ByVal iElapsedMS As Integer, ByVal iRSSI As Integer, ByVal iQ As Integer)
-    Public Delegate Sub OnDeviceEventHandler(ByVal sender As Object, ByVal oDeviceEvent As DeviceEvent)
-    Public Delegate Sub OnSensorEventHandler(ByVal sender As Object, ByVal iDeviceID As Integer, ByVal oTime As DateTime, ByVal iSensorFlag As Integer)
 
     ''' <summary>
     ''' The custom type needs a public constructor taking these nine arguments in this order. If it
