@@ -116,9 +116,10 @@ namespace SynoLin
             LiteIoRequest send = new LiteIoRequest { dwProtocol = Dword(pioSendPci.dwProtocol), cbPciLength = Dword(pioSendPci.cbPciLength) };
             LiteIoRequest recv = new LiteIoRequest { dwProtocol = Dword(pioRecvPci.dwProtocol), cbPciLength = Dword(pioRecvPci.cbPciLength) };
             IntPtr length = Dword(pcbRecvLength);
+            // pcsc-lite writes its driver's protocol number (0 = T=0, 1 = T=1) into the receive header;
+            // it is not copied back, so the header stays as given, as winscard.dll leaves it and as
+            // ACR122 needs when it sends with the same structure again.
             int ret = Int(LiteTransmit(hCard, ref send, pbSendBuffer, Dword(cbSendLength), ref recv, pbRecvBuffer, ref length));
-            pioRecvPci.dwProtocol = Int(recv.dwProtocol);
-            pioRecvPci.cbPciLength = Int(recv.cbPciLength);
             pcbRecvLength = Int(length);
             return ret;
         }
