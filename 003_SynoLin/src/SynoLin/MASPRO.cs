@@ -1,3 +1,4 @@
+using Phychips.Rcp;
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -8,10 +9,10 @@ using System.Threading;
 namespace SynoLin
 {
     /// <summary>
-    /// Driver for a serial reader with binary frames starting 0xBB. Repeated tags are suppressed
-    /// until they have been unseen for 3 s.
+    /// Driver for the MASPRO serial gate reader, with binary frames starting 0xBB. Repeated tags are
+    /// suppressed until they have been unseen for 3 s.
     /// </summary>
-    public class M700 : HandyClass
+    public class MASPRO : HandyClass
     {
 		private SerialPort _com;
 		int _port;
@@ -20,9 +21,20 @@ namespace SynoLin
 		volatile bool _liveThreadStop;
 		object _lock = new object();
 		Hashtable _tagList = new Hashtable();
+		int _pow = -1;
 
-		public M700() : base()
+		public MASPRO() : base()
 		{
+		}
+
+		/// <summary>
+		/// Gate start. pow is the index of the settings dialog's power list: 0 is 27 dBm, each step
+		/// 1 dB lower.
+		/// </summary>
+		public void Start(int port, int pow)
+		{
+			_pow = pow;
+			Start(port);
 		}
 
         public override void Start(int port)
@@ -146,6 +158,15 @@ namespace SynoLin
 						if (_com != null && _com.IsOpen)
 						{
 							OnConnected();
+							if (_pow >= 0)
+							{
+								// Set power, in units of 0.1 dBm, before reading starts.
+								int power = (27 - _pow) * 10;
+								byte[] setPower = { 0xBB, 0x00, 0x16, 0x00, 0x02, (byte)(power >> 8), (byte)power, 0x7E };
+								ushort crc = CRCCalculator.Cal_CRC16(setPower);
+								_com.Write(setPower, 0, setPower.Length);
+								_com.Write(new byte[] { (byte)(crc >> 8), (byte)crc }, 0, 2);
+							}
                             byte[] host_0 = { 0xBB, 0x00, 0x36, 0x00, 0x05, 0x02, 0x00, 0x00, 0x00, 0x00, 0x7E, 0x22, 0x0D };
                             _com.Write(host_0, 0, host_0.Length);
 						}

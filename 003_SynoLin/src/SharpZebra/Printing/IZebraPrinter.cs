@@ -1,0 +1,7 @@
+namespace SharpZebra.Printing
+{
+    public interface IZebraPrinter
+    {
+        bool? Print(byte[] data);
+    }
+}
