@@ -16,6 +16,83 @@ namespace SynoLin
         private Dictionary<string, int> _tabSeq = new Dictionary<string, int>();
 
         /// <summary>
+        /// The settings store shared with the workbook; OK writes every value through it.
+        /// </summary>
+        private ZENNOLIOClientUtil _clientUtil;
+
+        /// <summary>
+        /// True once the constructor has filled every control, so the change handlers count only
+        /// changes made by the user.
+        /// </summary>
+        private bool _afterSetting;
+
+        /// <summary>
+        /// Set when a reader, its port or its power was changed; the workbook then reconnects.
+        /// </summary>
+        public bool ChangeConnectSetting { get; private set; }
+
+        // Reader flags as stored when the form opened; the workbook stops the readers that were on.
+        public bool PrevUseFeliCa { get; private set; }
+        public bool PrevUseAT870 { get; private set; }
+        public bool PrevUseKDC200 { get; private set; }
+        public bool PrevUseMRFID { get; private set; }
+        public bool PrevUseACS { get; private set; }
+        public bool PrevUseASI4300 { get; private set; }
+        public bool PrevUseImpinj { get; private set; }
+        public bool PrevUseAlien { get; private set; }
+        public bool PrevUseDENSO { get; private set; }
+        public bool PrevUseMorphic { get; private set; }
+        public bool PrevUseTOKIN { get; private set; }
+        public bool PrevUseBALTECH { get; private set; }
+        public bool PrevUseMurataUHF { get; private set; }
+        public bool PrevUseBlaster { get; private set; }
+        public bool PrevUseAT388 { get; private set; }
+        public bool PrevUseATD100 { get; private set; }
+        public bool PrevUseStix { get; private set; }
+        public bool PrevUseUR30 { get; private set; }
+        public bool PrevMASPRO { get; private set; }
+        public bool PrevUseAndroid { get; private set; }
+        public bool PrevUseNR800 { get; private set; }
+        public bool PrevUseATM2000 { get; private set; }
+        public bool PrevUseA312 { get; private set; }
+        public bool PrevUseUTRSUN { get; private set; }
+        public bool PrevUseUTRSHR { get; private set; }
+        public bool PrevUseTR3 { get; private set; }
+        public bool PrevUseMR11 { get; private set; }
+        public bool PrevUseV780 { get; private set; }
+
+        /// <summary>
+        /// Moves the tab page whose caption is key to the front. A key with no page is ignored.
+        /// </summary>
+        private void moveTop(string key)
+        {
+            foreach (TabPage tp in tabControl1.TabPages)
+            {
+                if (tp.Text == key)
+                {
+                    tabControl1.TabPages.Remove(tp);
+                    tabControl1.TabPages.Insert(0, tp);
+                    return;
+                }
+            }
+        }
+
+        /// <summary>
+        /// Gives key the first place in the saved tab order, pushes the others back by one and
+        /// moves its page to the front.
+        /// </summary>
+        private void priorityUp(string key)
+        {
+            foreach (string k in _tabSeq.Keys.ToList())
+            {
+                _tabSeq[k]++;
+            }
+            _tabSeq[key] = 0;
+            moveTop(key);
+            tabControl1.SelectedIndex = 0;
+        }
+
+        /// <summary>
         /// Fills every control from the stored settings. macro is the list of macro names shown in
         /// the macro combos, and an empty list switches the tooltips to help text. version is
         /// compared only when macro is empty.
@@ -576,7 +653,7 @@ namespace SynoLin
             //Tab21
             checkBoxAndroid.Checked = _clientUtil.GetBoolValue("Android", SynoLin.Properties.Settings.Default.Android);
             comboBoxAndroidDisp1.SelectedIndex = _clientUtil.GetIntValue("AndroidDisp1", SynoLin.Properties.Settings.Default.AndroidDisp1);
-            comboBoxAndroidDisp2.SelectedIndex = _clientUtil.GetIntValue("AndroidDisp2", SynoLin.Properties.Settings.Default.AndroidDisp1);
+            comboBoxAndroidDisp2.SelectedIndex = _clientUtil.GetIntValue("AndroidDisp2", SynoLin.Properties.Settings.Default.AndroidDisp2);
             checkBoxAndroidWifi.Checked = _clientUtil.GetBoolValue("AndroidWifi", SynoLin.Properties.Settings.Default.AndroidWifi);
             textBoxAndroidWifiIP.Text = _clientUtil.GetStrValue("AndroidWifiIP", SynoLin.Properties.Settings.Default.AndroidWifiIP);
 
