@@ -686,7 +686,7 @@ namespace SynoLin.Properties {
         public bool Panasonic { get { return ((bool)(this["Panasonic"])); } }
         
         [global::System.Configuration.ApplicationScopedSettingAttribute()]
-        [global::System.Configuration.DefaultSettingValueAttribute("False")]
+        [global::System.Configuration.DefaultSettingValueAttribute("True")]
         public bool PlaySound { get { return ((bool)(this["PlaySound"])); } }
         
         [global::System.Configuration.ApplicationScopedSettingAttribute()]
