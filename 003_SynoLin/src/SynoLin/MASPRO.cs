@@ -106,6 +106,11 @@ namespace SynoLin
 
         public override void Stop()
 		{
+			// The gate group is stopped at shutdown and suspend even when it was never started.
+			if (_liveCheckThread == null)
+			{
+				return;
+			}
 			_liveThreadStop = true;
 			_liveCheckThread.Join(5000);
 			_liveCheckThread = null;
