@@ -1,5 +1,4 @@
 using System;
-using System.Collections.Generic;
 using System.Linq;
 using System.Threading;
 using AlreLor.UHF_RFID.DOTR_WIN32;
@@ -16,7 +15,7 @@ namespace SynoLin.Tests.Dotr
 	{
 		readonly FakeDotr _device = new FakeDotr(10);
 		readonly DOTR_Util _util = new DOTR_Util();
-		readonly List<string> _events = new List<string>();
+		readonly EventLog _events = new EventLog();
 
 		public DotrUtilTests()
 		{
@@ -30,18 +29,6 @@ namespace SynoLin.Tests.Dotr
 			_device.Dispose();
 		}
 
-		void Record(string e)
-		{
-			lock (_events)
-				_events.Add(e);
-		}
-
-		string[] Events()
-		{
-			lock (_events)
-				return _events.ToArray();
-		}
-
 		void Connect()
 		{
 			Assert.True(_util.Connect("COM10"));
@@ -50,11 +37,11 @@ namespace SynoLin.Tests.Dotr
 		[Fact]
 		public void ConnectQueriesPowerGoesOnlineAndDisconnects()
 		{
-			_util.Connected += p => Record("connected " + p);
-			_util.Disconnected += p => Record("disconnected " + p);
+			_util.Connected += p => _events.Add("connected " + p);
+			_util.Disconnected += p => _events.Add("disconnected " + p);
 			Connect();
 			Assert.Equal(new[] { "s", "Time,0", "s", "Maxp", "s", "G,Txp", "s", "Online,6000" }, _device.Commands());
-			Assert.Equal(new[] { "connected COM10" }, Events());
+			Assert.Equal(new[] { "connected COM10" }, _events.Items());
 			Assert.Equal(30, _util.GetMaxRadioPower());
 			Assert.Equal(26, _util.GetRadioPower());
 			Assert.True(_util.IsConnect("COM10"));
@@ -65,7 +52,7 @@ namespace SynoLin.Tests.Dotr
 
 			Assert.True(_util.Disconnect());
 			Assert.Equal("Bye", _device.Commands().Last());
-			Assert.Equal("disconnected COM10", Events().Last());
+			Assert.Equal("disconnected COM10", _events.Items().Last());
 			Assert.False(_util.IsConnect());
 			Assert.Equal(-1, _util.GetBatteryLevel());               // no reader left
 		}
@@ -75,7 +62,7 @@ namespace SynoLin.Tests.Dotr
 		{
 			Connect();
 			DateTime before = DateTime.UtcNow;
-			_util.InventoryEPC += (p, epc) => Record(epc);
+			_util.InventoryEPC += (p, epc) => _events.Add(epc);
 			_util.IsNoRepeat = true;
 			_device.Answer = cmd =>
 			{
@@ -93,10 +80,10 @@ namespace SynoLin.Tests.Dotr
 			};
 			Assert.True(_util.SetInventoryReportMode(true, true));
 			Assert.True(_util.InventoryTag(false, enMaskFlag.SelectMask, 1000));
-			Assert.True(Wait.Until(() => _device.Commands().Last() == "I,0,2,1000" && Events().Length == 2));
+			Assert.True(Wait.Until(() => _device.Commands().Last() == "I,0,2,1000" && _events.Items().Length == 2));
 			Thread.Sleep(500);
 
-			string[] tags = Events();
+			string[] tags = _events.Items();
 			Assert.Equal(2, tags.Length);
 			Assert.Equal("3000AAAA", tags[1]);
 			string[] first = tags[0].Split(',');
@@ -112,8 +99,8 @@ namespace SynoLin.Tests.Dotr
 		public void ReadAndWriteTagMemory()
 		{
 			Connect();
-			_util.ReadTagData += (p, data, epc) => Record("read " + data + " " + epc);
-			_util.WriteTagData += (p, epc) => Record("write " + epc);
+			_util.ReadTagData += (p, data, epc) => _events.Add("read " + data + " " + epc);
+			_util.WriteTagData += (p, epc) => _events.Add("write " + epc);
 			_device.Answer = cmd =>
 				cmd == "R,2,3,4,0,1,0,500" ? "ok\r\nABCD0123,e=3000E2001A2B\r\n" :
 				cmd == "W,2,3,4,BEEF0010,0,1,0,500" ? "ok\r\nok,e=3000E2001A2B\r\n" : null;
@@ -121,8 +108,8 @@ namespace SynoLin.Tests.Dotr
 
 			Assert.True(_util.ReadTag(access, true, enMaskFlag.None, 500));
 			Assert.True(_util.WriteTag(access, "BEEF0010", true, enMaskFlag.None, 500));
-			Assert.True(Wait.Until(() => Events().Length == 2));
-			Assert.Equal(new[] { "read ABCD0123 3000E200", "write 3000E200" }, Events());
+			Assert.True(Wait.Until(() => _events.Items().Length == 2));
+			Assert.Equal(new[] { "read ABCD0123 3000E200", "write 3000E200" }, _events.Items());
 
 			int sent = _device.Commands().Length;
 			Assert.False(_util.WriteTag(access, "", true, enMaskFlag.None, 500));
@@ -136,13 +123,13 @@ namespace SynoLin.Tests.Dotr
 		public void UploadAndClearMemoryTags()
 		{
 			Connect();
-			_util.UploadTagData += (p, data) => Record(data);
+			_util.UploadTagData += (p, data) => _events.Add(data);
 			_device.Answer = cmd =>
 				cmd == "Br.upl" ? "ok\r\n1:3000E2001A2B,c=3,f=20240101120000,l=20240101120500\r\n" :
 				cmd == "Br.clrlist" ? "ok\r\n" : null;
 			Assert.True(_util.UploadMemoryTag());
-			Assert.True(Wait.Until(() => Events().Length == 1));
-			Assert.Equal("3000E200,COUNT=3", Events()[0]);
+			Assert.True(Wait.Until(() => _events.Items().Length == 1));
+			Assert.Equal("3000E200,COUNT=3", _events.Items()[0]);
 			Assert.True(_util.ClearMemoryTag());
 		}
 
@@ -172,7 +159,7 @@ namespace SynoLin.Tests.Dotr
 		public void HandheldSettingsBatteryVersionAndTrigger()
 		{
 			Connect();
-			_util.TriggerChanged += (p, pulled) => Record(p + " " + pulled);
+			_util.TriggerChanged += (p, pulled) => _events.Add(p + " " + pulled);
 			_device.Answer = cmd =>
 				cmd == "G,Br.vol" ? "ok,2\r\n" :
 				cmd == "G,Br.autooff" ? "ok,300\r\n" :
@@ -191,9 +178,9 @@ namespace SynoLin.Tests.Dotr
 			Assert.Equal(new[] { "s", "Default", "Online,6000" }, _device.Commands().Skip(_device.Commands().Length - 3));
 
 			_device.Say("$trigger=1\r\n$trigger=0\r\n");
-			Assert.True(Wait.Until(() => Events().Length == 2));
-			Assert.Contains("COM10 True", Events());
-			Assert.Contains("COM10 False", Events());
+			Assert.True(Wait.Until(() => _events.Items().Length == 2));
+			Assert.Contains("COM10 True", _events.Items());
+			Assert.Contains("COM10 False", _events.Items());
 		}
 
 		[Fact]

@@ -14,7 +14,7 @@ namespace SynoLin.Tests.FenbeLor
 		// The ID bytes of one tag: a PC word, then an EPC holding DLE and "DLE EOM".
 		static readonly byte[] TagId = { 0x30, 0x00, 0xE2, 0x00, 0x12, 0x34, 0x56, 0x78, 0x9A, 0xBC, 0xDE, 0xF0, 0x10, 0x02 };
 		static readonly byte[] Version = { 0, 0, 1, 2, 10 };
-		readonly List<string> _events = new List<string>();
+		readonly EventLog _events = new EventLog();
 		FakeDorlatix _device;
 		volatile bool _pressed = true;
 
@@ -36,21 +36,9 @@ namespace SynoLin.Tests.FenbeLor
 			_device.Dispose();
 		}
 
-		void OnConnected(object sender, EventArgs e) { Record("connected"); }
-		void OnFindTag(object sender, DorlatixHandyEventArgs e) { Record("find " + e.TagID); }
-		void OnLostTag(object sender, DorlatixHandyEventArgs e) { Record("lost " + e.TagID); }
-
-		void Record(string e)
-		{
-			lock (_events)
-				_events.Add(e);
-		}
-
-		string[] Events()
-		{
-			lock (_events)
-				return _events.ToArray();
-		}
+		void OnConnected(object sender, EventArgs e) { _events.Add("connected"); }
+		void OnFindTag(object sender, DorlatixHandyEventArgs e) { _events.Add("find " + e.TagID); }
+		void OnLostTag(object sender, DorlatixHandyEventArgs e) { _events.Add("lost " + e.TagID); }
 
 		/// <summary>Starts the fake: version, power, 0x16, trigger (held while _pressed) and battery.</summary>
 		void StartDevice(int n, Func<byte, byte[], IEnumerable<byte[]>> answer = null)
@@ -72,17 +60,17 @@ namespace SynoLin.Tests.FenbeLor
 				new[] { Reply(sid, 0x3E, 0, new byte[] { 0, 0, (byte)TagId.Length }.Concat(TagId).ToArray()) });
 
 			DorlatixHandy.MonitorStart(12, 0x10, 50, 300);
-			Assert.True(Wait.Until(() => Events().Contains("find E200 1234 5678 9ABC DEF0 1002")));
+			Assert.True(Wait.Until(() => _events.Items().Contains("find E200 1234 5678 9ABC DEF0 1002")));
 			_pressed = false;
-			Assert.True(Wait.Until(() => Events().Contains("lost E200 1234 5678 9ABC DEF0 1002")));
+			Assert.True(Wait.Until(() => _events.Items().Contains("lost E200 1234 5678 9ABC DEF0 1002")));
 			DorlatixHandy.MonitorStop();
 
-			Assert.Contains("connected", Events());
+			Assert.Contains("connected", _events.Items());
 			Assert.Equal("1.2.10", DorlatixHandy.ReaderVersion);
 			Assert.Equal(new[] { "00", "09 10", "16 01", "06", "3E", "3E" }, _device.Received().Take(6));
 			Assert.Contains(_device.RawFrames, f => f.Skip(4).Take(3).SequenceEqual(new byte[] { 0x09, 0x10, 0x10 }));
 			Assert.Empty(_device.Errors);
-			Assert.Equal(1, Events().Count(e => e.StartsWith("find")));
+			Assert.Equal(1, _events.Items().Count(e => e.StartsWith("find")));
 		}
 
 		[Fact]
@@ -100,12 +88,12 @@ namespace SynoLin.Tests.FenbeLor
 			});
 
 			DorlatixHandy.MonitorStart(13, 0, 50, 2000);
-			Assert.True(Wait.Until(() => Events().Count(e => e.StartsWith("find")) >= 2));
+			Assert.True(Wait.Until(() => _events.Items().Count(e => e.StartsWith("find")) >= 2));
 			DorlatixHandy.MonitorStop();
 
 			Assert.Contains("40 00 01 05 03 03 01 03", _device.Received());
 			Assert.Equal(new[] { "find 3000 E200 1234 5678 9ABC DEF0 1002", "find 3000 1122" },
-				Events().Where(e => e.StartsWith("find")));
+				_events.Items().Where(e => e.StartsWith("find")));
 			Assert.Empty(_device.Errors);
 		}
 
