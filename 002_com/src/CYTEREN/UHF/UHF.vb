@@ -32,10 +32,24 @@ Public Class UHF
         GNetEvent_Both = 3
     End Enum
 
+    ''' <summary>
+    ''' Connected and Disconnected report the reader's port being opened and closed.
+    ''' </summary>
     Public Enum PortState
         PlugIn
         Removed
         RemovedAndClosed
+        Connected
+        Disconnected
+    End Enum
+
+    ''' <summary>API: the host drives the reader by command, as every member here does.</summary>
+    Public Enum OperationMode
+        API
+    End Enum
+
+    Public Enum ConnectionMedia
+        Serial
     End Enum
 
     ''' <summary>
@@ -71,6 +85,7 @@ Public Class UHF
     Public Enum TagPresentedType
         PC_EPC = &HFF
         PC_EPC_TID = &HFE
+        PCEPCUSER = UM800L.TagEventTypeConstants.GNetPlusWithTagData
     End Enum
 
     Public Enum BuzzerOperationMode As Byte
@@ -104,6 +119,8 @@ Public Class UHF
         SensorTrigger = &H2
         'Summary: TriggerB - trigger by Digital Input A OR Sensor
         DigitalInputOrSensorTrigger = &H3
+        'Summary: the scan is started by the UHF reader's own command, as AlwaysScan.
+        UHF = AlwaysScan
     End Enum
 
     'Summary: Decoded Type.
@@ -113,6 +130,8 @@ Public Class UHF
         EAN_UPC_EAS = &H2
         EAN_UPC = &H4
         TAG_DATA = &H8
+        'Summary: the tag's own data, EPC and user memory, as TAG_DATA.
+        EPCEPCUSER = TAG_DATA
     End Enum
 #End Region
 
@@ -144,7 +163,19 @@ Public Class UHF
 #Region "Constrctors and Destructors"
 
     Public Sub New(ByVal timeout As Integer, ByVal retryTimes As Integer)
-        _um800l = New UM800L("USB")
+        Me.New(New UM800L("USB"), timeout, retryTimes)
+    End Sub
+
+    ''' <summary>
+    ''' A reader on a serial port alone, with a 1 s timeout and 3 tries (Connect sets the timeout
+    ''' again from the baud rate).
+    ''' </summary>
+    Public Sub New(ByVal operationMode As OperationMode, ByVal connectionMedia As ConnectionMedia)
+        Me.New(New UM800L(New IMSComm() {New MSComm()}), 1, 3)
+    End Sub
+
+    Private Sub New(ByVal um800l As UM800L, ByVal timeout As Integer, ByVal retryTimes As Integer)
+        _um800l = um800l
         ' Timeout is given in seconds.
         _um800l.Timeout = timeout * 1000 ' Convert It Into mil-seconds
         _um800l.GNetRetry = retryTimes
@@ -510,6 +541,10 @@ Public Class UHF
     Private Sub _um800l_OnNewTag(ByVal sender As Object, ByVal tagInfo As TagInfo) Handles _um800l.OnNewTag
         Dim tagInfoFormat As New Parameters.TagInformationFormat(tagInfo)
         RaiseEvent OnTagPresented(sender, tagInfoFormat)
+    End Sub
+
+    Private Sub _um800l_OnPortOpen(ByVal sender As Object, ByVal isOpened As Boolean) Handles _um800l.OnPortOpen
+        RaiseEvent OnPortStateChanged(sender, _um800l.CommPort, If(isOpened, PortState.Connected, PortState.Disconnected))
     End Sub
 
     Private Sub _um800l_OnPort(ByVal sender As Object, ByVal action As IMSComm.CommPortEventConstants, ByVal commPort As String) Handles _um800l.OnPort
