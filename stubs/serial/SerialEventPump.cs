@@ -4,8 +4,9 @@
 //   SerialEventPump.Start(params object[] roots)  starts one background thread that, every
 //       10 ms, looks through the instance fields of the given objects (and of the objects,
 //       lists and arrays they hold, a few levels deep, skipping framework types) for open
-//       SerialPort objects, and while bytes wait on one calls that port's internal
-//       OnDataReceived(SerialDataReceivedEventArgs), as the driver's event thread would.
+//       SerialPort objects, and when new bytes wait on one calls that port's internal
+//       OnDataReceived(SerialDataReceivedEventArgs), as the driver's event thread would
+//       (bytes that a handler leaves unread raise no second event until more come).
 //       Ports created after Start (e.g. on Connect) are found on the next round.
 //   SerialEventPump.Stop()  ends the thread. Start again replaces the roots.
 //
@@ -48,9 +49,11 @@ namespace SerialStubs
 
 		static void Run(object[] roots)
 		{
+			var waiting = new Dictionary<SerialPort, int>();
 			while (!_stop)
 			{
 				var ports = new List<SerialPort>();
+				var left = new Dictionary<SerialPort, int>();
 				var seen = new HashSet<object>(new ReferenceComparer());
 				foreach (object root in roots)
 					Find(root, 0, ports, seen);
@@ -58,8 +61,13 @@ namespace SerialStubs
 				{
 					try
 					{
-						if (port.IsOpen && port.BytesToRead > 0)
+						int count = port.IsOpen ? port.BytesToRead : 0;
+						if (count > 0 && (!waiting.TryGetValue(port, out int before) || count != before))
+						{
 							OnDataReceived.Invoke(port, new[] { ArgsCtor.Invoke(new object[] { SerialData.Chars }) });
+							count = port.IsOpen ? port.BytesToRead : 0;
+						}
+						left[port] = count;
 					}
 					catch (Exception ex)
 					{
@@ -67,6 +75,7 @@ namespace SerialStubs
 							Console.Error.WriteLine("SerialEventPump: " + (ex.InnerException ?? ex));
 					}
 				}
+				waiting = left;
 				Thread.Sleep(10);
 			}
 		}
