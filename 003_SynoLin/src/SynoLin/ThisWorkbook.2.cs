@@ -6,7 +6,6 @@ using SynoLin.Common;
 
 namespace SynoLin
 {
-    [Microsoft.VisualStudio.Tools.Applications.Runtime.StartupObject(0)]
     [System.Security.Permissions.PermissionSet(System.Security.Permissions.SecurityAction.Demand, Name = "FullTrust")]
     public sealed partial class ThisWorkbook : Microsoft.Office.Tools.Excel.WorkbookBase
     {

@@ -9,7 +9,6 @@ using Excel = Microsoft.Office.Interop.Excel;
 
 namespace SynoLin
 {
-    [Microsoft.VisualStudio.Tools.Applications.Runtime.StartupObjectAttribute(0)]
     [PermissionSet(SecurityAction.Demand, Name = "FullTrust")]
     public sealed partial class ThisWorkbook : Microsoft.Office.Tools.Excel.WorkbookBase
     {

@@ -6,7 +6,6 @@ using SynoLin.Properties;
 
 namespace SynoLin
 {
-	[StartupObject(0)]
 	[PermissionSet(SecurityAction.Demand, Name = "FullTrust")]
 	public sealed partial class ThisWorkbook : Microsoft.Office.Tools.Excel.WorkbookBase
 	{

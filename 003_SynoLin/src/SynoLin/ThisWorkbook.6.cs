@@ -7,20 +7,13 @@ using System.Threading;
 using System.Windows.Forms;
 using Excel = Microsoft.Office.Interop.Excel;
 using Office = Microsoft.Office.Core;
-using Apulsetech;
 using SynoLin.Properties;
 
 using System.Management;
-using Apulsetech.api;
-using Impinj.OctaneSdk;
-using NurApiDotNet;
-using CYTEREN.Reader.UHF;
-using ATMicro;
 
 
 namespace SynoLin
 {
-    [Microsoft.VisualStudio.Tools.Applications.Runtime.StartupObjectAttribute(0)]
     [System.Security.Permissions.PermissionSet(System.Security.Permissions.SecurityAction.Demand, Name = "FullTrust")]
     public sealed partial class ThisWorkbook : Microsoft.Office.Tools.Excel.WorkbookBase
     {

@@ -12,34 +12,6 @@ namespace SynoLin
 	public sealed partial class ThisWorkbook
 	{
 		/// <summary>
-		/// 解放時のイベント処理
-		/// </summary>
-		private void ThisWorkbook_Shutdown(object sender, System.EventArgs e)
-		{
-			//システムイベントを停止
-			_eventMan.Stop();
-
-			//終了指示
-			_soundThreadClose = true;
-			// Both close flags are set before PlaySound(0) and StopReaders, so the loops that
-			// watch them can exit while the readers shut down.
-			_broadcastThreadClose = true;
-
-			//LEDとブザーをOFFに
-			PlaySound(0);
-
-			//スリープ通知を停止.
-			Microsoft.Win32.SystemEvents.PowerModeChanged -= new Microsoft.Win32.PowerModeChangedEventHandler(SystemEvents_PowerModeChanged);
-
-			//すべてのリーダを解放
-			StopReaders();
-			// Every reader is stopped after the power-mode handler is removed, so no sleep or
-			// resume event can act on a reader that is being released.
-			StopReaders2();
-		}
-
-
-		/// <summary>
 		/// すべてのリーダの起動
 		/// </summary>
 		private void StartReaders()
