@@ -2,7 +2,9 @@
 // It does Excel's and the VSTO runtime's part and no more: on its UI thread it creates the
 // workbook class named below with a factory and a service provider, calls Initialize,
 // InitializeDataBindings and FinishInitialization, shows the command bars and the cells of the
-// active sheet, and on closing raises BeforeClose and calls OnShutdown.
+// active sheet, and on closing raises BeforeClose and calls OnShutdown. It also starts the
+// serial event pump (stubs/serial) over the workbook's readers, as Windows' serial driver would
+// raise their DataReceived.
 // Start: ExcelHost.exe [cells.csv]   (the CSV fills the sheet from A1)
 using System;
 using System.Collections.Generic;
@@ -32,7 +34,9 @@ namespace ExcelHost
     public class HostWindow : Form, IServiceProvider, IHostItemProvider, Microsoft.Office.Tools.Excel.Factory
     {
         private readonly ToolStrip _bar = new ToolStrip { LayoutStyle = ToolStripLayoutStyle.Flow, Dock = DockStyle.Top };
-        private readonly DataGridView _grid = new DataGridView { Dock = DockStyle.Fill, VirtualMode = true, RowCount = 500, AllowUserToAddRows = false };
+        // Mono draws column headers one column off, so the Name Box above the grid shows the address instead.
+        private readonly DataGridView _grid = new DataGridView { Dock = DockStyle.Fill, VirtualMode = true, RowCount = 500, AllowUserToAddRows = false, ColumnHeadersVisible = false };
+        private readonly Label _nameBox = new Label { Dock = DockStyle.Top, Height = 20 };
         private readonly ListBox _log = new ListBox { Dock = DockStyle.Bottom, Height = 120 };
         private bool _barPending, _updating;
 
@@ -45,6 +49,7 @@ namespace ExcelHost
             Location = new Point(0, 0);
             Size = new Size(1280, 800);
             for (int c = 1; c <= 52; c++) _grid.Columns.Add(XL.Range.ColumnName(c), XL.Range.ColumnName(c));
+            _nameBox.Text = ((XL.Range)Excel.Selection).get_Address();
             _grid.CellValueNeeded += (s, e) => e.Value = Sheet.GetText(e.RowIndex + 1, e.ColumnIndex + 1);
             _grid.CellValuePushed += (s, e) => Sheet.SetText(e.RowIndex + 1, e.ColumnIndex + 1, Convert.ToString(e.Value));
             _grid.CellFormatting += (s, e) => e.CellStyle.BackColor = ColorTranslator.FromOle(Sheet.GetColor(e.RowIndex + 1, e.ColumnIndex + 1));
@@ -52,6 +57,7 @@ namespace ExcelHost
             _grid.SelectionChanged += (s, e) => SelectFromGrid();
             Controls.Add(_grid);
             Controls.Add(_log);
+            Controls.Add(_nameBox);
             Controls.Add(_bar);
             Excel.Log += line => OnUi(() => _log.Items.Add(line));
             Excel.CommandBars.Changed += (s, e) => OnUi(ShowBarsLater);
@@ -74,6 +80,8 @@ namespace ExcelHost
             Workbook.Initialize();
             Workbook.InitializeDataBindings();
             Workbook.FinishInitialization();
+            // Under Mono the serial readers the workbook holds get DataReceived from this pump.
+            SerialStubs.SerialEventPump.Start(Workbook);
         }
 
         /// <summary>Excel's close: BeforeClose may cancel; otherwise the customization shuts down.</summary>
@@ -85,6 +93,7 @@ namespace ExcelHost
             if (cancel) return false;
             Workbook = null;
             workbook.OnShutdown();
+            SerialStubs.SerialEventPump.Stop();
             return true;
         }
 
@@ -172,6 +181,7 @@ namespace ExcelHost
         private void SelectInGrid()
         {
             XL.Range range = Excel.Selection as XL.Range;
+            if (range != null) _nameBox.Text = range.get_Address();
             if (_updating || range == null || range.Row > _grid.RowCount || range.Column > _grid.ColumnCount) return;
             _updating = true;
             _grid.CurrentCell = _grid[range.Column - 1, range.Row - 1];
