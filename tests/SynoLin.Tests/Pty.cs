@@ -18,12 +18,15 @@ namespace SynoLin.Tests
 		readonly Process _socat;
 		readonly string _dev;
 
-		public Pty(int n)
+		public Pty(int n) : this("COM" + n, "DEV" + n) { }
+
+		/// <summary>A line whose code end is the symlink portName (e.g. a USB printer port).</summary>
+		public Pty(string portName, string deviceName)
 		{
-			PortName = "COM" + n;
-			string dev = _dev = Path.Combine(Environment.CurrentDirectory, "DEV" + n);
+			PortName = portName;
+			string dev = _dev = Path.Combine(Environment.CurrentDirectory, deviceName);
 			_socat = Process.Start(new ProcessStartInfo("socat",
-				"pty,link=" + PortName + ",raw,echo=0 pty,link=DEV" + n + ",raw,echo=0") { UseShellExecute = false });
+				"pty,link=" + PortName + ",raw,echo=0 pty,link=" + deviceName + ",raw,echo=0") { UseShellExecute = false });
 			for (int i = 0; i < 100 && !(File.Exists(PortName) && File.Exists(dev)); i++)
 				Thread.Sleep(50);
 			Device = new FileStream(dev, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite, 1);
