@@ -165,7 +165,7 @@ namespace ExcelHost
             Office.CommandBarButton button = (Office.CommandBarButton)control;
             // An icon button whose picture cannot be shown here shows its tool tip as text.
             string text = button.Style == Office.MsoButtonStyle.msoButtonIcon && button.Picture == null ? button.TooltipText : button.Caption;
-            return new ToolStripButton(text, null, (s, e) => button.Execute()) { ToolTipText = button.TooltipText, Enabled = button.Enabled };
+            return new ToolStripButton(text, null, (s, e) => button.Execute()) { ToolTipText = button.TooltipText };
         }
 
         private void SelectFromGrid()

@@ -24,8 +24,6 @@ namespace Microsoft.Office.Core
         public event EventHandler Changed;
         internal void OnChanged() { Changed?.Invoke(this, EventArgs.Empty); }
 
-        public int Count { get { return _bars.Count; } }
-
         /// <summary>A bar by name or 1-based position; like Office, throws when there is none.</summary>
         public CommandBar this[object Index]
         {
@@ -40,7 +38,7 @@ namespace Microsoft.Office.Core
 
         public CommandBar Add(object Name = null, object Position = null, object MenuBar = null, object Temporary = null)
         {
-            CommandBar bar = new CommandBar(this, Convert.ToString(Name), Position is MsoBarPosition ? (MsoBarPosition)Position : MsoBarPosition.msoBarTop);
+            CommandBar bar = new CommandBar(this, Convert.ToString(Name));
             _bars.Add(bar);
             OnChanged();
             return bar;
@@ -55,15 +53,14 @@ namespace Microsoft.Office.Core
     {
         private bool _visible;
 
-        internal CommandBar(CommandBars bars, string name, MsoBarPosition position)
+        internal CommandBar(CommandBars bars, string name)
         {
-            Bars = bars; Name = name; Position = position;
+            Bars = bars; Name = name;
             Controls = new CommandBarControls(this);
         }
 
         internal CommandBars Bars { get; private set; }
         public string Name { get; private set; }
-        public MsoBarPosition Position { get; set; }
         public CommandBarControls Controls { get; private set; }
         public bool Visible { get { return _visible; } set { _visible = value; Bars.OnChanged(); } }
 
@@ -76,9 +73,6 @@ namespace Microsoft.Office.Core
         private readonly List<CommandBarControl> _controls = new List<CommandBarControl>();
 
         internal CommandBarControls(CommandBar bar) { _bar = bar; }
-
-        public int Count { get { return _controls.Count; } }
-        public CommandBarControl this[int Index] { get { return _controls[Index - 1]; } }
 
         /// <summary>Adds a button, or a combo box for msoControlComboBox and msoControlDropdown.</summary>
         public CommandBarControl Add(object Type = null, object Id = null, object Parameter = null, object Before = null, object Temporary = null)
@@ -97,7 +91,7 @@ namespace Microsoft.Office.Core
     public class CommandBarControl
     {
         private string _caption = "", _tooltipText = "";
-        private bool _visible = true, _enabled = true;
+        private bool _visible = true;
         protected readonly CommandBar Bar;
 
         internal CommandBarControl(CommandBar bar) { Bar = bar; }
@@ -106,9 +100,6 @@ namespace Microsoft.Office.Core
         public string Caption { get { return _caption; } set { _caption = value; Changed(); } }
         public string TooltipText { get { return _tooltipText; } set { _tooltipText = value; Changed(); } }
         public bool Visible { get { return _visible; } set { _visible = value; Changed(); } }
-        public bool Enabled { get { return _enabled; } set { _enabled = value; Changed(); } }
-        public bool BeginGroup { get; set; }
-        public string Tag { get; set; }
     }
 
     public class CommandBarButton : CommandBarControl
@@ -143,11 +134,9 @@ namespace Microsoft.Office.Core
 
         internal CommandBarComboBox(CommandBar bar) : base(bar) { }
 
-        public int Width { get; set; }
         public int ListCount { get { return _items.Count; } }
         /// <summary>The 1-based index of the chosen item; 0 when none is chosen.</summary>
         public int ListIndex { get { return _listIndex; } set { _listIndex = value; Changed(); } }
-        public string Text { get { return _listIndex > 0 && _listIndex <= _items.Count ? _items[_listIndex - 1] : ""; } }
 
         public string get_List(int Index) { return _items[Index - 1]; }
 

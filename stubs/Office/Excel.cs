@@ -23,7 +23,7 @@ namespace Microsoft.Office.Interop.Excel
         {
             CommandBars = new Microsoft.Office.Core.CommandBars(WriteLog);
             VBE = new Microsoft.Vbe.Interop.VBE(this);
-            Worksheet sheet = new Worksheet(this, "Sheet1");
+            Worksheet sheet = new Worksheet(this);
             ActiveSheet = sheet;
             _selection = sheet.Cells[1, 1];
         }
@@ -79,15 +79,13 @@ namespace Microsoft.Office.Interop.Excel
         private readonly Dictionary<Tuple<int, int>, int> _color = new Dictionary<Tuple<int, int>, int>();
         internal Tuple<string, bool, bool, Range> LastFind;
 
-        public Worksheet(Application application, string name)
+        public Worksheet(Application application)
         {
             Application = application;
-            Name = name;
             Shapes = new Shapes(application);
         }
 
         public Application Application { get; private set; }
-        public string Name { get; private set; }
         public Range Cells { get { return new Range(this, 1, 1, MaxRow, MaxColumn); } }
         public Shapes Shapes { get; private set; }
         /// <summary>Raised when a cell's text or colour changes.</summary>
@@ -138,11 +136,8 @@ namespace Microsoft.Office.Interop.Excel
             _sheet = sheet; _row1 = row1; _column1 = column1; _row2 = row2; _column2 = column2; _rows = rows;
         }
 
-        public Worksheet Worksheet { get { return _sheet; } }
         public int Row { get { return _row1; } }
         public int Column { get { return _column1; } }
-        public int LastRow { get { return _row2; } }
-        public int LastColumn { get { return _column2; } }
         public object Text { get { return _sheet.GetText(_row1, _column1); } }
         public Areas Areas { get { return new AreaList(this); } }
         public Range Rows { get { return new Range(_sheet, _row1, _column1, _row2, _column2, true); } }
