@@ -50,4 +50,71 @@ Public Class UhfTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SettingsAreWrittenToTheReaderRegisters()
+        Using fake As New FakeReader(23), host As New UhfHost()
+            Dim reader As UHF = host.Reader
+            Assert.True(reader.Connect("COM23", "115200"))
+
+            Assert.True(reader.EnableKeyboardOutput(True, False))
+            Assert.Equal(CByte(&HFF), fake.Ram(22))
+            Assert.True(reader.SetRfPower(True, 24 - 4))
+            Assert.Equal(CByte(20), fake.Ram(0))
+            Assert.False(fake.Eeprom.ContainsKey(0))
+            Assert.True(reader.SetRfPower(True, 30))
+            Assert.Equal(CByte(11), fake.Ram(0))
+
+            ' A lasting setting goes to the EEPROM and is then loaded into the registers.
+            Assert.True(reader.SetDecodedType(False, UHF.DecodedType.EPCEPCUSER))
+            Assert.Equal(CByte(UHF.DecodedType.TAG_DATA), fake.Eeprom(23))
+            Assert.Equal(CByte(UHF.DecodedType.TAG_DATA), fake.Ram(23))
+            Assert.Equal(UHF.DecodedType.EPCEPCUSER, reader.GetDecodedType())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ASettingTheReaderRefusesReportsFailure()
+        Using fake As New FakeReader(24), host As New UhfHost()
+            Assert.True(host.Reader.Connect("COM24", "115200"))
+            fake.NakFunction = &H22
+            fake.NakCode = &HFB
+
+            Assert.False(host.Reader.SetDecodedType(False, UHF.DecodedType.EPCEPCUSER))
+            Assert.Empty(fake.Received(&H22).FindAll(Function(d) d(0) = &HFF AndAlso d(1) = &HFF))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TagMemoryIsWrittenAndReadBack()
+        Using fake As New FakeReader(25), host As New UhfHost()
+            Dim reader As UHF = host.Reader
+            Assert.True(reader.Connect("COM25", "115200"))
+            Dim data As Byte() = {&H12, &H34, &H56, &H78, &H9A, &HBC}
+
+            Assert.True(reader.WriteData(UHF.DEFAULT_PASSWORD, UHF.MemoryBank.User, 2, data))
+            Assert.Equal(data, FakeReader.Slice(fake.UserMemory, 4, 6))
+            Assert.Equal(data, reader.ReadData(UHF.DEFAULT_PASSWORD, UHF.MemoryBank.User, 2, 3))
+            Assert.False(reader.WriteData(UHF.DEFAULT_PASSWORD, UHF.MemoryBank.User, 2, New Byte() {1, 2, 3}))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Under Mono the port's loss is seen only as a failed read, which closes the port (Windows
+    ''' also reports it through WM_DEVICECHANGE, which Mono does not send).
+    ''' </summary>
+    <Fact>
+    Public Sub LosingThePortClosesIt()
+        Using fake As New FakeReader(26), host As New UhfHost()
+            Assert.True(host.Reader.Connect("COM26", "115200"))
+
+            fake.Pty.Cut()
+            For waited As Integer = 0 To 5000 Step 20
+                If Not host.Reader.IsConnected Then Exit For
+                Thread.Sleep(20)
+            Next
+            Assert.False(host.Reader.IsConnected)
+            Assert.False(host.Reader.SetRfPower(True, 10))
+        End Using
+    End Sub
+
 End Class

@@ -33,7 +33,8 @@ Public Class UHF
     End Enum
 
     ''' <summary>
-    ''' Connected and Disconnected report the reader's port being opened and closed.
+    ''' Connected and Disconnected report the reader's port being opened and closed, closed by its
+    ''' removal too.
     ''' </summary>
     Public Enum PortState
         PlugIn
@@ -557,6 +558,8 @@ Public Class UHF
 
             Case IMSComm.CommPortEventConstants.comEvRemoveClosed
                 RaiseEvent OnPortStateChanged(sender, commPort, PortState.RemovedAndClosed)
+                ' The port was closed by its removal, which OnPortOpen does not report.
+                RaiseEvent OnPortStateChanged(sender, commPort, PortState.Disconnected)
 
         End Select
     End Sub
