@@ -215,7 +215,8 @@ namespace Microsoft.Office.Interop.Excel
             return new Range(_sheet, hit.Item1, hit.Item2, hit.Item1, hit.Item2);
         }
 
-        private class AreaList : Areas
+        // Public: the print button reads Selection.Areas through dynamic, which binds to the runtime class.
+        public class AreaList : Areas
         {
             private readonly Range _range;
             public AreaList(Range range) { _range = range; }
