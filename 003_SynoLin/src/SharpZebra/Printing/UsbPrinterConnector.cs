@@ -59,7 +59,9 @@ namespace SharpZebra.Printing
 			{
 				stream.Close();
 			}
-			stream = value ? new FileStream(portName, FileMode.Open, FileAccess.ReadWrite) : null;
+			// Unbuffered (size 1): Mono's FileStream on a device that cannot seek writes a buffered
+			// reply back to the printer with the next label.
+			stream = value ? new FileStream(portName, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite, 1) : null;
 		}
 
 		public int Send(byte[] buffer)
