@@ -100,6 +100,13 @@ namespace SynoLin
                 isASCII = _clientUtil.GetBoolValue("TELRIVIAPrinterASCII", Settings.Default.TELRIVIAPrinterASCII);
 
             }
+            else if (_clientUtil.GetBoolValue("D81RPrinter", Settings.Default.D81RPrinter))
+            {
+                writeData = _clientUtil.GetIntValue("D81RPrinterWrite", Settings.Default.D81RPrinterWrite);
+                readEpc = _clientUtil.GetIntValue("D81RPrinterRead", Settings.Default.D81RPrinterRead);
+                isEncode = _clientUtil.GetBoolValue("D81RPrinterEncode", Settings.Default.D81RPrinterEncode);
+                isASCII = _clientUtil.GetBoolValue("D81RPrinterASCII", Settings.Default.D81RPrinterASCII);
+            }
             else
             {
                 //FBPLチェック
@@ -337,11 +344,9 @@ namespace SynoLin
                             if (readEpc > 0)
                             {
                                 byte[] epc = new byte[0x400];
-                                // The reply buffer is decoded whole, so trailing bytes from the
-                                // read come along with the code.
-                                zebraConn.Read(out epc);
+                                int count = zebraConn.Read(out epc);
 
-                                printSheet.Cells[ridx, readEpc] = Encoding.ASCII.GetString(epc);
+                                printSheet.Cells[ridx, readEpc] = Encoding.ASCII.GetString(epc, 0, count);
                             }
 
 
@@ -443,6 +448,46 @@ namespace SynoLin
                     MessageBox.Show(ex.Message + ex.StackTrace, "ラベル発行", MessageBoxButtons.OK);
                 }
 
+            }
+            else if (_clientUtil.GetBoolValue("D81RPrinter", Settings.Default.D81RPrinter))
+            {
+                try
+                {
+                    // Found by name as the Zebra is, and driven by Printing.D81RPrinter: the printer
+                    // must report no status, and the tag is written or read before its label is sent.
+                    SharpZebra.Printing.IPrinter d81rConn = null;
+                    string d81rName = _clientUtil.GetStrValue("D81RPrinterName", Settings.Default.D81RPrinterName);
+                    try { d81rConn = new SharpZebra.Printing.UsbPrinterConnector(d81rName); }
+                    catch { d81rConn = new SharpZebra.Printing.NetworkPrinterController(d81rName); }
+                    d81rConn.SetConnected(true);
+                    for (int aidx = 1; aidx <= printRange.Areas.Count; aidx++)
+                    {
+                        for (int ridx = printRange.Areas[aidx].Row; ridx < printRange.Areas[aidx].Row + printRange.Areas[aidx].Rows.Count; ridx++)
+                        {
+                            string status = Printing.D81RPrinter.CheckStatus(d81rConn);
+                            if (status.Length > 0) throw new Exception(status);
+                            if (isEncode && !Printing.D81RPrinter.WriteEPC(d81rConn, isASCII, printSheet.Cells[ridx, writeData].Text.ToString()))
+                            {
+                                MessageBox.Show("発行に失敗しました。", "ラベル発行", MessageBoxButtons.OK);
+                                continue;
+                            }
+                            if (readEpc > 0) printSheet.Cells[ridx, readEpc] = isEncode ? Printing.D81RPrinter.EPC : Printing.D81RPrinter.ReadEPC(d81rConn);
+                            string label = _clientUtil.GetStrValue("D81RPrinterZPL", Settings.Default.D81RPrinterZPL).Replace(@"\n", "").Replace("\r\n", "").Replace("\n", "");
+                            for (int cidx = 1; cidx <= 26; cidx++)
+                            {
+                                string mark = "[[" + (char)(64 + cidx) + "]]";
+                                string text = printSheet.Cells[ridx, cidx].Text.ToString();
+                                label = label.Replace("^FH^FD" + mark, "^FH^FD" + GetZPLBinaryString(text)).Replace(mark, text);
+                            }
+                            d81rConn.Send(Encoding.ASCII.GetBytes(label));
+                        }
+                    }
+                    d81rConn.SetConnected(false);
+                }
+                catch (Exception ex)
+                {
+                    MessageBox.Show(ex.Message, "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error);
+                }
             }
             else
             {

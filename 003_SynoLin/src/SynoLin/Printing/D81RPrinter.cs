@@ -113,8 +113,8 @@ namespace SynoLin.Printing
             }
             else
             {
-                // The whole receive buffer filled by Read becomes the EPC.
-                EPC = Encoding.ASCII.GetString(rcvdata);
+                // The bytes that Read returned become the EPC.
+                EPC = Encoding.ASCII.GetString(rcvdata, 0, readingResult);
                 return EPC;
             }
         }
@@ -147,11 +147,11 @@ namespace SynoLin.Printing
             {
                 con.Send(Encoding.ASCII.GetBytes("UHF WRITE H,1," + (value.Length / 2).ToString() + ",E," + value + "\r\n"));
                 con.Send(Encoding.ASCII.GetBytes("UHF QUERY H,0,0\r\n"));
-                con.Read(out rcvdata);
+                int count = con.Read(out rcvdata);
 
                 // The reply must equal the data exactly, without its four-character prefix. Any
                 // other reply feeds a label and writes again, three attempts in all.
-                if (Encoding.ASCII.GetString(rcvdata).Equals(value.Substring(4)))
+                if (Encoding.ASCII.GetString(rcvdata, 0, count).Equals(value.Substring(4)))
                 {
                     EPC = value.Substring(4);
                     return true;
