@@ -15,8 +15,8 @@ namespace SynoLin.Tests.Printing
 	/// command language of its model:
 	/// Zebra: a ZPL label ends with ^XZ; ^RFW,H|A,...^FD<data>^FS writes the tag, ^RFR with ^HV sends
 	/// the tag back after the label.
-	/// Brother: ESC ! ? is answered by one status byte (32, busy, for the first <see cref="Busy"/>
-	/// queries, then 0); CRLF lines; RFID WRITE,0,H|A,0,n,EPC,"data" writes the tag, RFID READ asks
+	/// Brother: ESC ! ? is answered by one status byte (the next of <see cref="Statuses"/>, then 0;
+	/// 32 is busy); CRLF lines; RFID WRITE,0,H|A,0,n,EPC,"data" writes the tag, RFID READ asks
 	/// for it, and the next PRINT line sends it back as "EPC" + 24 hex digits + CRLF.
 	/// TELRIVIA: ENQ is answered STX "00" status "000000" ETX (status 'A', online); a job STX ... ETX
 	/// (ESC for ^) is answered ACK, writing the tag with ESC IP0e:h,epc:<hex>; and a job with
@@ -61,7 +61,7 @@ namespace SynoLin.Tests.Printing
 		public string Address => ((IPEndPoint)_listener.LocalEndpoint).Address.ToString();
 		public int Port => ((IPEndPoint)_listener.LocalEndpoint).Port;
 		public volatile string Tag = "E2000000000000000000AAAA";
-		public int Busy;
+		public string Statuses = "";
 
 		/// <summary>Everything received so far (Shift-JIS, which holds ASCII as it is).</summary>
 		public string Received
@@ -92,7 +92,10 @@ namespace SynoLin.Tests.Printing
 						if (text.Contains("^RFR") && text.Contains("^HV")) reply = Tag;
 					}
 					else if ((_model == "Brother" || _model == "D81R") && text.EndsWith("\x1b!?"))
-						reply = _model == "Brother" && Busy-- > 0 ? "\x20" : "\0";
+					{
+						reply = Statuses.Length > 0 ? Statuses.Substring(0, 1) : "\0";
+						if (Statuses.Length > 0) Statuses = Statuses.Substring(1);
+					}
 					else if (_model == "Brother" && text.EndsWith("\r\n"))
 					{
 						Match write = Regex.Match(text, "^RFID WRITE,0,([AH]),0,\\d+,EPC,\"(.*)\"");
