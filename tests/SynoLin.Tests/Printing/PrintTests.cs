@@ -145,13 +145,37 @@ namespace SynoLin.Tests.Printing
 		{
 			using (var printer = new FakePrinter("Brother", 9100))
 			{
-				var set = new Dictionary<string, string> {
-					{ "ZebraZPL", "^XA^XZ" }, { "SATOSBPL", "^A^Z" }, { "BrotherFBPL", @"SIZE 1\nGAP 1\nCLS\nPRINT 1" }, { "BrotherIP", printer.Address } };
-				foreach (string[] kv in settings.Split('|').Select(s => s.Split(new[] { '=' }, 2))) set[kv[0]] = kv[1];
-				string[] shown = Print(set, Rows(c2: write.Length > 0 ? write : Epc), out string[] read, DialogResult.Cancel);
+				string[] shown = Print(Settings(settings, printer), Rows(c2: write.Length > 0 ? write : Epc), out string[] read, DialogResult.Cancel);
 				Assert.Equal(message.Length > 0 ? new[] { message } : new[] { Confirm }, shown);
 				Assert.Equal("", printer.Received);
 			}
+		}
+
+		/// <summary>A printer that is not there, not ready or reports a fault: after the confirmation
+		/// each printer path shows its message and prints nothing.</summary>
+		[Theory]
+		[InlineData("ZebraPrinter=True|ZebraPrinterName=ZD500R", "エラー: プリンタが見つかりません。")]
+		[InlineData("TELRIVIAPrinter=True|SATOIP=127.0.200.1", "ラベル発行: プリンタと接続できません。")]
+		[InlineData("BrotherPrinter=True", "ラベル発行: プリンタがReady状態ではありません。")]
+		[InlineData("D81RPrinter=True|D81RPrinterName=D81R", "エラー: Out of Paper")]
+		public void PrinterFaults(string settings, string message)
+		{
+			using (var printer = new FakePrinter(settings.StartsWith("D81R") ? "D81R" : "Brother", settings.StartsWith("D81R") ? 0 : 9100) { Statuses = "\x04" })
+			{
+				File.WriteAllText(Wmi, "[Win32_Printer]\nName=D81R\nPortName=LAN_D\n[Win32_TCPIPPrinterPort]\nName=LAN_D\nHostAddress=" +
+					printer.Address + "\nPortNumber=" + printer.Port + "\n");
+				Assert.Equal(new[] { Confirm, message }, Print(Settings(settings, printer), Rows(), out string[] read));
+				Assert.Equal(settings.StartsWith("BrotherPrinter") || settings.StartsWith("D81R") ? "\x1b!?" : "", printer.Received);
+			}
+		}
+
+		/// <summary>Settings "key=value|..." over valid templates, with Brother's IP at the fake.</summary>
+		static Dictionary<string, string> Settings(string settings, FakePrinter brother)
+		{
+			var set = new Dictionary<string, string> {
+				{ "ZebraZPL", "^XA^XZ" }, { "SATOSBPL", "^A^Z" }, { "BrotherFBPL", @"SIZE 1\nGAP 1\nCLS\nPRINT 1" }, { "BrotherIP", brother.Address } };
+			foreach (string[] kv in settings.Split('|').Select(s => s.Split(new[] { '=' }, 2))) set[kv[0]] = kv[1];
+			return set;
 		}
 
 		/// <summary>Starts the program in the host with these settings, fills rows 2 and 3 of the
