@@ -102,24 +102,26 @@ namespace SynoLin.Tests.Printing
 
 		/// <summary>D81R, which existPrinter and the button's tooltip count as a printer: found by name
 		/// as the Zebra is, driven by Printing.D81RPrinter (status, UHF WRITE checked by UHF QUERY),
-		/// then its ZPL label.</summary>
-		[Fact]
-		public void D81R()
+		/// then its ZPL label; without encoding, UHF QUERY reads the tag into column D.</summary>
+		[Theory]
+		[InlineData(true)]
+		[InlineData(false)]
+		public void D81R(bool encode)
 		{
 			using (var printer = new FakePrinter("D81R"))
 			{
 				File.WriteAllText(Wmi, "[Win32_Printer]\nName=D81R\nPortName=LAN_D\n[Win32_TCPIPPrinterPort]\nName=LAN_D\nHostAddress=" +
 					printer.Address + "\nPortNumber=" + printer.Port + "\n");
 				string[] shown = Print(new Dictionary<string, string> {
-					{ "D81RPrinter", "True" }, { "D81RPrinterName", "D81R" }, { "D81RPrinterEncode", "True" },
+					{ "D81RPrinter", "True" }, { "D81RPrinterName", "D81R" }, { "D81RPrinterEncode", encode.ToString() },
 					{ "D81RPrinterWrite", "3" }, { "D81RPrinterRead", "4" },
 					{ "D81RPrinterZPL", @"^XA\n^FO50,50^FH^FD[[A]]^FS\n^XZ" } }, Rows(), out string[] read);
 				Assert.Equal(new[] { Confirm }, shown);
 				Assert.Equal(
-					"\x1b!?UHF WRITE H,1,14,E,3000" + Epc + "\r\nUHF QUERY H,0,0\r\n^XA^FO50,50^FH^FD_E5_93_81_E5_90_8D^FS^XZ" +
-					"\x1b!?UHF WRITE H,1,10,E,20000000111122223333\r\nUHF QUERY H,0,0\r\n^XA^FO50,50^FH^FD_4E_61_6D_65^FS^XZ",
+					"\x1b!?" + (encode ? "UHF WRITE H,1,14,E,3000" + Epc + "\r\n" : "") + "UHF QUERY H,0,0\r\n^XA^FO50,50^FH^FD_E5_93_81_E5_90_8D^FS^XZ" +
+					"\x1b!?" + (encode ? "UHF WRITE H,1,10,E,20000000111122223333\r\n" : "") + "UHF QUERY H,0,0\r\n^XA^FO50,50^FH^FD_4E_61_6D_65^FS^XZ",
 					printer.Received);
-				Assert.Equal(new[] { Epc, "0000111122223333" }, read);
+				Assert.Equal(encode ? new[] { Epc, "0000111122223333" } : new[] { "E2000000000000000000AAAA", "E2000000000000000000AAAA" }, read);
 			}
 		}
 
