@@ -100,20 +100,28 @@ Public Class UhfTests
 
     ''' <summary>
     ''' Under Mono the port's loss is seen only as a failed read, which closes the port (Windows
-    ''' also reports it through WM_DEVICECHANGE, which Mono does not send).
+    ''' also reports it through WM_DEVICECHANGE, which Mono does not send). A new Connect, as
+    ''' NR800's live check makes, opens it again once the reader is back.
     ''' </summary>
     <Fact>
-    Public Sub LosingThePortClosesIt()
-        Using fake As New FakeReader(26), host As New UhfHost()
-            Assert.True(host.Reader.Connect("COM26", "115200"))
+    Public Sub LosingThePortClosesItUntilItConnectsAgain()
+        Using host As New UhfHost()
+            Using fake As New FakeReader(26)
+                Assert.True(host.Reader.Connect("COM26", "115200"))
 
-            fake.Pty.Cut()
-            For waited As Integer = 0 To 5000 Step 20
-                If Not host.Reader.IsConnected Then Exit For
-                Thread.Sleep(20)
-            Next
-            Assert.False(host.Reader.IsConnected)
-            Assert.False(host.Reader.SetRfPower(True, 10))
+                fake.Pty.Cut()
+                For waited As Integer = 0 To 5000 Step 20
+                    If Not host.Reader.IsConnected Then Exit For
+                    Thread.Sleep(20)
+                Next
+                Assert.False(host.Reader.IsConnected)
+                Assert.False(host.Reader.SetRfPower(True, 10))
+            End Using
+            Using fake As New FakeReader(26)
+                Assert.True(host.Reader.Connect("COM26", "115200"))
+                Assert.True(host.Reader.SetRfPower(True, 10))
+                Assert.True(host.Reader.Disconnect())
+            End Using
         End Using
     End Sub
 
