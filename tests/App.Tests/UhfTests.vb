@@ -36,6 +36,9 @@ Public Class UhfTests
             Assert.True(reader.Connect("COM22", "115200"))
             Assert.True(reader.StopInventory())
             Assert.True(reader.InitializeSettings())
+            Assert.True(reader.EnableKeyboardOutput(True, False))
+            Assert.True(reader.SetRfPower(True, 24 - 4))
+            Assert.True(reader.SetDecodedType(False, UHF.DecodedType.EPCEPCUSER))
             Assert.True(reader.StartInventory(UHF.RFScanTriggerSource.UHF, UHF.TagPresentedType.PCEPCUSER))
 
             Assert.True(fake.Received(&H12).Exists(Function(d) d.Length = 2 AndAlso d(0) = 0 AndAlso d(1) = &HFD))
