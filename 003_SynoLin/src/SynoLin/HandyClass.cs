@@ -72,6 +72,8 @@ namespace SynoLin
             while (_ns != null)
             {
                 int c = 0;
+                if (_offset == _meta.Length)
+                    Array.Resize(ref _meta, _meta.Length * 2);
                 try
                 {
                     c = _ns.Read(_meta, _offset, 1);
@@ -201,7 +203,7 @@ namespace SynoLin
                     }
                 }
             }
-            return crc;
+            return crc & 0xFFFF;
         }
         ////////////////////////////////////////////////////////////////////
         //                      イベント処理                             //

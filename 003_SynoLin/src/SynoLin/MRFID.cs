@@ -397,6 +397,7 @@ namespace SynoLin
                                 }
                             }
                         }
+                        _receiveData.Clear();
                     }
                 }
             }

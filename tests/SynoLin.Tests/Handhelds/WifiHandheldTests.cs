@@ -1,0 +1,41 @@
+using System;
+using System.Reflection;
+using System.Text;
+using Xunit;
+
+namespace SynoLin.Tests.Handhelds
+{
+	/// <summary>HandyClass's Wi-Fi link (TCP 7722) and checksum, driven directly.</summary>
+	public class WifiHandheldTests
+	{
+		[Fact]
+		public void AWifiLineLongerThanTheFirstBufferArrivesWhole()
+		{
+			using (var handheld = new FakeWifiHandheld())
+			{
+				var reader = new AT870Handy("AT880") { IsWifi = true };
+				var events = new Recorder(reader);
+				reader.Start(0);
+				reader.BroadcastReply("127.0.0.1");
+				Assert.True(events.WaitFor("connected") && Wait.Until(() => handheld.Accepted));
+				string photo = ">PI " + new string('A', 6000);
+				handheld.SendLine(photo);
+				Assert.True(events.WaitFor("tag " + photo));
+				reader.SendIndex(3);
+				Assert.True(handheld.WaitText(">ST3\r\n"));
+				handheld.Hang();
+				Assert.True(events.WaitFor("disconnected"));
+				Assert.Equal(new[] { "connected", "tag " + photo, "disconnected" }, events.All);
+			}
+		}
+
+		[Fact]
+		public void TheDownloadChecksumIsSixteenBits()
+		{
+			byte[] data = Encoding.ASCII.GetBytes("REQ6QQ==");
+			object crc = typeof(HandyClass).GetMethod("calcrc", BindingFlags.Instance | BindingFlags.NonPublic)
+				.Invoke(new BHT1281(), new object[] { data, data.Length });
+			Assert.Equal(0xEA90, crc);
+		}
+	}
+}
