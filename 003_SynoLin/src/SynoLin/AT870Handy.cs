@@ -155,6 +155,7 @@ namespace SynoLin
         {
             if (IsWifi)
             {
+                IsStart = false;
                 wifiDisconnect();
                 return;
             }

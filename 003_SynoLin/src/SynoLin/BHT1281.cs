@@ -144,6 +144,7 @@ namespace SynoLin
         {
             if (IsWifi)
             {
+                IsStart = false;
                 wifiDisconnect();
                 return;
             }

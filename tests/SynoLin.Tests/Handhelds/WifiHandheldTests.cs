@@ -17,15 +17,33 @@ namespace SynoLin.Tests.Handhelds
 				var events = new Recorder(reader);
 				reader.Start(0);
 				reader.BroadcastReply("127.0.0.1");
-				Assert.True(events.WaitFor("connected") && Wait.Until(() => handheld.Accepted));
+				Assert.True(events.WaitFor("connected") && handheld.WaitLinks(1));
 				string photo = ">PI " + new string('A', 6000);
-				handheld.SendLine(photo);
+				handheld.Links[0].SendLine(photo);
 				Assert.True(events.WaitFor("tag " + photo));
 				reader.SendIndex(3);
-				Assert.True(handheld.WaitText(">ST3\r\n"));
-				handheld.Hang();
+				Assert.True(handheld.Links[0].WaitText(">ST3\r\n"));
+				handheld.Links[0].Hang();
 				Assert.True(events.WaitFor("disconnected"));
 				Assert.Equal(new[] { "connected", "tag " + photo, "disconnected" }, events.All);
+			}
+		}
+
+		[Fact]
+		public void AStoppedWifiReaderIsNotConnectedAgain()
+		{
+			using (var handheld = new FakeWifiHandheld())
+			{
+				var reader = new BHT1281 { IsWifi = true };
+				var events = new Recorder(reader);
+				reader.Start(0);
+				reader.BroadcastReply("127.0.0.1");
+				Assert.True(events.WaitFor("connected"));
+				reader.Stop();
+				Assert.True(events.WaitFor("disconnected"));
+				reader.BroadcastReply("127.0.0.1");        // the broadcast thread's next round
+				Assert.False(handheld.WaitLinks(2, 1000));
+				Assert.Equal(new[] { "connected", "disconnected" }, events.All);
 			}
 		}
 
