@@ -11,10 +11,11 @@ namespace SynoLin
 	public sealed partial class ThisWorkbook
 	{
 		// Ports of the Wi-Fi handheld search in broadcastThread: the query goes out to the broadcast
-		// port and replies come back to the listen port. The repository holds no value for either;
-		// these are taken next to the handhelds' TCP port 7722 (HandyClass).
-		private const int UDP_LISTEN_PORT = 7723;
-		private const int UDP_BROADCAST_PORT = 7724;
+		// port and replies come back to the listen port. The repository holds no value for either,
+		// so they are settings (client.config) whose defaults, 7723 and 7724, are taken next to the
+		// handhelds' TCP port 7722 (HandyClass).
+		private readonly int UDP_LISTEN_PORT = _clientUtil.GetIntValue("UDPListenPort", Settings.Default.UDPListenPort);
+		private readonly int UDP_BROADCAST_PORT = _clientUtil.GetIntValue("UDPBroadcastPort", Settings.Default.UDPBroadcastPort);
 
 		private Office.CommandBar commandBar;
 		private Office.CommandBarComboBox combo1;

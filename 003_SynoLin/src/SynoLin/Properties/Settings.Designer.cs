@@ -826,6 +826,14 @@ namespace SynoLin.Properties {
         public int TR3Port { get { return ((int)(this["TR3Port"])); } }
         
         [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("7724")]
+        public int UDPBroadcastPort { get { return ((int)(this["UDPBroadcastPort"])); } }
+        
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("7723")]
+        public int UDPListenPort { get { return ((int)(this["UDPListenPort"])); } }
+        
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
         [global::System.Configuration.DefaultSettingValueAttribute("False")]
         public bool UR30 { get { return ((bool)(this["UR30"])); } }
         
