@@ -265,6 +265,7 @@ namespace SynoLin
                                         reverse[i] = _receiveData[11 - i];
                                     }
                                     string epc = BitConverter.ToString(reverse).ToUpper().Replace("-","");
+                                    lock (_lock)
                                     if (_tagList.ContainsKey(epc))
                                     {
                                         _tagList[epc] = Environment.TickCount;
