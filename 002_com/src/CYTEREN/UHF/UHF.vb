@@ -32,10 +32,25 @@ Public Class UHF
         GNetEvent_Both = 3
     End Enum
 
+    ''' <summary>
+    ''' Connected and Disconnected report the reader's port being opened and closed, closed by its
+    ''' removal too.
+    ''' </summary>
     Public Enum PortState
         PlugIn
         Removed
         RemovedAndClosed
+        Connected
+        Disconnected
+    End Enum
+
+    ''' <summary>API: the host drives the reader by command, as every member here does.</summary>
+    Public Enum OperationMode
+        API
+    End Enum
+
+    Public Enum ConnectionMedia
+        Serial
     End Enum
 
     ''' <summary>
@@ -71,6 +86,7 @@ Public Class UHF
     Public Enum TagPresentedType
         PC_EPC = &HFF
         PC_EPC_TID = &HFE
+        PCEPCUSER = UM800L.TagEventTypeConstants.GNetPlusWithTagData
     End Enum
 
     Public Enum BuzzerOperationMode As Byte
@@ -104,6 +120,8 @@ Public Class UHF
         SensorTrigger = &H2
         'Summary: TriggerB - trigger by Digital Input A OR Sensor
         DigitalInputOrSensorTrigger = &H3
+        'Summary: the scan is started by the UHF reader's own command, as AlwaysScan.
+        UHF = AlwaysScan
     End Enum
 
     'Summary: Decoded Type.
@@ -113,6 +131,8 @@ Public Class UHF
         EAN_UPC_EAS = &H2
         EAN_UPC = &H4
         TAG_DATA = &H8
+        'Summary: the tag's own data, EPC and user memory, as TAG_DATA.
+        EPCEPCUSER = TAG_DATA
     End Enum
 #End Region
 
@@ -144,7 +164,19 @@ Public Class UHF
 #Region "Constrctors and Destructors"
 
     Public Sub New(ByVal timeout As Integer, ByVal retryTimes As Integer)
-        _um800l = New UM800L("USB")
+        Me.New(New UM800L("USB"), timeout, retryTimes)
+    End Sub
+
+    ''' <summary>
+    ''' A reader on a serial port alone, with a 1 s timeout and 3 tries (Connect sets the timeout
+    ''' again from the baud rate).
+    ''' </summary>
+    Public Sub New(ByVal operationMode As OperationMode, ByVal connectionMedia As ConnectionMedia)
+        Me.New(New UM800L(New IMSComm() {New MSComm()}), 1, 3)
+    End Sub
+
+    Private Sub New(ByVal um800l As UM800L, ByVal timeout As Integer, ByVal retryTimes As Integer)
+        _um800l = um800l
         ' Timeout is given in seconds.
         _um800l.Timeout = timeout * 1000 ' Convert It Into mil-seconds
         _um800l.GNetRetry = retryTimes
@@ -512,6 +544,10 @@ Public Class UHF
         RaiseEvent OnTagPresented(sender, tagInfoFormat)
     End Sub
 
+    Private Sub _um800l_OnPortOpen(ByVal sender As Object, ByVal isOpened As Boolean) Handles _um800l.OnPortOpen
+        RaiseEvent OnPortStateChanged(sender, _um800l.CommPort, If(isOpened, PortState.Connected, PortState.Disconnected))
+    End Sub
+
     Private Sub _um800l_OnPort(ByVal sender As Object, ByVal action As IMSComm.CommPortEventConstants, ByVal commPort As String) Handles _um800l.OnPort
         Select Case action
             Case IMSComm.CommPortEventConstants.comEvPlugin
@@ -522,6 +558,8 @@ Public Class UHF
 
             Case IMSComm.CommPortEventConstants.comEvRemoveClosed
                 RaiseEvent OnPortStateChanged(sender, commPort, PortState.RemovedAndClosed)
+                ' The port was closed by its removal, which OnPortOpen does not report.
+                RaiseEvent OnPortStateChanged(sender, commPort, PortState.Disconnected)
 
         End Select
     End Sub
