@@ -11,6 +11,7 @@ passed=0; failed=0; rc=0
 mkdir -p tests/results
 for dll in tests/*/bin/Debug/*.Tests.dll; do
   name=$(basename "$dll" .dll)
+  [ "$name" = "$(basename "${dll%%/bin/*}")" ] || continue   # a test project's own assembly, not one it references
   timeout 1800 xvfb-run -a -s "-screen 0 1280x800x24" env LD_PRELOAD="$PWD/stubs/serial/bin/libptyshim.so" mono "$runner" "$dll" -noshadow -noappdomain -xml "tests/results/$name.xml" || rc=1
   read -r p f < <(python3 - "tests/results/$name.xml" <<'PY'
 import sys, xml.etree.ElementTree as ET
