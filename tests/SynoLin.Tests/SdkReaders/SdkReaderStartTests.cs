@@ -130,7 +130,8 @@ namespace SynoLin.Tests.SdkReaders
 			var wb = Open("TOKIN=True;TOKINNDEF=2");
 			wb.Window.Sheet.SetText(1, 2, "ab.jp/x");
 			AssertTagReachesTheSheet("04A1B2C3D4E580", ConnectDeviceNo.TOKIN);
-			Assert.True(Wait.Until(() => File.ReadAllLines(_file).Length > 5 && File.ReadAllLines(_file)[5] == "030CD101"));
+			Assert.True(Wait.Until(() => File.ReadAllLines(_file).Length > 5 && File.ReadAllLines(_file)[4] == "E1100600"));
+			Assert.Equal(new[] { "030CD101", "08550061", "622E6A70", "2F78FE00" }, File.ReadAllLines(_file).Skip(5).Take(4));
 		}
 	}
 }
