@@ -6,7 +6,9 @@ using System.Reflection;
 using System.Text;
 using System.Threading;
 using System.Windows.Forms;
+using Microsoft.Win32;
 using SynoLin.Tests.FenbeLor;
+using SynoLin.Tests.Handhelds;
 using SynoLin.Tests.Workbook;
 using Xunit;
 using DorlatixHandy = global::FenbeLor.DorlatixHandy;
@@ -33,8 +35,8 @@ namespace SynoLin.Tests.Tags
 		{
 			_device.AnswerAsHandheld();
 			_wb = new OpenWorkbook(Handheld + settings);
-			foreach (string name in new[] { "Recorded", "Found", "NotFound", "Listed" })
-				_wb.Window.Excel.Macros[name] = args => { _macros.Add(name + " " + args[0]); return null; };
+			foreach (string name in new[] { "Recorded", "Found", "NotFound", "F6", "DataUpload", "DataDownloadEnd" })
+				_wb.Window.Excel.Macros[name] = args => { _macros.Add(name + " " + args.FirstOrDefault()); return null; };
 			_wb.OnUi(() => _wb.Field<Office.CommandBarComboBox>("combo1").ListIndex = mode);
 			return _wb;
 		}
@@ -49,14 +51,6 @@ namespace SynoLin.Tests.Tags
 		{
 			return (string)typeof(ThisWorkbook).Assembly.GetType("SynoLin.Properties.Resources")
 				.GetProperty(name, BindingFlags.Static | BindingFlags.Public | BindingFlags.NonPublic).GetValue(null);
-		}
-
-		/// <summary>Waits for a message box over the workbook, closes it and returns its caption.</summary>
-		string CloseMessageBox()
-		{
-			Form box = null;
-			Assert.True(Wait.Until(() => (box = _wb.OnUi(() => Application.OpenForms.Cast<Form>().FirstOrDefault(f => f != _wb.Window))) != null, 10000));
-			return _wb.OnUi(() => { string caption = box.Text; box.DialogResult = DialogResult.OK; return caption; });
 		}
 
 		string Selected()
@@ -100,6 +94,7 @@ namespace SynoLin.Tests.Tags
 			Assert.Matches(@"^\d{4}/\d\d/\d\d \d\d:\d\d:\d\d$", sheet.GetText(5, 4));
 			Assert.Equal("", sheet.GetText(3, 2));
 			Assert.Equal("E200 2222", wb.OnUi(() => wb.Field<Office.CommandBarButton>("tagButton").Caption));
+			Assert.Equal(new[] { true, false }, wb.OnUi(() => new[] { wb.Field<Office.CommandBarButton[]>("connectButtonOn")[1].Visible, wb.Field<Office.CommandBarButton[]>("connectButtonOff")[1].Visible }));
 			Assert.Equal("$A$2", wb.OnUi(() => ((Microsoft.Office.Interop.Excel.Range)wb.Window.Excel.Selection).get_Address()));
 		}
 
@@ -113,11 +108,12 @@ namespace SynoLin.Tests.Tags
 			sheet.SetText(7, 3, "E200 1111");
 			Select(2, 2);
 
-			_device.Give(Listed);
-			Assert.Equal(Resource("Duplicate1"), CloseMessageBox());
-			Assert.True(Wait.Until(() => _macros.Items().Length == 1));
-			_device.Give(Unlisted);
-			Assert.True(Wait.Until(() => _macros.Items().Length == 2));
+			using (var boxes = new MessageBoxes())
+			{
+				_device.Give(Listed, Unlisted);
+				Assert.True(Wait.Until(() => _macros.Items().Length == 2));
+				Assert.Equal(new[] { Resource("Duplicate1") + ": " + Resource("Duplicate2") + "\r\nE200 1111" }, boxes.Shown);
+			}
 
 			Assert.Equal(new[] { "E200 1111", "E200 2222" }, new[] { sheet.GetText(4, 1), sheet.GetText(5, 1) });
 			Assert.Equal("$A$5", Selected());
@@ -148,10 +144,12 @@ namespace SynoLin.Tests.Tags
 			sheet.SetText(1, 1, "E200 1111");                                    // Find starts after A1: A1 comes last
 			Select(4, 2);
 
-			_device.Give(Listed);
-			Assert.Equal(Resource("Found1"), CloseMessageBox());
-			_device.Give(Unlisted);
-			Assert.True(Wait.Until(() => _macros.Items().Length == 2));
+			using (var boxes = new MessageBoxes())
+			{
+				_device.Give(Listed, Unlisted);
+				Assert.True(Wait.Until(() => _macros.Items().Length == 2));
+				Assert.Equal(new[] { Resource("Found1") + ": " + Resource("Found2") }, boxes.Shown);
+			}
 
 			Assert.Equal(new[] { "Found E200 1111", "NotFound E200 2222" }, _macros.Items());
 			Assert.Equal(16777215, sheet.GetColor(1, 1));
@@ -178,6 +176,96 @@ namespace SynoLin.Tests.Tags
 			nowSetting.SetValue(wb.Workbook, false);
 			_device.Give(Unlisted);
 			Assert.True(Wait.Until(() => wb.Window.Sheet.GetText(1, 1) == "E200 2222"));
+		}
+
+		bool Icon(string onOrOff, int slot)
+		{
+			return Wait.Until(() => _wb.OnUi(() => _wb.Field<Office.CommandBarButton[]>(onOrOff)[slot].Visible), 10000);
+		}
+
+		[Fact]
+		public void HandheldKeysMoveTheSelectionTypeClearCycleTheModeAndRunTheF6Macro()
+		{
+			using (var handy = new SerialFake(60))
+			{
+				var wb = Open(1, Settings("Morphic=True", "MorphicPort=60", "PanaMacroF6=F6"));
+				Assert.True(Icon("connectButtonOn", 19));
+				string caption = wb.OnUi(() => wb.Field<Office.CommandBarButton>("tagButton").Caption);
+				Select(3, 3);
+				foreach (var key in new[] { ">UP $C$2", ">LF $B$2", ">DW $B$3", ">RH $C$3", ">UP $C$2", ">DW $C$3" })
+				{
+					handy.SendLine(key.Split(' ')[0]);
+					Assert.True(Wait.Until(() => Selected() == key.Split(' ')[1]), key);
+				}
+				handy.SendLine(">I4");
+				handy.SendLine(">I2");
+				Assert.True(Wait.Until(() => wb.Window.Sheet.GetText(3, 3) == "42"));
+				handy.SendLine(">CL");
+				Assert.True(Wait.Until(() => wb.Window.Sheet.GetText(3, 3) == ""));
+				var combo = wb.Field<Office.CommandBarComboBox>("combo1");
+				foreach (int mode in new[] { 2, 3, 1 })
+				{
+					handy.SendLine(">MD");
+					Assert.True(Wait.Until(() => wb.OnUi(() => combo.ListIndex) == mode));
+				}
+				handy.SendLine(">F6");
+				Assert.True(Wait.Until(() => _macros.Items().Contains("F6 ")));
+				Assert.Equal(caption, wb.OnUi(() => wb.Field<Office.CommandBarButton>("tagButton").Caption));    // keys are not tags
+			}
+		}
+
+		[Fact]
+		public void HandheldUploadDownloadEndAndPictureRunTheWorkbooksMacrosAndPlaceThePicture()
+		{
+			using (var handy = new SerialFake(61))
+			{
+				var wb = Open(1, Settings("Morphic=True", "MorphicPort=61"));
+				var log = new EventLog();
+				wb.Window.Excel.Log += log.Add;
+				Assert.True(Icon("connectButtonOn", 19));
+				Select(2, 2);
+				handy.SendLine(">DU" + Convert.ToBase64String(Encoding.GetEncoding(932).GetBytes("品番,3")));
+				handy.SendLine(">DE");
+				Assert.True(Wait.Until(() => _macros.Items().Length == 2));
+				Assert.Equal(new[] { "DataUpload 品番,3", "DataDownloadEnd " }, _macros.Items());
+
+				var picture = new MemoryStream();
+				using (var bitmap = new Bitmap(2, 2))
+					bitmap.Save(picture, System.Drawing.Imaging.ImageFormat.Png);
+				handy.SendLine(">PI:" + Convert.ToBase64String(picture.ToArray()));
+				Assert.True(Wait.Until(() => log.Items().Any(l => l.StartsWith("AddPicture: ") && l.EndsWith(" at 48,15"))));
+			}
+		}
+
+		[Fact]
+		public void SuspendStopsBothReaderGroupsAndResumeRestartsThem()
+		{
+			using (var handy = new SerialFake(62))
+			{
+				var wb = Open(1, Settings("Morphic=True", "MorphicPort=62", "TR3=True", "TR3Port=69"));
+				Assert.True(Icon("connectButtonOn", 19));
+				wb.Press("startButton");
+				var tr3 = wb.Field<HandyClass>("_tr3");
+				Func<bool> tr3Runs = () => OpenWorkbook.Field<Thread>(tr3, "_liveCheckThread") != null;
+				MethodInfo power = typeof(ThisWorkbook).GetMethod("SystemEvents_PowerModeChanged", BindingFlags.NonPublic | BindingFlags.Instance);
+				Action<PowerModes> raise = mode => wb.OnUi(() => power.Invoke(wb.Workbook, new object[] { null, new PowerModeChangedEventArgs(mode) }));
+
+				raise(PowerModes.Suspend);
+				Assert.True(Icon("connectButtonOff", 19));
+				Assert.False(tr3Runs());
+
+				raise(PowerModes.Resume);
+				Assert.True(Icon("connectButtonOn", 19));
+				Assert.True(tr3Runs());
+			}
+		}
+
+		[Fact]
+		public void ThePlaySoundSettingSwitchesTheSoundsOnAndOff()
+		{
+			foreach (var setting in new[] { Tuple.Create("", false), Tuple.Create("PlaySound=True", false), Tuple.Create("PlaySound=False", true) })
+				using (var wb = new OpenWorkbook(setting.Item1.Length == 0 ? "" : Settings(setting.Item1)))
+					Assert.Equal(setting.Item2, wb.Field<bool>("_soundOff"));
 		}
 	}
 }
