@@ -5,6 +5,7 @@
 set -u
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
+export ALSA_CONFIG_PATH="$PWD/stubs/sound/asound.conf"
 dotnet build SynoLin.sln -nologo -v q -clp:ErrorsOnly || { echo "0 passed, 1 failed"; exit 1; }
 runner="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 passed=0; failed=0; rc=0
