@@ -99,6 +99,22 @@ namespace SynoLin.Tests.Tags
 		}
 
 		[Fact]
+		public void Mode2_TimeReplaceWritesTheNextColumnAndAMatchIsFoundWhereverItStands()
+		{
+			var wb = Open(2, Settings("ChangeBackColor=False", "InputTime=True", "InputTimeReplace=True"));
+			wb.Window.Sheet.SetText(4, 5, "E200 1111");
+			wb.Window.Sheet.SetText(4, 6, "old");
+			Select(9, 9);
+
+			_device.Give(Listed);
+
+			Assert.True(Wait.Until(() => wb.Window.Sheet.GetText(4, 6) != "old"));
+			Assert.Matches(@"^\d{4}/\d\d/\d\d \d\d:\d\d:\d\d$", wb.Window.Sheet.GetText(4, 6));
+			Assert.Equal(16777215, wb.Window.Sheet.GetColor(4, 5));
+			Assert.Equal("$E$4", Selected());
+		}
+
+		[Fact]
 		public void Mode1_RecordsInTheNextEmptyCellOfColumnAAndWarnsOfADuplicate()
 		{
 			var wb = Open(1, Settings("Duplicate=True", "DuplicateIgnore=False", "AutoCellWidth=True", "ExecMacro1=True", "ExecMacro1Name=Recorded"));
