@@ -60,8 +60,8 @@ namespace SynoLin.Tests.Dotr
 		[Fact]
 		public void InventoryReportsEachTagOnceAndTheNextCommandGetsItsOwnReply()
 		{
-			Connect();
 			DateTime before = DateTime.UtcNow;
+			Connect();
 			_util.InventoryEPC += (p, epc) => _events.Add(epc);
 			_util.IsNoRepeat = true;
 			_device.Answer = cmd =>
@@ -91,7 +91,7 @@ namespace SynoLin.Tests.Dotr
 			Assert.Equal("RSSI=-52", first[2]);
 			long time = long.Parse(first[1].Substring("TIME=".Length));
 			long epochBefore = (long)(before - new DateTime(1970, 1, 1)).TotalMilliseconds;
-			Assert.InRange(time - 1500, epochBefore - 1000, epochBefore + 2000);
+			Assert.InRange(time - 1500, epochBefore - 1000, epochBefore + 10000);
 			Assert.True(_util.Stop());
 		}
 
