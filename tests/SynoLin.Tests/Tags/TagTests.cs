@@ -95,6 +95,9 @@ namespace SynoLin.Tests.Tags
 			Assert.Equal("", sheet.GetText(3, 2));
 			Assert.Equal("E200 2222", wb.OnUi(() => wb.Field<Office.CommandBarButton>("tagButton").Caption));
 			Assert.Equal(new[] { true, false }, wb.OnUi(() => new[] { wb.Field<Office.CommandBarButton[]>("connectButtonOn")[1].Visible, wb.Field<Office.CommandBarButton[]>("connectButtonOff")[1].Visible }));
+			_device.Dispose();                                                         // the handheld goes away
+			Assert.True(Icon("connectButtonOff", 1));
+			Assert.False(wb.OnUi(() => wb.Field<Office.CommandBarButton[]>("connectButtonOn")[1].Visible));
 			Assert.Equal("$A$2", wb.OnUi(() => ((Microsoft.Office.Interop.Excel.Range)wb.Window.Excel.Selection).get_Address()));
 		}
 
