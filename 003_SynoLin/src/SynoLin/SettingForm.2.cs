@@ -360,7 +360,7 @@ namespace SynoLin
             _clientUtil.SetConfigValue("V780IP", textBoxOmronIP.Text.Trim());
             _clientUtil.SetConfigValue("V780Pow", comboBoxOmronPow.SelectedIndex.ToString());
 
-            _clientUtil.SetConfigBoolValue("PlaySound", checkBoxSound.Checked);
+            _clientUtil.SetConfigBoolValue("SoundOff", checkBoxSound.Checked);
 
             // Builds "key:value" pairs joined by commas. Two entries a→1 and b→2 give "a:1,b:2",
             // in the order _tabSeq enumerates its keys.

@@ -772,7 +772,7 @@ namespace SynoLin
 			comboBoxOmronPow.SelectedIndex = _clientUtil.GetIntValue("V780Pow", SynoLin.Properties.Settings.Default.V780Pow);
 
             //Tab28
-            checkBoxSound.Checked = _clientUtil.GetBoolValue("PlaySound", SynoLin.Properties.Settings.Default.PlaySound);
+            checkBoxSound.Checked = _clientUtil.GetBoolValue("SoundOff", SynoLin.Properties.Settings.Default.SoundOff);
 
             // Set last, so anything that checks _afterSetting sees false for the whole time the
             // controls are being filled.

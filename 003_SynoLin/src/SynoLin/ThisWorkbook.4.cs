@@ -484,7 +484,7 @@ namespace SynoLin
             printButton.Visible = existPrinter();
             startButton.Visible = existGateReader();
 
-            _soundOff = !_clientUtil.GetBoolValue("PlaySound", Properties.Settings.Default.PlaySound);
+            _soundOff = _clientUtil.GetBoolValue("SoundOff", Properties.Settings.Default.SoundOff);
 
             _nowSetting = false;
         }

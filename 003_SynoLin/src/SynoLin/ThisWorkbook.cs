@@ -346,7 +346,7 @@ namespace SynoLin
 
             //音
 
-            _soundOff = !_clientUtil.GetBoolValue("PlaySound", Settings.Default.PlaySound);
+            _soundOff = _clientUtil.GetBoolValue("SoundOff", Settings.Default.SoundOff);
 
             // The four readers that carry Wi-Fi settings are added here whether enabled or not.
             // The list is appended to each time startup reaches this point.

@@ -280,11 +280,22 @@ namespace SynoLin.Tests.Tags
 		}
 
 		[Fact]
-		public void ThePlaySoundSettingSwitchesTheSoundsOnAndOff()
+		public void TheSettingsDialogsSoundOffBoxIsSavedUnderTheKeyThatMutesTheWorkbook()
 		{
-			foreach (var setting in new[] { Tuple.Create("", false), Tuple.Create("PlaySound=True", false), Tuple.Create("PlaySound=False", true) })
-				using (var wb = new OpenWorkbook(setting.Item1.Length == 0 ? "" : Settings(setting.Item1)))
-					Assert.Equal(setting.Item2, wb.Field<bool>("_soundOff"));
+			using (var wb = new OpenWorkbook(""))
+				Assert.False(wb.Field<bool>("_soundOff"));
+			using (var form = new SettingForm(new System.Collections.Generic.List<string>(), "16.0", new ZENNOLIOClientUtil("ClientSetting")))
+			{
+				form.Show();
+				var box = (CheckBox)form.Controls.Find("checkBoxSound", true).Single();
+				Assert.Equal("Sound off", box.Text);
+				box.Checked = true;
+				((Button)form.Controls.Find("button2", true).Single()).PerformClick();
+			}
+			string config = Path.Combine(Environment.GetEnvironmentVariable("XDG_CONFIG_HOME"), "Talnevik Information", "SYNOLIN", "client.config");
+			Assert.Contains("<add key=\"SoundOff\" value=\"True\" />", File.ReadAllText(config));
+			using (var wb = new OpenWorkbook(Settings("SoundOff=True")))
+				Assert.True(wb.Field<bool>("_soundOff"));
 		}
 	}
 }

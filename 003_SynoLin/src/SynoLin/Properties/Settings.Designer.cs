@@ -686,8 +686,8 @@ namespace SynoLin.Properties {
         public bool Panasonic { get { return ((bool)(this["Panasonic"])); } }
         
         [global::System.Configuration.ApplicationScopedSettingAttribute()]
-        [global::System.Configuration.DefaultSettingValueAttribute("True")]
-        public bool PlaySound { get { return ((bool)(this["PlaySound"])); } }
+        [global::System.Configuration.DefaultSettingValueAttribute("False")]
+        public bool SoundOff { get { return ((bool)(this["SoundOff"])); } }
         
         [global::System.Configuration.ApplicationScopedSettingAttribute()]
         [global::System.Configuration.DefaultSettingValueAttribute("0")]
