@@ -188,7 +188,8 @@ namespace SynoLin.Tests.Handhelds
 		[Fact]
 		public void WifiHandheldsConnectThroughTheBroadcastThreadToTheirAddressOrByDiscovery()
 		{
-			int listen = FreeUdpPort(), broadcast = FreeUdpPort();
+			int listen = FreeUdpPort(), broadcast;
+			do broadcast = FreeUdpPort(); while (broadcast == listen);
 			using (var handhelds = new FakeWifiHandheld())
 			{
 				handhelds.AnswerDiscovery(broadcast, listen, "ANDROID");
