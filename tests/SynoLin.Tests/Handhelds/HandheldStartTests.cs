@@ -130,7 +130,7 @@ namespace SynoLin.Tests.Handhelds
 		}
 
 		[Fact]
-		public void Kdc200RecordsTagsAndShowsTheFoundTagsColumn()
+		public void Kdc200RecordsTagsShowsTheFoundTagsColumnAndAnswersTheMode()
 		{
 			using (var device = new SerialFake(33))
 			using (Open("KDC200", "True", "KDC200Port", 33, "KDC200Disp1", 3))
@@ -139,6 +139,8 @@ namespace SynoLin.Tests.Handhelds
 				Select(2, 5);
 				device.Send(Encoding.ASCII.GetBytes("T1\r\n"));      // read once more than 3 bytes wait
 				Assert.True(device.WaitText("GMT棚A\r"));
+				device.Send(Encoding.ASCII.GetBytes(">ST\r\n"));
+				Assert.True(device.WaitText("GMT棚A\r2"));           // the mode, as bare digits
 			}
 		}
 
