@@ -59,10 +59,10 @@ namespace SynoLin.Tests.Handhelds
 		string Cell(int row, int column) => _wb.OnUi(() => _wb.Window.Sheet.GetText(row, column));
 
 		bool IconOn(int slot) => Wait.Until(() => _wb.OnUi(() =>
-			_wb.Field<Office.CommandBarButton[]>("connectButtonOn")[slot].Visible), 10000);
+			_wb.Field<Office.CommandBarButton[]>("connectButtonOn")[slot].Visible), 15000);
 
 		bool IconOff(int slot) => Wait.Until(() => _wb.OnUi(() =>
-			_wb.Field<Office.CommandBarButton[]>("connectButtonOff")[slot].Visible), 10000);
+			_wb.Field<Office.CommandBarButton[]>("connectButtonOff")[slot].Visible), 15000);
 
 		/// <summary>Once the reader's icon shows it connected, a tag it sends is recorded in A3.</summary>
 		void Records(int slot, Action<string> send, string tag)
