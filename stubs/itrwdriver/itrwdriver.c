@@ -98,7 +98,7 @@ int RW_PassiveTarget(unsigned char port, unsigned char maxTg, unsigned char brTy
 {
     struct card c;
     int n = 0;
-    if (!opened) return ERR_NOT_OPEN;
+    if (!opened || !getenv("ITRW_CARD_FILE")) return ERR_NOT_OPEN; /* unplugged since it was opened */
     *nbTg = 0;
     *dataLen = 0;
     if (maxTg == 0 || !load(&c)) return 0;

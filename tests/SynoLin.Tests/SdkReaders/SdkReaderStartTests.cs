@@ -12,7 +12,8 @@ namespace SynoLin.Tests.SdkReaders
 	/// <summary>
 	/// The readers behind SDKs and DLLs, each run from the workbook's start in the host stand-in:
 	/// the SDK stand-in (or the fake device behind the real SDK) gives a tag, the tag reaches
-	/// column A of the sheet, and the reader's toolbar icon shows it connected.
+	/// column A of the sheet, and the reader's toolbar icon shows it connected (and disconnected again, where the reader
+	/// watches for that).
 	/// </summary>
 	public class SdkReaderStartTests : IDisposable
 	{
@@ -78,13 +79,17 @@ namespace SynoLin.Tests.SdkReaders
 		}
 
 		[Theory]
-		[InlineData("MurataUHF=True;MurataUHFPow=10", "SYNOLIN_TAGS_PHYCHIPS", ConnectDeviceNo.MURATA)]
-		[InlineData("Stix=True;StixPow=2", "SYNOLIN_TAGS_NURAPI", ConnectDeviceNo.STIXlib)]
-		public void UsbReader_StartsWithTheWorkbookAndItsTagsReachTheSheet(string settings, string variable, ConnectDeviceNo icon)
+		[InlineData("MurataUHF=True;MurataUHFPow=10", "SYNOLIN_TAGS_PHYCHIPS", ConnectDeviceNo.MURATA, false)]
+		[InlineData("Stix=True;StixPow=2", "SYNOLIN_TAGS_NURAPI", ConnectDeviceNo.STIXlib, true)]
+		public void UsbReader_StartsWithTheWorkbookAndItsTagsReachTheSheet(string settings, string variable, ConnectDeviceNo icon, bool reportsUnplugging)
 		{
 			Give(variable, Epc);
 			Open(settings);
 			AssertTagReachesTheSheet(Epc, icon);
+
+			File.Delete(_file);                                   // unplugged (RED4 does not watch for it)
+			if (reportsUnplugging)
+				Assert.True(Wait.Until(() => !Connected(icon)));
 		}
 
 		[Fact]
@@ -132,6 +137,8 @@ namespace SynoLin.Tests.SdkReaders
 			AssertTagReachesTheSheet("04A1B2C3D4E580", ConnectDeviceNo.TOKIN);
 			Assert.True(Wait.Until(() => File.ReadAllLines(_file).Length > 5 && File.ReadAllLines(_file)[4] == "E1100600"));
 			Assert.Equal(new[] { "030CD101", "08550061", "622E6A70", "2F78FE00" }, File.ReadAllLines(_file).Skip(5).Take(4));
+			Environment.SetEnvironmentVariable("ITRW_CARD_FILE", null);   // the reader unplugged
+			Assert.True(Wait.Until(() => !Connected(ConnectDeviceNo.TOKIN)));
 		}
 	}
 }
