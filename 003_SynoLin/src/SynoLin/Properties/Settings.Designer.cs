@@ -686,7 +686,7 @@ namespace SynoLin.Properties {
         public bool Panasonic { get { return ((bool)(this["Panasonic"])); } }
         
         [global::System.Configuration.ApplicationScopedSettingAttribute()]
-        [global::System.Configuration.DefaultSettingValueAttribute("False")]
+        [global::System.Configuration.DefaultSettingValueAttribute("True")]
         public bool PlaySound { get { return ((bool)(this["PlaySound"])); } }
         
         [global::System.Configuration.ApplicationScopedSettingAttribute()]
@@ -824,6 +824,14 @@ namespace SynoLin.Properties {
         [global::System.Configuration.ApplicationScopedSettingAttribute()]
         [global::System.Configuration.DefaultSettingValueAttribute("0")]
         public int TR3Port { get { return ((int)(this["TR3Port"])); } }
+        
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("7724")]
+        public int UDPBroadcastPort { get { return ((int)(this["UDPBroadcastPort"])); } }
+        
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("7723")]
+        public int UDPListenPort { get { return ((int)(this["UDPListenPort"])); } }
         
         [global::System.Configuration.ApplicationScopedSettingAttribute()]
         [global::System.Configuration.DefaultSettingValueAttribute("False")]
