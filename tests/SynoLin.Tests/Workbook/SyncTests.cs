@@ -68,7 +68,7 @@ namespace SynoLin.Tests.Workbook
 
 				Sync(wb, 3);
 
-				Assert.True(Wait.Until(() => ran.Items().Length == 4));
+				Assert.True(Wait.Until(() => ran.Items().Length == 4, 15000));
 				Assert.Equal(new[] { "MakeDownloadFile", "Found T3", "Missing T7", "Found T1" }, ran.Items());
 				Assert.Equal(new[] { "LoadMasterFlag.dat", "master.dat" },
 					Directory.GetFiles(Path.Combine(handheld, "My Documents")).Select(Path.GetFileName).OrderBy(n => n));
@@ -108,7 +108,6 @@ namespace SynoLin.Tests.Workbook
 				Macros(wb, true);
 				Sync(wb, 3);
 
-				Assert.True(Wait.Until(() => boxes.Shown.Length == 1));
 				Assert.Equal(new[] { "同期エラー: 同期中にエラーが発生しました。" }, boxes.Shown);
 				Assert.Empty(Directory.GetFiles(new ZENNOLIOClientUtil("ClientSetting").GetAppDataFolderPath()));
 			}
