@@ -27,13 +27,13 @@ namespace SynoLin.Tests.Workbook
 			return dir;
 		}
 
-		/// <summary>Registers MakeDownloadFile: it writes master.dat into the folder it gets and answers the given result.</summary>
-		static EventLog Macros(OpenWorkbook wb, object result)
+		/// <summary>Registers MakeDownloadFile: when it succeeds it writes master.dat into the folder it gets.</summary>
+		static EventLog Macros(OpenWorkbook wb, bool result)
 		{
 			var ran = new EventLog();
 			wb.Window.Excel.Macros["MakeDownloadFile"] = args =>
 			{
-				File.WriteAllText(Path.Combine((string)args[0], "master.dat"), "T1,T3");
+				if (result) File.WriteAllText(Path.Combine((string)args[0], "master.dat"), "T1,T3");
 				ran.Add("MakeDownloadFile");
 				return result;
 			};
