@@ -6,7 +6,7 @@
 //       lists and arrays they hold, a few levels deep, skipping framework types) for open
 //       SerialPort objects, and when new bytes wait on one calls that port's internal
 //       OnDataReceived(SerialDataReceivedEventArgs), as the driver's event thread would
-//       (bytes that a handler leaves unread raise no second event until more come).
+//       (bytes that a handler leaves wholly unread raise no second event until more come).
 //       Ports created after Start (e.g. on Connect) are found on the next round.
 //   SerialEventPump.Stop()  ends the thread. Start again replaces the roots.
 //
@@ -65,7 +65,9 @@ namespace SerialStubs
 						if (count > 0 && (!waiting.TryGetValue(port, out int before) || count != before))
 						{
 							OnDataReceived.Invoke(port, new[] { ArgsCtor.Invoke(new object[] { SerialData.Chars }) });
-							count = port.IsOpen ? port.BytesToRead : 0;
+							// A handler that read bytes may have written a request whose reply has come
+							// meanwhile: only what a handler left wholly unread waits for more bytes.
+							count = port.IsOpen && port.BytesToRead == count ? count : -1;
 						}
 						left[port] = count;
 					}

@@ -133,7 +133,7 @@ namespace SynoLin
                 return;
             }
 
-            _tagList.Clear();
+            lock (_tagList) _tagList.Clear();
             _pollingStart = false;
             _polling = true;
 
@@ -147,7 +147,7 @@ namespace SynoLin
             if (!_connected)
                 return;
 
-            _tagList.Clear();
+            lock (_tagList) _tagList.Clear();
         }
         #endregion
 

@@ -9,17 +9,9 @@ namespace SynoLin.Tests.FixedReaders
 	/// <summary>Atid2's setup chain, power and tag rules against a fake reader on COM41 (CRLF lines).</summary>
 	public class Atid2Tests : IDisposable
 	{
-		readonly FakeSerialReader _device = new FakeSerialReader(41, FakeSerialReader.Lines((byte)'\n'));
+		readonly FakeSerialReader _device = Fakes.Atid2(41);
 		Atid2 _reader;
 		ReaderEvents _events;
-
-		public Atid2Tests()
-		{
-			_device.AnswerLines(line =>
-				line == "~rv" ? "~Rv00001l\r\n" :
-				line.StartsWith("~wp") ? "~Wp\r\n" :
-				line.StartsWith("~wk") || line.StartsWith("~wb") ? "~Wb\r\n" : null);
-		}
 
 		void Start(bool useButton, Action<Atid2> start)
 		{

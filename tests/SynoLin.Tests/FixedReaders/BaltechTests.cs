@@ -1,44 +1,17 @@
-using System;
 using System.Linq;
 using System.Threading;
-using SerialStubs;
 using Xunit;
 
 namespace SynoLin.Tests.FixedReaders
 {
 	/// <summary>BALTECH's handshake, card search and tag rules against a fake reader on COM40.</summary>
-	public class BaltechTests : IDisposable
+	public class BaltechTests : SerialReaderTest<BALTECH>
 	{
-		// Requests are unframed: 0C, two command bytes, a length at [3], a byte, then [3] more bytes.
-		readonly FakeSerialReader _device = new FakeSerialReader(40, b => b.Count < 5 ? 0 : 5 + b[3]);
-		readonly BALTECH _reader = new BALTECH();
-		readonly ReaderEvents _events;
-		volatile bool _card;
-		int _infoRequests;
+		static volatile bool _card;
 
-		public BaltechTests()
+		public BaltechTests() : base(Fakes.Baltech(40, () => _card, refuseFirstInfo: true), new BALTECH())
 		{
-			_events = new ReaderEvents(_reader);
-			_device.Answer = Answer;
-			SerialEventPump.Start(_reader);
-		}
-
-		byte[] Answer(byte[] m)
-		{
-			if (m[1] == 0x00 && m[2] == 0x08) // information request: [5] = 03 accepts it, the first one is refused
-				return Interlocked.Increment(ref _infoRequests) == 1 ? new byte[] { 0x0C, 0, 0, 0, 0, 0 } : new byte[] { 0x0C, 0, 0, 3, 0, 3, 0xF0, 0 };
-			if (m[1] == 0x01 && m[2] == 0x00) // card search: 6 bytes starting 0C when a card is there
-				return _card ? new byte[] { 0x0C, 1, 0, 1, 0, 0 } : new byte[] { 0x0C, 1, 0, 0, 0 };
-			if (m[1] == 0x01 && m[2] == 0x01) // card ID: 4 bytes from [5]
-				return new byte[] { 0x0C, 1, 1, 4, 0, 0x11, 0x22, 0x33, 0x44 };
-			return new byte[] { 0x0C, 0, 0, 0, 0, 0 };
-		}
-
-		public void Dispose()
-		{
-			_reader.Stop();
-			SerialEventPump.Stop();
-			_device.Dispose();
+			_card = false;
 		}
 
 		[Fact]

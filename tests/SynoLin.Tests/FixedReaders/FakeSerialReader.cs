@@ -51,9 +51,11 @@ namespace SynoLin.Tests.FixedReaders
 			return BitConverter.ToString(b).Replace('-', ' ');
 		}
 
+		/// <summary>Writes to the class; the replies and a test's own writes take turns.</summary>
 		public void Send(params byte[] data)
 		{
-			Pty.Send(data);
+			lock (Pty)
+				Pty.Send(data);
 		}
 
 		public void Say(string text)
@@ -103,7 +105,10 @@ namespace SynoLin.Tests.FixedReaders
 							_messages.Add(message);
 						byte[] reply = Answer(message);
 						if (reply != null)
+						{
+							Thread.Sleep(20); // a reader's time to answer
 							Send(reply);
+						}
 					}
 				}
 			}

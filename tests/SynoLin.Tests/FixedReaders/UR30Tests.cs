@@ -1,32 +1,14 @@
-using System;
 using System.Linq;
 using System.Threading;
-using SerialStubs;
 using Xunit;
 
 namespace SynoLin.Tests.FixedReaders
 {
 	/// <summary>UR30's setup chain, trigger and polling modes and tag rules against a fake reader on COM42 (CR lines).</summary>
-	public class UR30Tests : IDisposable
+	public class UR30Tests : SerialReaderTest<UR30>
 	{
-		readonly FakeSerialReader _device = new FakeSerialReader(42, FakeSerialReader.Lines((byte)'\r'));
-		readonly UR30 _reader = new UR30();
-		readonly ReaderEvents _events;
-
-		public UR30Tests()
+		public UR30Tests() : base(Fakes.UR30(42), new UR30())
 		{
-			_events = new ReaderEvents(_reader);
-			_device.AnswerLines(line =>
-				line == "ID" ? "ID.UR30\r" :
-				line.StartsWith("RFUU") || line.StartsWith("RFUPS,") || line.StartsWith("RFURF,") ? line + ",OK\r" : null);
-			SerialEventPump.Start(_reader);
-		}
-
-		public void Dispose()
-		{
-			_reader.Stop();
-			SerialEventPump.Stop();
-			_device.Dispose();
 		}
 
 		[Fact]
