@@ -13,7 +13,8 @@ namespace SynoLin.Tests.FixedReaders
 	/// 00 00 00 00, a big-endian length of the payload plus one, FF and the payload. It answers
 	/// the ping 03 D0 with 03 00, the setup 10 C1 with 10 00, and each inventory 64 after 100 ms
 	/// with a 64 reply that holds <see cref="Tags"/> (12-byte EPCs, PC 30 00) in 68-byte records
-	/// from byte 14, their count at byte 11.
+	/// from byte 14, their count at byte 11. Port 502 is below 1024: the tests run as root (or
+	/// with net.ipv4.ip_unprivileged_port_start at 502 or lower).
 	/// </summary>
 	sealed class FakeV780 : IDisposable
 	{
