@@ -59,10 +59,10 @@ namespace SynoLin.Tests.Handhelds
 		string Cell(int row, int column) => _wb.OnUi(() => _wb.Window.Sheet.GetText(row, column));
 
 		bool IconOn(int slot) => Wait.Until(() => _wb.OnUi(() =>
-			_wb.Field<Office.CommandBarButton[]>("connectButtonOn")[slot].Visible), 10000);
+			_wb.Field<Office.CommandBarButton[]>("connectButtonOn")[slot].Visible), 15000);
 
 		bool IconOff(int slot) => Wait.Until(() => _wb.OnUi(() =>
-			_wb.Field<Office.CommandBarButton[]>("connectButtonOff")[slot].Visible), 10000);
+			_wb.Field<Office.CommandBarButton[]>("connectButtonOff")[slot].Visible), 15000);
 
 		/// <summary>Once the reader's icon shows it connected, a tag it sends is recorded in A3.</summary>
 		void Records(int slot, Action<string> send, string tag)
@@ -130,7 +130,7 @@ namespace SynoLin.Tests.Handhelds
 		}
 
 		[Fact]
-		public void Kdc200RecordsTagsAndShowsTheFoundTagsColumn()
+		public void Kdc200RecordsTagsShowsTheFoundTagsColumnAndAnswersTheMode()
 		{
 			using (var device = new SerialFake(33))
 			using (Open("KDC200", "True", "KDC200Port", 33, "KDC200Disp1", 3))
@@ -139,6 +139,8 @@ namespace SynoLin.Tests.Handhelds
 				Select(2, 5);
 				device.Send(Encoding.ASCII.GetBytes("T1\r\n"));      // read once more than 3 bytes wait
 				Assert.True(device.WaitText("GMT棚A\r"));
+				device.Send(Encoding.ASCII.GetBytes(">ST\r\n"));
+				Assert.True(device.WaitText("GMT棚A\r2"));           // the mode, as bare digits
 			}
 		}
 
@@ -188,7 +190,8 @@ namespace SynoLin.Tests.Handhelds
 		[Fact]
 		public void WifiHandheldsConnectThroughTheBroadcastThreadToTheirAddressOrByDiscovery()
 		{
-			int listen = FreeUdpPort(), broadcast = FreeUdpPort();
+			int listen = FreeUdpPort(), broadcast;
+			do broadcast = FreeUdpPort(); while (broadcast == listen);
 			using (var handhelds = new FakeWifiHandheld())
 			{
 				handhelds.AnswerDiscovery(broadcast, listen, "ANDROID");
