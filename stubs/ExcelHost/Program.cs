@@ -66,6 +66,15 @@ namespace ExcelHost
             if (args.Length > 0) LoadCsv(args[0]);
             Load += (s, e) => Open();
             FormClosing += (s, e) => e.Cancel = !Close(Workbook);
+            // Excel's window is usable again once a dialog of the workbook has gone. Mono leaves it
+            // disabled when a modal dialog ends by hiding itself, as the settings dialog does.
+            var enabler = new Timer { Interval = 200 };
+            enabler.Tick += (s, e) =>
+            {
+                if (!Enabled && !System.Windows.Forms.Application.OpenForms.Cast<Form>().Any(f => f.Modal && f.Visible)) Enabled = true;
+            };
+            enabler.Start();
+            FormClosed += (s, e) => enabler.Dispose();
         }
 
         public XL.Application Excel { get; private set; }

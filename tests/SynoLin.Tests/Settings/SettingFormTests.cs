@@ -1,63 +1,70 @@
 using System;
 using System.Collections.Generic;
-using System.Drawing;
 using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Runtime.InteropServices;
+using System.Threading;
 using System.Windows.Forms;
 using System.Xml.Linq;
+using SynoLin.Tests.Workbook;
 using Xunit;
+using Office = Microsoft.Office.Core;
 
 namespace SynoLin.Tests.Settings
 {
 	/// <summary>
-	/// The settings dialog on a client.config that each test writes in a folder of its own
-	/// (XDG_CONFIG_HOME, which Mono's ApplicationData follows).
+	/// The settings dialog as the toolbar's settings button opens it in the Excel host stand-in,
+	/// on a client.config that each test writes.
 	/// </summary>
 	public class SettingFormTests : IDisposable
 	{
-		readonly string _configHome = Path.Combine(Path.GetTempPath(), "synolin-settings-" + Guid.NewGuid().ToString("N"));
-		readonly string _oldConfigHome = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME");
+		OpenWorkbook _wb;
 		SettingForm _form;
-
-		public SettingFormTests()
-		{
-			Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", _configHome);
-		}
 
 		public void Dispose()
 		{
-			if (_form != null) _form.Dispose();
-			Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", _oldConfigHome);
-			if (Directory.Exists(_configHome)) Directory.Delete(_configHome, true);
+			if (_wb == null) return;
+			// A dialog still open is cancelled first, as the person would before closing Excel.
+			if (_form != null && _wb.OnUi(() => _form.Visible)) Click("button1");
+			WaitForTheSettingButton();
+			_wb.Dispose();
 		}
 
-		string ConfigPath => Path.Combine(_configHome, "Talnevik Information", "SYNOLIN", "client.config");
+		static string ConfigPath => Path.Combine(Environment.GetEnvironmentVariable("XDG_CONFIG_HOME"), "Talnevik Information", "SYNOLIN", "client.config");
 
-		void WriteConfig(params (string key, string value)[] values)
-		{
-			Directory.CreateDirectory(Path.GetDirectoryName(ConfigPath));
-			new XDocument(new XElement("Configuration", new XElement("ClientSetting",
-				values.Select(v => new XElement("add", new XAttribute("key", v.key), new XAttribute("value", v.value)))))).Save(ConfigPath);
-		}
+		static string Settings(params (string key, string value)[] values) =>
+			string.Concat(values.Select(v => new XElement("add", new XAttribute("key", v.key), new XAttribute("value", v.value)).ToString()));
 
-		Dictionary<string, string> ReadConfig()
-		{
-			return XDocument.Load(ConfigPath).Root.Element("ClientSetting").Elements("add")
+		static Dictionary<string, string> ReadConfig() =>
+			XDocument.Load(ConfigPath).Root.Element("ClientSetting").Elements("add")
 				.ToDictionary(e => (string)e.Attribute("key"), e => (string)e.Attribute("value"));
+
+		/// <summary>Opens the workbook, then the dialog from its settings button; the button's handler waits in ShowDialog.</summary>
+		void Open(params (string key, string value)[] values)
+		{
+			_wb = new OpenWorkbook(Settings(values));
+			foreach (string macro in new[] { "Macro1", "Macro2" })
+				_wb.Window.Excel.Macros[macro] = args => null;
+			_wb.Window.BeginInvoke((Action)(() => _wb.Field<Office.CommandBarButton>("settingButton").Execute()));
+			Assert.True(Wait.Until(() => (_form = _wb.OnUi(() => System.Windows.Forms.Application.OpenForms.OfType<SettingForm>().FirstOrDefault(f => f.Visible))) != null, 20000));
 		}
 
-		void Open()
+		/// <summary>The settings button's handler has returned once the workbook is out of its setting state.</summary>
+		void WaitForTheSettingButton()
 		{
-			_form = new SettingForm(new List<string> { "Macro1", "Macro2" }, "16.0", new ZENNOLIOClientUtil("ClientSetting"));
-			_form.StartPosition = FormStartPosition.Manual;
-			_form.Location = new Point(0, 0);
-			_form.Show();
-			Application.DoEvents();
+			Assert.True(Wait.Until(() => !_wb.Field<bool>("_nowSetting"), 20000));
+			// The host enables its window again once the dialog has gone.
+			Assert.True(Wait.Until(() => _wb.OnUi(() => _wb.Window.Enabled)));
 		}
+
+		T On<T>(Func<T> read) => _wb.OnUi(read);
+
+		void Do(Action action) => _wb.OnUi(() => { action(); return 0; });
 
 		T Control<T>(string name) where T : Control => (T)_form.Controls.Find(name, true).Single();
+
+		void Click(string button) => Do(() => Control<Button>(button).PerformClick());
 
 		static string Resource(string name) => (string)typeof(SettingForm).Assembly.GetType("SynoLin.Properties.Resources")
 			.GetProperty(name, BindingFlags.Static | BindingFlags.NonPublic | BindingFlags.Public).GetValue(null);
@@ -65,69 +72,85 @@ namespace SynoLin.Tests.Settings
 		static IEnumerable<Control> AllControls(Control parent) =>
 			parent.Controls.Cast<Control>().SelectMany(c => new[] { c }.Concat(AllControls(c)));
 
-		/// <summary>Clicks a button; a dialog that it opens is closed by close, and its caption is returned.</summary>
-		static string ClickAndCloseDialog(Button button, Action<Form> close)
+		/// <summary>Clicks a button of the dialog; a dialog that it opens is closed by close, and its caption is returned.</summary>
+		string ClickAndCloseDialog(string button, Action<Form> close)
 		{
-			string caption = null;
-			Timer timer = new Timer { Interval = 50 };
-			timer.Tick += (s, e) =>
+			return On(() =>
 			{
-				Form dialog = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Modal);
-				if (dialog == null) return;
-				timer.Stop();
-				caption = dialog.Text;
-				close(dialog);
-			};
-			timer.Start();
-			button.PerformClick();
-			timer.Stop();
-			timer.Dispose();
-			return caption;
+				string caption = null;
+				var timer = new System.Windows.Forms.Timer { Interval = 50 };
+				timer.Tick += (s, e) =>
+				{
+					Form dialog = System.Windows.Forms.Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Modal && !(f is SettingForm));
+					if (dialog == null) return;
+					timer.Stop();
+					caption = dialog.Text;
+					close(dialog);
+				};
+				timer.Start();
+				Control<Button>(button).PerformClick();
+				timer.Dispose();
+				return caption;
+			});
 		}
 
 		[Fact]
-		public void OpensWithTheStoredValuesAndOkSavesEveryKeyToClientConfig()
+		public void OkSavesEveryKeyToClientConfigAndTheWorkbookReconnectsAndRefreshesItsToolbar()
 		{
-			WriteConfig(("AT870", "True"), ("AT870Disp1", "2"), ("AlienIP", "127.0.0.1"), ("ImpinjPow", "5"),
+			Open(("TR3", "True"), ("TR3Port", "7351"), ("AT870Disp1", "2"), ("AlienIP", "127.0.0.1"), ("ImpinjPow", "5"),
 				("ZebraZPL", @"^XA\n^XZ"), ("FillColor", "255,0,0"), ("AndroidDisp1", "3"), ("AndroidDisp2", "4"),
 				("StartSelect", "2"), ("Command1Macro", "Macro2"));
-			Open();
+			HandyClass tr3 = _wb.Field<HandyClass>("_tr3"), mr11 = _wb.Field<HandyClass>("_mr11");
+			Office.CommandBarButton start = _wb.Field<Office.CommandBarButton>("startButton");
+			_wb.Press("startButton");
+			Assert.NotNull(OpenWorkbook.Field<Thread>(tr3, "_liveCheckThread"));
 
-			Assert.True(Control<CheckBox>("checkBoxAT870").Checked);
-			Assert.Equal(2, Control<ComboBox>("comboBox5").SelectedIndex);
-			Assert.Equal("127.0.0.1", Control<TextBox>("textBoxAlienIP").Text);
-			Assert.Equal(5, Control<ComboBox>("comboBoxImpinjPow").SelectedIndex);
-			Assert.Equal("^XA\r\n^XZ", Control<TextBox>("textBoxZPL").Text);
-			Assert.Equal(Color.FromArgb(255, 0, 0).ToArgb(), Control<Label>("label5").BackColor.ToArgb());
-			Assert.Equal(4, Control<ComboBox>("comboBoxAndroidDisp2").SelectedIndex);
-			Assert.Equal(1, Control<ComboBox>("comboBoxStartUp").SelectedIndex);
-			Assert.Equal("Macro2", Control<ComboBox>("comboBoxButton1").Text);
-			Assert.False(_form.ChangeConnectSetting);
+			Do(() =>
+			{
+				Assert.True(Control<CheckBox>("checkBoxTR3").Checked);
+				Assert.Equal(2, Control<ComboBox>("comboBox5").SelectedIndex);
+				Assert.Equal("127.0.0.1", Control<TextBox>("textBoxAlienIP").Text);
+				Assert.Equal(5, Control<ComboBox>("comboBoxImpinjPow").SelectedIndex);
+				Assert.Equal("^XA\r\n^XZ", Control<TextBox>("textBoxZPL").Text);
+				Assert.Equal(System.Drawing.Color.FromArgb(255, 0, 0).ToArgb(), Control<Label>("label5").BackColor.ToArgb());
+				Assert.Equal(4, Control<ComboBox>("comboBoxAndroidDisp2").SelectedIndex);
+				Assert.Equal(1, Control<ComboBox>("comboBoxStartUp").SelectedIndex);
+				Assert.Equal("Macro2", Control<ComboBox>("comboBoxButton1").Text);
 
-			Control<CheckBox>("checkBoxa312").Checked = true;
-			Control<TextBox>("textBoxa312IP").Text = "127.0.0.1";
-			Control<ComboBox>("comboBoxa312Pow").SelectedIndex = 3;
-			Control<CheckBox>("checkBoxButton1").Checked = true;
-			Control<TextBox>("textBoxButton1").Text = "Go";
-			Control<TextBox>("textBoxZPL").Text = "^XA\r\n^FD[[A]]^FS\r\n^XZ";
-			Control<Button>("button2").PerformClick();
+				Control<CheckBox>("checkBoxMR11").Checked = true;
+				Control<ComboBox>("comboBoxa312Pow").SelectedIndex = 3;
+				Control<CheckBox>("checkBoxButton1").Checked = true;
+				Control<TextBox>("textBoxButton1").Text = "Go";
+				Control<TextBox>("textBoxZPL").Text = "^XA\r\n^FD[[A]]^FS\r\n^XZ";
+				Control<CheckBox>("checkBoxZebraPrinter").Checked = true;
+				Control<Button>("button2").PerformClick();
+			});
+			WaitForTheSettingButton();
 
-			Assert.False(_form.Visible);
-			Assert.True(_form.ChangeConnectSetting);
-			Assert.True(_form.PrevUseAT870);
-			Assert.False(_form.PrevUseA312);
 			Dictionary<string, string> saved = ReadConfig();
-			Assert.Equal("True", saved["A312"]);
-			Assert.Equal("127.0.0.1", saved["A312IP"]);
+			Assert.Equal("True", saved["MR11"]);
 			Assert.Equal("3", saved["A312Pow"]);
 			Assert.Equal("True", saved["Command1"]);
 			Assert.Equal("Go", saved["Command1Name"]);
 			Assert.Equal("Macro2", saved["Command1Macro"]);
 			Assert.Equal(@"^XA\n^FD[[A]]^FS\n^XZ", saved["ZebraZPL"]);
-			Assert.Equal("True", saved["AT870"]);
+			Assert.Equal("True", saved["TR3"]);
 			Assert.Equal("4", saved["AndroidDisp2"]);
 			Assert.Equal("2", saved["StartSelect"]);
 			Assert.Equal("255,0,0", saved["FillColor"]);
+			Assert.Equal("True", saved["ZebraPrinter"]);
+			// The readers that were on are stopped, those now on are started, and the toolbar follows.
+			Assert.Null(OpenWorkbook.Field<Thread>(tr3, "_liveCheckThread"));
+			Assert.True(OpenWorkbook.Field<Thread>(mr11, "_liveCheckThread").IsAlive);
+			Do(() =>
+			{
+				Assert.Equal("Start", start.Caption);
+				Assert.True(start.Visible);
+				Assert.True(_wb.Field<Office.CommandBarButton>("printButton").Visible);
+				Assert.Equal("Go", _wb.Field<Office.CommandBarButton>("commandButton1").Caption);
+				Assert.True(_wb.Field<Office.CommandBarButton>("commandButton1").Visible);
+				Assert.True(_wb.Field<Office.CommandBarButton[]>("connectButtonOff")[47].Visible);
+			});
 		}
 
 		[Theory]
@@ -137,54 +160,62 @@ namespace SynoLin.Tests.Settings
 		[InlineData("checkBoxAndroid", "textBoxAndroidWifiIP", "x", null)]
 		public void OkRejectsAMissingButtonNameOrABadAddressWithAMessageAndFocus(string check, string box, string text, string caption)
 		{
-			WriteConfig(("AndroidWifi", "True"));
-			Open();
-			if (check != null) Control<CheckBox>(check).Checked = true;
-			if (check == "checkBoxAndroid") Control<CheckBox>("checkBoxAndroidWifi").Checked = false;
-			// The user types into the field on its own page.
-			if (Control<TextBox>(box).Parent is TabPage page) Control<TabControl>("tabControl1").SelectedTab = page;
-			Control<TextBox>(box).Text = text;
+			Open(("AndroidWifi", "True"));
 			byte[] before = File.ReadAllBytes(ConfigPath);
+			Do(() =>
+			{
+				if (check != null) Control<CheckBox>(check).Checked = true;
+				if (check == "checkBoxAndroid") Control<CheckBox>("checkBoxAndroidWifi").Checked = false;
+				// The person types into the field on its own page.
+				if (Control<TextBox>(box).Parent is TabPage page) Control<TabControl>("tabControl1").SelectedTab = page;
+				Control<TextBox>(box).Text = text;
+			});
 
-			string shown = ClickAndCloseDialog(Control<Button>("button2"), dialog => dialog.Close());
+			string shown = ClickAndCloseDialog("button2", dialog => dialog.Close());
 
 			if (caption == null)
 			{
 				Assert.Null(shown);
-				Assert.False(_form.Visible);
+				WaitForTheSettingButton();
 				Assert.Equal(text, ReadConfig()["AndroidWifiIP"]);
 				return;
 			}
 			Assert.Equal(Resource(caption), shown);
-			Assert.True(_form.Visible);
-			Assert.Same(Control<TextBox>(box), _form.ActiveControl);
+			Do(() =>
+			{
+				Assert.True(_form.Visible);
+				Assert.Same(Control<TextBox>(box), _form.ActiveControl);
+			});
 			Assert.Equal(before, File.ReadAllBytes(ConfigPath));
 		}
 
 		[Fact]
-		public void CancelLeavesClientConfigUnchangedAndAsksForNoReconnect()
+		public void CancelLeavesClientConfigAndTheRunningReadersAsTheyWere()
 		{
-			WriteConfig(("Alien", "False"));
-			Open();
+			Open(("TR3", "True"), ("TR3Port", "7351"), ("Alien", "False"));
+			HandyClass tr3 = _wb.Field<HandyClass>("_tr3");
+			_wb.Press("startButton");
 			byte[] before = File.ReadAllBytes(ConfigPath);
-			Control<CheckBox>("checkBoxAlien").Checked = true;
+			Do(() => Control<CheckBox>("checkBoxAlien").Checked = true);
 			Assert.True(_form.ChangeConnectSetting);
 
-			Control<Button>("button1").PerformClick();
+			Click("button1");
+			WaitForTheSettingButton();
 
-			Assert.False(_form.Visible);
 			Assert.False(_form.ChangeConnectSetting);
 			Assert.Equal(before, File.ReadAllBytes(ConfigPath));
+			Assert.True(OpenWorkbook.Field<Thread>(tr3, "_liveCheckThread").IsAlive);
+			Assert.Equal("Stop", On(() => _wb.Field<Office.CommandBarButton>("startButton").Caption));
 		}
 
 		[Fact]
 		public void TheColourButtonPicksTheFillColourThatOkSaves()
 		{
-			WriteConfig(("ChangeBackColor", "True"), ("FillColor", "255,255,0"));
-			Open();
+			Open(("ChangeBackColor", "True"), ("FillColor", "255,255,0"));
 
-			ClickAndCloseDialog(Control<Button>("button3"), dialog => AllControls(dialog).OfType<Button>().Single(b => b.Text == "OK").PerformClick());
-			Control<Button>("button2").PerformClick();
+			ClickAndCloseDialog("button3", dialog => AllControls(dialog).OfType<Button>().Single(b => b.Text == "OK").PerformClick());
+			Click("button2");
+			WaitForTheSettingButton();
 
 			Assert.Equal("0,0,0", ReadConfig()["FillColor"]);
 		}
@@ -192,29 +223,29 @@ namespace SynoLin.Tests.Settings
 		[Fact]
 		public void AltClickOnAReaderPictureMovesItsTabFirstAndOkSavesTheOrder()
 		{
-			WriteConfig();
 			Open();
-			TabControl tabs = Control<TabControl>("tabControl1");
-
 			foreach (string picture in new[] { "pictureBox53", "pictureBox1" })
 			{
-				PictureBox box = Control<PictureBox>(picture);
-				tabs.SelectedTab = (TabPage)box.Parent;
-				Application.DoEvents();
+				PictureBox box = On(() => Control<PictureBox>(picture));
+				Do(() => Control<TabControl>("tabControl1").SelectedTab = (TabPage)box.Parent);
 				X11.AltClick(_form, box);
-				Assert.Same(box.Parent, tabs.TabPages[0]);
+				Assert.Same(box.Parent, On(() => Control<TabControl>("tabControl1").TabPages[0]));
 			}
-			Control<Button>("button2").PerformClick();
+			Click("button2");
+			WaitForTheSettingButton();
 			Assert.Equal("TR3:1,MR11:0", ReadConfig()["TabSEQ"]);
 
-			_form.Dispose();
-			Open();
-			tabs = Control<TabControl>("tabControl1");
-			Assert.Equal(new[] { "MR11", "TR3" }, tabs.TabPages.Cast<TabPage>().Take(2).Select(p => p.Text));
-			Assert.Same(tabs.TabPages[0], tabs.SelectedTab);
+			_wb.Window.BeginInvoke((Action)(() => _wb.Field<Office.CommandBarButton>("settingButton").Execute()));
+			Assert.True(Wait.Until(() => (_form = On(() => System.Windows.Forms.Application.OpenForms.OfType<SettingForm>().LastOrDefault(f => f.Visible))) != null, 20000));
+			Do(() =>
+			{
+				TabControl tabs = Control<TabControl>("tabControl1");
+				Assert.Equal(new[] { "MR11", "TR3" }, tabs.TabPages.Cast<TabPage>().Take(2).Select(p => p.Text));
+				Assert.Same(tabs.TabPages[0], tabs.SelectedTab);
+			});
 		}
 
-		/// <summary>Alt held while a control is clicked, sent as X events to the form's windows.</summary>
+		/// <summary>Alt held while a control is clicked, sent as X events to the dialog's windows.</summary>
 		static class X11
 		{
 			[DllImport("libX11")] static extern IntPtr XOpenDisplay(IntPtr name);
@@ -239,14 +270,16 @@ namespace SynoLin.Tests.Settings
 
 			public static void AltClick(Form form, Control target)
 			{
+				IntPtr formWindow = (IntPtr)form.Invoke((Func<IntPtr>)(() => form.Handle));
+				IntPtr targetWindow = (IntPtr)form.Invoke((Func<IntPtr>)(() => target.Handle));
 				IntPtr display = XOpenDisplay(IntPtr.Zero);
 				try
 				{
 					uint alt = (uint)XKeysymToKeycode(display, (IntPtr)0xffe9);
-					Send(display, form.Handle, KeyPress, 0, alt, 1);
-					Send(display, target.Handle, ButtonPress, Mod1Mask, 1, 4);
-					Send(display, target.Handle, ButtonRelease, Mod1Mask | 0x100, 1, 8);
-					Send(display, form.Handle, KeyRelease, Mod1Mask, alt, 2);
+					Send(display, formWindow, KeyPress, 0, alt, 1);
+					Send(display, targetWindow, ButtonPress, Mod1Mask, 1, 4);
+					Send(display, targetWindow, ButtonRelease, Mod1Mask | 0x100, 1, 8);
+					Send(display, formWindow, KeyRelease, Mod1Mask, alt, 2);
 				}
 				finally
 				{
@@ -259,7 +292,8 @@ namespace SynoLin.Tests.Settings
 				XEvent e = new XEvent { type = type, display = display, window = window, time = (IntPtr)(_time += 1000), x = 5, y = 5, state = state, detail = detail, same_screen = true, pad = new long[24] };
 				XSendEvent(display, window, true, (IntPtr)mask, ref e);
 				XFlush(display);
-				for (int i = 0; i < 10; i++) { Application.DoEvents(); System.Threading.Thread.Sleep(20); }
+				// The dialog's UI thread takes the event in its own message loop.
+				Thread.Sleep(200);
 			}
 		}
 	}
