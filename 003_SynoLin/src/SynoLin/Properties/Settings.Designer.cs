@@ -687,7 +687,7 @@ namespace SynoLin.Properties {
         
         [global::System.Configuration.ApplicationScopedSettingAttribute()]
         [global::System.Configuration.DefaultSettingValueAttribute("False")]
-        public bool PlaySound { get { return ((bool)(this["PlaySound"])); } }
+        public bool SoundOff { get { return ((bool)(this["SoundOff"])); } }
         
         [global::System.Configuration.ApplicationScopedSettingAttribute()]
         [global::System.Configuration.DefaultSettingValueAttribute("0")]
@@ -824,6 +824,14 @@ namespace SynoLin.Properties {
         [global::System.Configuration.ApplicationScopedSettingAttribute()]
         [global::System.Configuration.DefaultSettingValueAttribute("0")]
         public int TR3Port { get { return ((int)(this["TR3Port"])); } }
+        
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("7724")]
+        public int UDPBroadcastPort { get { return ((int)(this["UDPBroadcastPort"])); } }
+        
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("7723")]
+        public int UDPListenPort { get { return ((int)(this["UDPListenPort"])); } }
         
         [global::System.Configuration.ApplicationScopedSettingAttribute()]
         [global::System.Configuration.DefaultSettingValueAttribute("False")]
