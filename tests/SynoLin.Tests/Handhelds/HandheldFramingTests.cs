@@ -17,11 +17,11 @@ namespace SynoLin.Tests.Handhelds
 		HandyClass _reader;
 		SerialFake _device;
 
-		Recorder Run(HandyClass reader, int port)
+		ReaderEvents Run(HandyClass reader, int port)
 		{
 			_device = new SerialFake(port);
 			_reader = reader;
-			var events = new Recorder(reader);
+			var events = new ReaderEvents(reader);
 			SerialEventPump.Start(reader);
 			reader.Start(port);
 			return events;
@@ -53,7 +53,7 @@ namespace SynoLin.Tests.Handhelds
 			_device.SendLine(">CONNECTED");                // no change: already connected
 			_device.SendLine("E200002");
 			Assert.True(events.WaitFor("tag E200002"));
-			Assert.Equal(new[] { "connected", "disconnected", "connected", "tag >ST", "tag E200002" }, events.All);
+			Assert.Equal(new[] { "connected", "disconnected", "connected", "tag >ST", "tag E200002" }, events.All());
 			File.Delete(wmi);
 		}
 
@@ -64,7 +64,7 @@ namespace SynoLin.Tests.Handhelds
 			Assert.True(events.WaitFor("connected"));
 			_device.SendLine("T1");
 			_device.SendLine("T1");
-			Assert.True(Wait.Until(() => events.Tags.Length == 2));
+			Assert.True(Wait.Until(() => events.Tags().Length == 2));
 			((BHT1281)_reader).SendDataEx("T1", "A", "");
 			((BHT1281)_reader).SendDownloadData("A");
 			Assert.True(_device.WaitText("T1,QQ==,\r\nREQ6QQ==\r\n"));
@@ -112,7 +112,7 @@ namespace SynoLin.Tests.Handhelds
 			Assert.True(events.WaitFor("tag 1817161514131211"));
 			_device.Send(Bytes("02 00 30 02 F0 05 03 00 0D"));
 			Assert.True(_device.WaitBytes(Bytes("02 00 4F 03 54 00 05 03 B0 0D")));
-			Assert.Equal(new[] { "tag 0807060504030201", "tag 1817161514131211" }, events.Tags);
+			Assert.Equal(new[] { "tag 0807060504030201", "tag 1817161514131211" }, events.Tags());
 		}
 	}
 }

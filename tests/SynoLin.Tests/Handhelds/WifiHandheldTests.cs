@@ -14,7 +14,7 @@ namespace SynoLin.Tests.Handhelds
 			using (var handheld = new FakeWifiHandheld())
 			{
 				var reader = new AT870Handy("AT880") { IsWifi = true };
-				var events = new Recorder(reader);
+				var events = new ReaderEvents(reader);
 				reader.Start(0);
 				reader.BroadcastReply("127.0.0.1");
 				Assert.True(events.WaitFor("connected") && handheld.WaitLinks(1));
@@ -25,7 +25,7 @@ namespace SynoLin.Tests.Handhelds
 				Assert.True(handheld.Links[0].WaitText(">ST3\r\n"));
 				handheld.Links[0].Hang();
 				Assert.True(events.WaitFor("disconnected"));
-				Assert.Equal(new[] { "connected", "tag " + photo, "disconnected" }, events.All);
+				Assert.Equal(new[] { "connected", "tag " + photo, "disconnected" }, events.All());
 			}
 		}
 
@@ -35,7 +35,7 @@ namespace SynoLin.Tests.Handhelds
 			using (var handheld = new FakeWifiHandheld())
 			{
 				var reader = new BHT1281 { IsWifi = true };
-				var events = new Recorder(reader);
+				var events = new ReaderEvents(reader);
 				reader.Start(0);
 				reader.BroadcastReply("127.0.0.1");
 				Assert.True(events.WaitFor("connected"));
@@ -43,7 +43,7 @@ namespace SynoLin.Tests.Handhelds
 				Assert.True(events.WaitFor("disconnected"));
 				reader.BroadcastReply("127.0.0.1");        // the broadcast thread's next round
 				Assert.False(handheld.WaitLinks(2, 1000));
-				Assert.Equal(new[] { "connected", "disconnected" }, events.All);
+				Assert.Equal(new[] { "connected", "disconnected" }, events.All());
 			}
 		}
 

@@ -1,7 +1,7 @@
 using System.Collections.Generic;
 using System.Linq;
 
-namespace SynoLin.Tests.FixedReaders
+namespace SynoLin.Tests
 {
 	/// <summary>Records a reader's events in order: "connected", "disconnected", "tag &lt;ID&gt;".</summary>
 	sealed class ReaderEvents
