@@ -1,22 +1,32 @@
 // Stands in for the Windows serial driver's event delivery, which Mono lacks: Mono never
-// raises SerialPort.DataReceived. Under Mono this helper does it instead.
+// raises SerialPort.DataReceived or SerialPort.PinChanged. Under Mono this helper does it instead.
 //
-//   SerialEventPump.Start(params object[] roots)  starts one background thread that, every
-//       10 ms, looks through the instance fields of the given objects (and of the objects,
+//   SerialEventPump.Start(params object[] roots)  starts one background thread that, five
+//       times a second, looks through the instance fields of the given objects (and of the objects,
 //       lists and arrays they hold, a few levels deep, skipping framework types) for open
-//       SerialPort objects, and when new bytes wait on one calls that port's internal
-//       OnDataReceived(SerialDataReceivedEventArgs), as the driver's event thread would
-//       (bytes that a handler leaves wholly unread raise no second event until more come).
-//       Ports created after Start (e.g. on Connect) are found on the next round.
-//   SerialEventPump.Stop()  ends the thread. Start again replaces the roots.
+//       SerialPort objects. Each port it finds gets a thread of its own, as the driver's event
+//       thread of that port, which every 10 ms, without allocating (so that Mono's own read
+//       timeouts, which restart after each garbage collection, still run out):
+//       - calls the port's internal OnDataReceived(SerialDataReceivedEventArgs) when new bytes
+//         have come since it last looked, or a handler read a part of them (bytes that a
+//         handler leaves wholly unread raise no second event until more come); with
+//         stubs/serial's shim preloaded, bytes read plus bytes waiting tell new bytes apart
+//         from old ones, so a reply of the same length as the one a handler has just read
+//         raises an event too;
+//       - raises PinChanged (CtsChanged, DsrChanged, CDChanged) when CTS, DSR or CD change, as
+//         they do when the far end of a pseudo-terminal goes away (see ptyshim.c).
+//       A port that is no longer found loses its thread.
+//   SerialEventPump.Stop()  ends the threads. Start again replaces the roots.
 //
 // Example: var util = new DOTR_Util(); SerialEventPump.Start(util); util.Connect("COM3");
-// Handlers run one at a time on the pump thread; an exception from one is written to stderr.
+// Handlers of one port run one at a time on that port's thread; an exception from one is
+// written to stderr.
 using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.IO.Ports;
 using System.Reflection;
+using System.Runtime.InteropServices;
 using System.Threading;
 
 namespace SerialStubs
@@ -24,12 +34,21 @@ namespace SerialStubs
 	public static class SerialEventPump
 	{
 		const BindingFlags Fields = BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.DeclaredOnly;
-		static readonly MethodInfo OnDataReceived = typeof(SerialPort).GetMethod("OnDataReceived",
-			BindingFlags.Instance | BindingFlags.NonPublic, null, new[] { typeof(SerialDataReceivedEventArgs) }, null);
-		static readonly ConstructorInfo ArgsCtor = typeof(SerialDataReceivedEventArgs).GetConstructor(
-			BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic, null, new[] { typeof(SerialData) }, null);
+		const BindingFlags Internal = BindingFlags.Instance | BindingFlags.NonPublic;
+		static readonly Action<SerialPort, SerialDataReceivedEventArgs> RaiseData = Raiser<SerialDataReceivedEventArgs>();
+		static readonly Action<SerialPort, SerialPinChangedEventArgs> RaisePin = Raiser<SerialPinChangedEventArgs>();
+		static readonly SerialDataReceivedEventArgs Chars = (SerialDataReceivedEventArgs)Activator.CreateInstance(
+			typeof(SerialDataReceivedEventArgs), Internal, null, new object[] { SerialData.Chars }, null);
+		static readonly SerialPinChangedEventArgs[] PinEvents = {
+			PinEvent(SerialPinChange.CtsChanged), PinEvent(SerialPinChange.DsrChanged), PinEvent(SerialPinChange.CDChanged) };
+		// Mono's SerialPort keeps its open stream in "stream", and that stream its descriptor in "fd".
+		static readonly FieldInfo StreamField = typeof(SerialPort).GetField("stream", Internal);
+		const int LookForPorts = 200;   // ms between two looks for new ports
 		static Thread _thread;
 		static volatile bool _stop;
+		static readonly AutoResetEvent _wake = new AutoResetEvent(false);
+		static bool _noShim;
+		static readonly Dictionary<Type, FieldInfo[]> FieldCache = new Dictionary<Type, FieldInfo[]>();
 
 		public static void Start(params object[] roots)
 		{
@@ -42,45 +61,166 @@ namespace SerialStubs
 		public static void Stop()
 		{
 			_stop = true;
+			_wake.Set();
 			if (_thread != null && _thread != Thread.CurrentThread)
 				_thread.Join(5000);
 			_thread = null;
 		}
 
+		static Action<SerialPort, T> Raiser<T>()
+		{
+			// Mono names both raisers OnDataReceived; the argument type tells them apart.
+			MethodInfo method = typeof(SerialPort).GetMethod("OnDataReceived", Internal, null, new[] { typeof(T) }, null);
+			return (Action<SerialPort, T>)Delegate.CreateDelegate(typeof(Action<SerialPort, T>), method);
+		}
+
+		static SerialPinChangedEventArgs PinEvent(SerialPinChange change)
+		{
+			return (SerialPinChangedEventArgs)Activator.CreateInstance(typeof(SerialPinChangedEventArgs), Internal, null, new object[] { change }, null);
+		}
+
 		static void Run(object[] roots)
 		{
-			var waiting = new Dictionary<SerialPort, int>();
+			var watched = new Dictionary<SerialPort, PortThread>();
+			var ports = new List<SerialPort>();
+			var seen = new HashSet<object>(new ReferenceComparer());
 			while (!_stop)
 			{
-				var ports = new List<SerialPort>();
-				var left = new Dictionary<SerialPort, int>();
-				var seen = new HashSet<object>(new ReferenceComparer());
+				ports.Clear();
+				seen.Clear();
 				foreach (object root in roots)
 					Find(root, 0, ports, seen);
 				foreach (SerialPort port in ports)
+					if (!watched.ContainsKey(port) && port.IsOpen)
+						watched.Add(port, new PortThread(port));
+				List<SerialPort> gone = null;
+				foreach (SerialPort port in watched.Keys)
+					if (!ports.Contains(port))
+						(gone = gone ?? new List<SerialPort>()).Add(port);
+				if (gone != null)
+					foreach (SerialPort port in gone)
+					{
+						watched[port].Stop = true;
+						watched.Remove(port);
+					}
+				_wake.WaitOne(LookForPorts);
+			}
+			foreach (PortThread watch in watched.Values)
+				watch.Stop = true;
+			foreach (PortThread watch in watched.Values)
+				watch.Thread.Join(5000);
+		}
+
+		/// <summary>The event thread of one port.</summary>
+		sealed class PortThread
+		{
+			public readonly Thread Thread;
+			public volatile bool Stop;
+			readonly SerialPort _port;
+			object _stream;         // the open stream last looked at; a new one starts afresh
+			int _fd = -1;
+			bool _failed;           // its stream failed (its device has gone); watched again once reopened
+			int _lines;             // CTS, DSR, CD as bits 0 to 2
+			long _arrived;          // bytes read plus bytes waiting, when last looked
+			int _waiting;           // bytes waiting, when last looked
+
+			public PortThread(SerialPort port)
+			{
+				_port = port;
+				Thread = new Thread(Run) { IsBackground = true, Name = "SerialEventPump " + port.PortName };
+				Thread.Start();
+			}
+
+			void Run()
+			{
+				while (!Stop && !_stop)
 				{
 					try
 					{
-						int count = port.IsOpen ? port.BytesToRead : 0;
-						if (count > 0 && (!waiting.TryGetValue(port, out int before) || count != before))
-						{
-							OnDataReceived.Invoke(port, new[] { ArgsCtor.Invoke(new object[] { SerialData.Chars }) });
-							// A handler that read bytes may have written a request whose reply has come
-							// meanwhile: only what a handler left wholly unread waits for more bytes.
-							count = port.IsOpen && port.BytesToRead == count ? count : -1;
-						}
-						left[port] = count;
+						if (_port.IsOpen)
+							Look();
 					}
 					catch (Exception ex)
 					{
-						if (port.IsOpen)
-							Console.Error.WriteLine("SerialEventPump: " + (ex.InnerException ?? ex));
+						if (_port.IsOpen)
+							Console.Error.WriteLine("SerialEventPump: " + _port.PortName + ": " + ex.Message);
+						_failed = true;
 					}
+					Thread.Sleep(10);
 				}
-				waiting = left;
-				Thread.Sleep(10);
+			}
+
+			void Look()
+			{
+				object stream = StreamField.GetValue(_port);
+				if (stream != _stream)
+				{
+					_stream = stream;
+					_fd = (int)stream.GetType().GetField("fd", Internal).GetValue(stream);
+					_failed = false;
+					_lines = Lines();
+					_arrived = -1;
+				}
+				if (_failed)
+					return;
+
+				int lines = Lines();
+				for (int i = 0; i < PinEvents.Length; i++)
+					if (((lines ^ _lines) & (1 << i)) != 0)
+					{
+						_lines ^= 1 << i;
+						Raise(null, PinEvents[i]);
+					}
+
+				// New bytes, or bytes a handler read a part of, raise an event; bytes that a
+				// handler left wholly unread wait for more.
+				int waiting = _port.BytesToRead;
+				long arrived = ReadCount(_fd) + waiting;
+				bool raise = waiting > 0 && (arrived != _arrived || waiting != _waiting);
+				_arrived = arrived;
+				_waiting = waiting;
+				if (raise)
+					Raise(Chars, null);
+			}
+
+			int Lines()
+			{
+				return (_port.CtsHolding ? 1 : 0) | (_port.DsrHolding ? 2 : 0) | (_port.CDHolding ? 4 : 0);
+			}
+
+			void Raise(SerialDataReceivedEventArgs data, SerialPinChangedEventArgs pin)
+			{
+				try
+				{
+					if (data != null)
+						RaiseData(_port, data);
+					else
+						RaisePin(_port, pin);
+				}
+				catch (Exception ex)
+				{
+					Console.Error.WriteLine("SerialEventPump: " + ex);
+				}
 			}
 		}
+
+		/// <summary>Bytes read so far from the descriptor, as the preloaded shim counts them; 0 without it.</summary>
+		static long ReadCount(int fd)
+		{
+			if (!_noShim)
+				try
+				{
+					return ptyshim_read_count(fd);
+				}
+				catch (Exception ex) when (ex is EntryPointNotFoundException || ex is DllNotFoundException)
+				{
+					_noShim = true;
+				}
+			return 0;
+		}
+
+		[DllImport("__Internal")]
+		static extern long ptyshim_read_count(int fd);
 
 		static void Find(object o, int depth, List<SerialPort> ports, HashSet<object> seen)
 		{
@@ -104,13 +244,23 @@ namespace SerialStubs
 			{
 				return; // changed while looked at; seen again next round
 			}
-			string assembly = o.GetType().Assembly.GetName().Name;
-			if (assembly == "mscorlib" || assembly.StartsWith("System") || assembly.StartsWith("Microsoft"))
-				return;
-			for (Type t = o.GetType(); t != null && t != typeof(object); t = t.BaseType)
-				foreach (FieldInfo f in t.GetFields(Fields))
-					if (!f.FieldType.IsPrimitive && !f.FieldType.IsEnum)
-						Find(f.GetValue(o), depth + 1, ports, seen);
+			foreach (FieldInfo f in FieldsOf(o.GetType()))
+				Find(f.GetValue(o), depth + 1, ports, seen);
+		}
+
+		/// <summary>The fields of a type that may lead to a port (none for framework types), kept so that a round allocates little.</summary>
+		static FieldInfo[] FieldsOf(Type type)
+		{
+			if (FieldCache.TryGetValue(type, out FieldInfo[] fields))
+				return fields;
+			var list = new List<FieldInfo>();
+			string assembly = type.Assembly.GetName().Name;
+			if (!(assembly == "mscorlib" || assembly.StartsWith("System") || assembly.StartsWith("Microsoft")))
+				for (Type t = type; t != null && t != typeof(object); t = t.BaseType)
+					foreach (FieldInfo f in t.GetFields(Fields))
+						if (!f.FieldType.IsValueType)
+							list.Add(f);
+			return FieldCache[type] = list.ToArray();
 		}
 
 		class ReferenceComparer : IEqualityComparer<object>

@@ -141,6 +141,40 @@ namespace SynoLin.Tests.FixedReaders
 		}
 
 		[Fact]
+		public void UR30_UnpluggedGoesOffAndComesBackWhenPluggedInAgain()
+		{
+			using (var wb = Open(Reader("UR30", 42) + Key("UR30Trigger", true)))
+			{
+				using (Fakes.UR30(42))
+					WaitIcon(wb, 29);
+				WaitIcon(wb, 29, false);                  // its line dropped CTS, DSR and CD
+				using (Fakes.UR30(42))
+					WaitIcon(wb, 29);
+			}
+		}
+
+		[Fact]
+		public void ASI4300_KeepsPollingWithRepliesOfOneLengthWhileTR3IsBusy()
+		{
+			// The open command is answered once, and every status poll with the same 9 bytes.
+			var asi4300 = new FakeSerialReader(35, b => b.Count < 4 ? 0 : b[3] + 7);
+			asi4300.Answer = m =>
+				m[2] == 0x4E ? new byte[] { 0x02, 0x00, 0x30, 0x00, 0x03, 0x35, 0x0D } :
+				m[2] == 0x78 ? new byte[] { 0x02, 0x00, 0x30, 0x02, 0xF0, 0x00, 0x03, 0x00, 0x0D } : null;
+			using (asi4300)
+			using (var tr3 = Fakes.TR3(44))
+			using (var wb = Open(Reader("ASI4300", 35) + Reader("TR3", 44)))
+			{
+				wb.Press("startButton");
+				WaitIcon(wb, 12);
+				for (int i = 0; i < 50; i++, Thread.Sleep(150))
+					tr3.Send(Fakes.TR3Tag);
+				int polls = asi4300.Messages().Count(m => m[2] == 0x78);
+				Assert.True(polls >= 10, polls + " polls");
+			}
+		}
+
+		[Fact]
 		public void UTRSHR()
 		{
 			ConnectsAtStartAndItsTagReachesTheSheet(Reader("UTRSHR", 43), 45, Fakes.Takaya(43), 5, Fakes.TakayaTag, "E2001234");

@@ -203,6 +203,17 @@ namespace SynoLin.Tests.Tags
 		}
 
 		[Fact]
+		public void AHandheldThatStopsAnsweringGoesOffWithinItsReadTimeoutsAndComesBackWhenItAnswers()
+		{
+			Open(1);
+			Assert.True(Icon("connectButtonOn", 1));
+			_device.Answer = (sid, payload) => null;
+			Assert.True(Wait.Until(() => _wb.OnUi(() => _wb.Field<Office.CommandBarButton[]>("connectButtonOff")[1].Visible), 20000));
+			_device.AnswerAsHandheld();
+			Assert.True(Icon("connectButtonOn", 1));
+		}
+
+		[Fact]
 		public void HandheldKeysMoveTheSelectionTypeClearCycleTheModeAndRunTheF6Macro()
 		{
 			using (var handy = new SerialFake(60))
