@@ -894,7 +894,7 @@ Public Class NetDeviceManager
                             bIsReady = Integer.TryParse(szRawAddress(iFor), NumberStyles.HexNumber, Nothing, iPort)
                             If False = bIsReady Then
                                 Exit For
-                            ElseIf 0 > iFor OrElse 255 < iFor Then
+                            ElseIf 0 > iPort OrElse 255 < iPort Then
                                 '超過Byte範圍
                                 bIsReady = False
                                 Exit For
