@@ -15,8 +15,8 @@ namespace SynoLin.Tests.Workbook
 	/// </summary>
 	public class SyncTests
 	{
-		// Mode 3 only reports a tag as found or missing: these macros tell which (instead of a message box for each).
-		const string SearchMacros = "<add key=\"FindMsgBox\" value=\"False\" /><add key=\"ExecMacro2\" value=\"True\" /><add key=\"ExecMacro2Name\" value=\"Found\" />" +
+		// Mode 3 only reports a tag as found or missing: these macros tell which; a found one also shows a box (FindMsgBox, on by default).
+		const string SearchMacros = "<add key=\"ExecMacro2\" value=\"True\" /><add key=\"ExecMacro2Name\" value=\"Found\" />" +
 			"<add key=\"ExecMacro4\" value=\"True\" /><add key=\"ExecMacro4Name\" value=\"Missing\" />";
 
 		static string Handheld(bool myDocuments)
@@ -74,7 +74,7 @@ namespace SynoLin.Tests.Workbook
 					Directory.GetFiles(Path.Combine(handheld, "My Documents")).Select(Path.GetFileName).OrderBy(n => n));
 				Assert.Equal("T1,T3", File.ReadAllText(Path.Combine(handheld, "My Documents", "master.dat")));
 				Assert.Empty(Directory.GetFiles(new ZENNOLIOClientUtil("ClientSetting").GetAppDataFolderPath()));
-				Assert.Empty(boxes.Shown);
+				Assert.Equal(new[] { "Search: The tag was found in the sheet.", "Search: The tag was found in the sheet." }, boxes.Shown);
 			}
 		}
 

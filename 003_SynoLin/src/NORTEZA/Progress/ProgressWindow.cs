@@ -8,7 +8,7 @@ namespace NORTEZA.Progress
     /// <summary>
     /// Progress dialog for work that runs on another thread. The worker reports through
     /// IProgressCallback; each call is marshalled to the dialog's thread, and the first waits until
-    /// the dialog is shown. Cancel or closing the window sets IsAborting; End closes the window.
+    /// the dialog is shown. Cancel or closing the window sets IsAborting; End ends the window's ShowDialog.
     /// </summary>
     public class ProgressWindow : Form, IProgressCallback
     {
@@ -89,7 +89,9 @@ namespace NORTEZA.Progress
             if (this.requiresClose)
             {
                 this.initEvent.WaitOne();
-                this.Invoke((MethodInvoker)delegate { this.requiresClose = false; this.Close(); });
+                // A message box shown over this window (the search's found box) disables it, and
+                // Mono then drops Close; a dialog result ends ShowDialog once the box is answered.
+                this.Invoke((MethodInvoker)delegate { this.requiresClose = false; this.DialogResult = DialogResult.OK; });
             }
         }
 
