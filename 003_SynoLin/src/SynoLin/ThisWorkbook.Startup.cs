@@ -128,7 +128,9 @@ namespace SynoLin
 				combo1.AddItem("現在位置情報入力", 1);
 				combo1.AddItem("構成情報突合せ", 2);
 				combo1.AddItem("セルを探す", 3);
-				combo1.ListIndex = 1;
+				// The mode at start (StartSelect, 1 to 3 as the settings dialog stores it); any other value starts in mode 1.
+				int startSelect = _clientUtil.GetIntValue("StartSelect", Settings.Default.StartSelect);
+				combo1.ListIndex = startSelect >= 1 && startSelect <= 3 ? startSelect : 1;
 
 				tagButton = AddButton(Resources.TagButton, "", null);
 				settingButton = AddButton(Resources.settingButtonCaption, Resources.settingButtonTooltipText, ButtonClick);

@@ -12,9 +12,9 @@ namespace SynoLin.Tests.Workbook
 		const string Tr3 = "<add key=\"TR3\" value=\"True\" /><add key=\"TR3Port\" value=\"7351\" />";
 
 		[Fact]
-		public void Startup_BuildsTheToolbarWithTheIconsOfTheEnabledReadersShownAsDisconnected()
+		public void Startup_BuildsTheToolbarWithTheModeAtStartAndTheIconsOfTheEnabledReadersShownAsDisconnected()
 		{
-			using (var wb = new OpenWorkbook(Tr3 + "<add key=\"DOTR\" value=\"True\" />"))
+			using (var wb = new OpenWorkbook(Tr3 + "<add key=\"DOTR\" value=\"True\" /><add key=\"StartSelect\" value=\"3\" />"))
 			{
 				var on = wb.Field<Office.CommandBarButton[]>("connectButtonOn");
 				var off = wb.Field<Office.CommandBarButton[]>("connectButtonOff");
@@ -25,7 +25,7 @@ namespace SynoLin.Tests.Workbook
 					Assert.DoesNotContain(on, b => b.Visible);
 					Assert.Equal("TR3 Not connected", off[46].TooltipText);
 					Assert.Equal(3, combo.ListCount);
-					Assert.Equal(1, combo.ListIndex);
+					Assert.Equal(3, combo.ListIndex);
 					Assert.True(wb.Field<Office.CommandBarButton>("startButton").Visible);
 					Assert.False(wb.Field<Office.CommandBarButton>("printButton").Visible);
 					Assert.True(wb.Window.Excel.CommandBars["Zennolio Tool"].Visible);
