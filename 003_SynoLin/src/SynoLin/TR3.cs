@@ -68,6 +68,7 @@ namespace SynoLin
         /// <summary>
         /// Waits up to 5 s for the thread, then closes and disposes the port. Nulling it makes the
         /// next Start build a fresh port.
+        /// Clearing _connected makes that Start send the connect frame again.
         /// </summary>
         public override void Stop()
         {
@@ -89,6 +90,7 @@ namespace SynoLin
                 _com.Dispose();
             }
             _com = null;
+            _connected = false;
 
             OnDisconnected();
         }

@@ -64,12 +64,12 @@ namespace SynoLin.Tests.FixedReaders
 		/// <summary>A TAKAYA tag sighting: 6C, 09, RSSI -20.0, ID E2 00 12 34.</summary>
 		public static readonly byte[] TakayaTag = FakeSerialReader.Frame(0x6C, 0x09, 0xFF, 0x38, 0, 6, 0, 0, 0xE2, 0x00, 0x12, 0x34);
 
-		/// <summary>TR3 (02 00 payload 03 sum 0D): the <paramref name="answered"/>th open command gets the 7-byte reply.</summary>
+		/// <summary>TR3 (02 00 payload 03 sum 0D): the <paramref name="answered"/>th open command and those after it get the 7-byte reply.</summary>
 		public static FakeSerialReader TR3(int n, int answered = 1)
 		{
 			var device = new FakeSerialReader(n, b => b.Count < 4 ? 0 : b[3] + 7);
 			int opens = 0;
-			device.Answer = m => m[2] == 0x4E && Interlocked.Increment(ref opens) == answered ? FakeSerialReader.Frame(0x30) : null;
+			device.Answer = m => m[2] == 0x4E && Interlocked.Increment(ref opens) >= answered ? FakeSerialReader.Frame(0x30) : null;
 			return device;
 		}
 

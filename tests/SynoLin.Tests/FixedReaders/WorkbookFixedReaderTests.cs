@@ -62,8 +62,8 @@ namespace SynoLin.Tests.FixedReaders
 			}
 		}
 
-		/// <summary>A gate reader: nothing until the start button; then its icon and tag; the button again stops it.</summary>
-		static void StartButtonStartsAndStops(string settings, int slot, FakeSerialReader device, int setup, byte[] tag, string tagId)
+		/// <summary>A gate reader: nothing until the start button; then its icon and tag; the button again stops it (and, with <paramref name="again"/>, a third press connects it anew).</summary>
+		static void StartButtonStartsAndStops(string settings, int slot, FakeSerialReader device, int setup, byte[] tag, string tagId, bool again = false)
 		{
 			using (device)
 			using (var wb = Open(settings))
@@ -78,6 +78,9 @@ namespace SynoLin.Tests.FixedReaders
 				WaitTag(wb, tagId);
 				wb.Press("startButton");
 				WaitIcon(wb, slot, false);
+				if (!again) return;
+				wb.Press("startButton");
+				WaitIcon(wb, slot);
 			}
 		}
 
@@ -153,9 +156,9 @@ namespace SynoLin.Tests.FixedReaders
 		}
 
 		[Fact]
-		public void TR3_StartButtonStartsAndStops()
+		public void TR3_StartButtonStartsStopsAndStartsAgain()
 		{
-			StartButtonStartsAndStops(Reader("TR3", 44), 46, Fakes.TR3(44), 1, Fakes.TR3Tag, "8877665544332211");
+			StartButtonStartsAndStops(Reader("TR3", 44), 46, Fakes.TR3(44), 1, Fakes.TR3Tag, "8877665544332211", again: true);
 		}
 
 		[Fact]
