@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Drawing;
 using System.IO;
 using System.Linq;
 using System.Reflection;
@@ -245,7 +246,22 @@ namespace SynoLin.Tests.Settings
 			});
 		}
 
-		/// <summary>Alt held while a control is clicked, sent as X events to the dialog's windows.</summary>
+		[Fact]
+		public void EveryTabHeaderShowsAndAClickOnTheMasproHeaderOpensItsPage()
+		{
+			Open();
+			TabControl tabs = On(() => Control<TabControl>("tabControl1"));
+			Point[] centres = On(() => Enumerable.Range(0, tabs.TabCount).Select(i => tabs.GetTabRect(i))
+				.Select(r => new Point(r.X + r.Width / 2, r.Y + r.Height / 2)).ToArray());
+			Assert.All(centres, c => Assert.True(On(() => tabs.ClientRectangle.Contains(c)), "a tab header at " + c));
+
+			TabPage maspro = On(() => tabs.TabPages.Cast<TabPage>().Single(p => p.Text == "MASPRO"));
+			X11.Click(_form, tabs, centres[On(() => tabs.TabPages.IndexOf(maspro))]);
+
+			Assert.Same(maspro, On(() => tabs.SelectedTab));
+		}
+
+		/// <summary>Clicks, and Alt held while a control is clicked, sent as X events to the dialog's windows.</summary>
 		static class X11
 		{
 			[DllImport("libX11")] static extern IntPtr XOpenDisplay(IntPtr name);
@@ -268,6 +284,21 @@ namespace SynoLin.Tests.Settings
 			static long _time = 1000;
 			const int KeyPress = 2, KeyRelease = 3, ButtonPress = 4, ButtonRelease = 5, Mod1Mask = 8;
 
+			public static void Click(Form form, Control target, Point at)
+			{
+				IntPtr targetWindow = (IntPtr)form.Invoke((Func<IntPtr>)(() => target.Handle));
+				IntPtr display = XOpenDisplay(IntPtr.Zero);
+				try
+				{
+					Send(display, targetWindow, ButtonPress, 0, 1, 4, at);
+					Send(display, targetWindow, ButtonRelease, 0x100, 1, 8, at);
+				}
+				finally
+				{
+					XCloseDisplay(display);
+				}
+			}
+
 			public static void AltClick(Form form, Control target)
 			{
 				IntPtr formWindow = (IntPtr)form.Invoke((Func<IntPtr>)(() => form.Handle));
@@ -287,9 +318,10 @@ namespace SynoLin.Tests.Settings
 				}
 			}
 
-			static void Send(IntPtr display, IntPtr window, int type, uint state, uint detail, long mask)
+			static void Send(IntPtr display, IntPtr window, int type, uint state, uint detail, long mask, Point at = default(Point))
 			{
-				XEvent e = new XEvent { type = type, display = display, window = window, time = (IntPtr)(_time += 1000), x = 5, y = 5, state = state, detail = detail, same_screen = true, pad = new long[24] };
+				if (at.IsEmpty) at = new Point(5, 5);
+				XEvent e = new XEvent { type = type, display = display, window = window, time = (IntPtr)(_time += 1000), x = at.X, y = at.Y, state = state, detail = detail, same_screen = true, pad = new long[24] };
 				XSendEvent(display, window, true, (IntPtr)mask, ref e);
 				XFlush(display);
 				// The dialog's UI thread takes the event in its own message loop.
