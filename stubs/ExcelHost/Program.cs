@@ -5,7 +5,8 @@
 // active sheet, and on closing raises BeforeClose and calls OnShutdown. It also starts the
 // serial event pump (stubs/serial) over the workbook's readers, as Windows' serial driver would
 // raise their DataReceived.
-// Start: ExcelHost.exe [cells.csv]   (the CSV fills the sheet from A1)
+// Start: ExcelHost.exe [cells.csv [macros.txt]]   (the CSV fills the sheet from A1, "" for none;
+// macros.txt names the workbook's VBA macros, one a line)
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -63,7 +64,10 @@ namespace ExcelHost
             Excel.CommandBars.Changed += (s, e) => OnUi(ShowBarsLater);
             Excel.SelectionChanged += (s, e) => OnUi(SelectInGrid);
             Sheet.Changed += (s, e) => OnUi(_grid.Invalidate);
-            if (args.Length > 0) LoadCsv(args[0]);
+            if (args.Length > 0 && args[0].Length > 0) LoadCsv(args[0]);
+            // The workbook's macros: the VBA module lists them, and Run logs each run (a macro does nothing and gives null).
+            if (args.Length > 1)
+                foreach (string name in File.ReadAllLines(args[1]).Select(l => l.Trim()).Where(l => l.Length > 0)) Excel.Macros[name] = a => null;
             Load += (s, e) => Open();
             FormClosing += (s, e) => e.Cancel = !Close(Workbook);
             // Excel's window is usable again once a dialog of the workbook has gone. Mono leaves it

@@ -41,12 +41,12 @@ namespace SynoLin.Tests.Settings
 			XDocument.Load(ConfigPath).Root.Element("ClientSetting").Elements("add")
 				.ToDictionary(e => (string)e.Attribute("key"), e => (string)e.Attribute("value"));
 
-		/// <summary>Opens the workbook, then the dialog from its settings button; the button's handler waits in ShowDialog.</summary>
+		/// <summary>Opens the workbook, with the macros Macro1 and Macro2 given to the host, then the dialog from its settings button; the button's handler waits in ShowDialog.</summary>
 		void Open(params (string key, string value)[] values)
 		{
-			_wb = new OpenWorkbook(Settings(values));
-			foreach (string macro in new[] { "Macro1", "Macro2" })
-				_wb.Window.Excel.Macros[macro] = args => null;
+			string macros = Path.Combine(Path.GetTempPath(), "synolin-macros-" + Guid.NewGuid().ToString("N") + ".txt");
+			File.WriteAllLines(macros, new[] { "Macro1", "Macro2" });
+			_wb = new OpenWorkbook(Settings(values), "", macros);
 			_wb.Window.BeginInvoke((Action)(() => _wb.Field<Office.CommandBarButton>("settingButton").Execute()));
 			Assert.True(Wait.Until(() => (_form = _wb.OnUi(() => System.Windows.Forms.Application.OpenForms.OfType<SettingForm>().FirstOrDefault(f => f.Visible))) != null, 20000));
 		}
@@ -116,6 +116,7 @@ namespace SynoLin.Tests.Settings
 				Assert.Equal(System.Drawing.Color.FromArgb(255, 0, 0).ToArgb(), Control<Label>("label5").BackColor.ToArgb());
 				Assert.Equal(4, Control<ComboBox>("comboBoxAndroidDisp2").SelectedIndex);
 				Assert.Equal(1, Control<ComboBox>("comboBoxStartUp").SelectedIndex);
+				Assert.Equal(new[] { "Macro1", "Macro2" }, Control<ComboBox>("comboBoxButton1").Items.Cast<string>());
 				Assert.Equal("Macro2", Control<ComboBox>("comboBoxButton1").Text);
 
 				Control<CheckBox>("checkBoxMR11").Checked = true;
@@ -152,6 +153,10 @@ namespace SynoLin.Tests.Settings
 				Assert.True(_wb.Field<Office.CommandBarButton>("commandButton1").Visible);
 				Assert.True(_wb.Field<Office.CommandBarButton[]>("connectButtonOff")[47].Visible);
 			});
+			var log = new List<string>();
+			_wb.Window.Excel.Log += log.Add;
+			_wb.Press("commandButton1");
+			Assert.Equal(new[] { "Run: Macro2()" }, log);
 		}
 
 		[Theory]

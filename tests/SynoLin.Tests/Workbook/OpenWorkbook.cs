@@ -18,7 +18,8 @@ namespace SynoLin.Tests.Workbook
 		const BindingFlags Private = BindingFlags.NonPublic | BindingFlags.Instance;
 		readonly Thread _ui;
 
-		public OpenWorkbook(string settings)
+		/// <param name="hostArgs">The host's command line: the cells' CSV file and the file of macro names.</param>
+		public OpenWorkbook(string settings, params string[] hostArgs)
 		{
 			string home = Path.Combine(Path.GetTempPath(), "synolin-workbook-" + Guid.NewGuid().ToString("N"));
 			string folder = Path.Combine(home, "Talnevik Information", "SYNOLIN");
@@ -35,7 +36,7 @@ namespace SynoLin.Tests.Workbook
 			var shown = new ManualResetEvent(false);
 			_ui = new Thread(() =>
 			{
-				Window = new HostWindow(new string[0]);
+				Window = new HostWindow(hostArgs);
 				Window.Shown += (s, e) => shown.Set();
 				System.Windows.Forms.Application.Run(Window);
 			});
