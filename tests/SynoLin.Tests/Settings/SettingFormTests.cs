@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Drawing;
 using System.IO;
 using System.Linq;
 using System.Reflection;
@@ -40,12 +41,12 @@ namespace SynoLin.Tests.Settings
 			XDocument.Load(ConfigPath).Root.Element("ClientSetting").Elements("add")
 				.ToDictionary(e => (string)e.Attribute("key"), e => (string)e.Attribute("value"));
 
-		/// <summary>Opens the workbook, then the dialog from its settings button; the button's handler waits in ShowDialog.</summary>
+		/// <summary>Opens the workbook, with the macros Macro1 and Macro2 given to the host, then the dialog from its settings button; the button's handler waits in ShowDialog.</summary>
 		void Open(params (string key, string value)[] values)
 		{
-			_wb = new OpenWorkbook(Settings(values));
-			foreach (string macro in new[] { "Macro1", "Macro2" })
-				_wb.Window.Excel.Macros[macro] = args => null;
+			string macros = Path.Combine(Path.GetTempPath(), "synolin-macros-" + Guid.NewGuid().ToString("N") + ".txt");
+			File.WriteAllLines(macros, new[] { "Macro1", "Macro2" });
+			_wb = new OpenWorkbook(Settings(values), "", macros);
 			_wb.Window.BeginInvoke((Action)(() => _wb.Field<Office.CommandBarButton>("settingButton").Execute()));
 			Assert.True(Wait.Until(() => (_form = _wb.OnUi(() => System.Windows.Forms.Application.OpenForms.OfType<SettingForm>().FirstOrDefault(f => f.Visible))) != null, 20000));
 		}
@@ -115,6 +116,7 @@ namespace SynoLin.Tests.Settings
 				Assert.Equal(System.Drawing.Color.FromArgb(255, 0, 0).ToArgb(), Control<Label>("label5").BackColor.ToArgb());
 				Assert.Equal(4, Control<ComboBox>("comboBoxAndroidDisp2").SelectedIndex);
 				Assert.Equal(1, Control<ComboBox>("comboBoxStartUp").SelectedIndex);
+				Assert.Equal(new[] { "Macro1", "Macro2" }, Control<ComboBox>("comboBoxButton1").Items.Cast<string>());
 				Assert.Equal("Macro2", Control<ComboBox>("comboBoxButton1").Text);
 
 				Control<CheckBox>("checkBoxMR11").Checked = true;
@@ -151,6 +153,10 @@ namespace SynoLin.Tests.Settings
 				Assert.True(_wb.Field<Office.CommandBarButton>("commandButton1").Visible);
 				Assert.True(_wb.Field<Office.CommandBarButton[]>("connectButtonOff")[47].Visible);
 			});
+			var log = new List<string>();
+			_wb.Window.Excel.Log += log.Add;
+			_wb.Press("commandButton1");
+			Assert.Equal(new[] { "Run: Macro2()" }, log);
 		}
 
 		[Theory]
@@ -245,7 +251,22 @@ namespace SynoLin.Tests.Settings
 			});
 		}
 
-		/// <summary>Alt held while a control is clicked, sent as X events to the dialog's windows.</summary>
+		[Fact]
+		public void EveryTabHeaderShowsAndAClickOnTheMasproHeaderOpensItsPage()
+		{
+			Open();
+			TabControl tabs = On(() => Control<TabControl>("tabControl1"));
+			Point[] centres = On(() => Enumerable.Range(0, tabs.TabCount).Select(i => tabs.GetTabRect(i))
+				.Select(r => new Point(r.X + r.Width / 2, r.Y + r.Height / 2)).ToArray());
+			Assert.All(centres, c => Assert.True(On(() => tabs.ClientRectangle.Contains(c)), "a tab header at " + c));
+
+			TabPage maspro = On(() => tabs.TabPages.Cast<TabPage>().Single(p => p.Text == "MASPRO"));
+			X11.Click(_form, tabs, centres[On(() => tabs.TabPages.IndexOf(maspro))]);
+
+			Assert.Same(maspro, On(() => tabs.SelectedTab));
+		}
+
+		/// <summary>Clicks, and Alt held while a control is clicked, sent as X events to the dialog's windows.</summary>
 		static class X11
 		{
 			[DllImport("libX11")] static extern IntPtr XOpenDisplay(IntPtr name);
@@ -268,6 +289,21 @@ namespace SynoLin.Tests.Settings
 			static long _time = 1000;
 			const int KeyPress = 2, KeyRelease = 3, ButtonPress = 4, ButtonRelease = 5, Mod1Mask = 8;
 
+			public static void Click(Form form, Control target, Point at)
+			{
+				IntPtr targetWindow = (IntPtr)form.Invoke((Func<IntPtr>)(() => target.Handle));
+				IntPtr display = XOpenDisplay(IntPtr.Zero);
+				try
+				{
+					Send(display, targetWindow, ButtonPress, 0, 1, 4, at);
+					Send(display, targetWindow, ButtonRelease, 0x100, 1, 8, at);
+				}
+				finally
+				{
+					XCloseDisplay(display);
+				}
+			}
+
 			public static void AltClick(Form form, Control target)
 			{
 				IntPtr formWindow = (IntPtr)form.Invoke((Func<IntPtr>)(() => form.Handle));
@@ -287,9 +323,10 @@ namespace SynoLin.Tests.Settings
 				}
 			}
 
-			static void Send(IntPtr display, IntPtr window, int type, uint state, uint detail, long mask)
+			static void Send(IntPtr display, IntPtr window, int type, uint state, uint detail, long mask, Point at = default(Point))
 			{
-				XEvent e = new XEvent { type = type, display = display, window = window, time = (IntPtr)(_time += 1000), x = 5, y = 5, state = state, detail = detail, same_screen = true, pad = new long[24] };
+				if (at.IsEmpty) at = new Point(5, 5);
+				XEvent e = new XEvent { type = type, display = display, window = window, time = (IntPtr)(_time += 1000), x = at.X, y = at.Y, state = state, detail = detail, same_screen = true, pad = new long[24] };
 				XSendEvent(display, window, true, (IntPtr)mask, ref e);
 				XFlush(display);
 				// The dialog's UI thread takes the event in its own message loop.
