@@ -169,7 +169,7 @@ namespace SerialStubs
 					if (((lines ^ _lines) & (1 << i)) != 0)
 					{
 						_lines ^= 1 << i;
-						Raise(null, PinEvents[i]);
+						Raise(RaisePin, PinEvents[i]);
 					}
 
 				// New bytes, or bytes a handler read a part of, raise an event; bytes that a
@@ -180,7 +180,7 @@ namespace SerialStubs
 				_arrived = arrived;
 				_waiting = waiting;
 				if (raise)
-					Raise(Chars, null);
+					Raise(RaiseData, Chars);
 			}
 
 			int Lines()
@@ -188,14 +188,11 @@ namespace SerialStubs
 				return (_port.CtsHolding ? 1 : 0) | (_port.DsrHolding ? 2 : 0) | (_port.CDHolding ? 4 : 0);
 			}
 
-			void Raise(SerialDataReceivedEventArgs data, SerialPinChangedEventArgs pin)
+			void Raise<T>(Action<SerialPort, T> raiser, T args)
 			{
 				try
 				{
-					if (data != null)
-						RaiseData(_port, data);
-					else
-						RaisePin(_port, pin);
+					raiser(_port, args);
 				}
 				catch (Exception ex)
 				{
