@@ -110,6 +110,7 @@ namespace SynoLin
                 _com.Dispose();
             }
             _com = null;
+            _connected = false;
             OnDisconnected();
         }
         
@@ -156,6 +157,7 @@ namespace SynoLin
                         _com.Close();
                         _com.Dispose();
                         _com = null;
+                        _connected = false;
                     }
                     else
                     {

@@ -132,6 +132,7 @@ namespace SynoLin
                         _com.Close();
                         _com.Dispose();
                         _com = null;
+                        _connected = false;
                     }
                     else
                     {

@@ -1,4 +1,5 @@
 using System;
+using System.Linq;
 using System.Threading;
 
 namespace SynoLin.Tests.FixedReaders
@@ -75,6 +76,22 @@ namespace SynoLin.Tests.FixedReaders
 
 		/// <summary>A TR3 tag frame: 64 08 and 8 bytes 11..88.</summary>
 		public static readonly byte[] TR3Tag = FakeSerialReader.Frame(0x64, 0x11, 0x22, 0x33, 0x44, 0x55, 0x66, 0x77, 0x88);
+
+		/// <summary>ASI4300 (02 00 payload 03 sum 0D): the open command (4E) gets the 7-byte 30 00 reply, every status poll (78) the same 9 bytes 30 02 F0 00.</summary>
+		public static FakeSerialReader ASI4300(int n)
+		{
+			var device = new FakeSerialReader(n, b => b.Count < 4 ? 0 : b[3] + 7);
+			device.Answer = m =>
+				m[2] == 0x4E ? new byte[] { 0x02, 0x00, 0x30, 0x00, 0x03, 0x35, 0x0D } :
+				m[2] == 0x78 ? new byte[] { 0x02, 0x00, 0x30, 0x02, 0xF0, 0x00, 0x03, 0x00, 0x0D } : null;
+			return device;
+		}
+
+		/// <summary>The status polls (78) an ASI4300 fake has had.</summary>
+		public static int Polls(FakeSerialReader asi4300)
+		{
+			return asi4300.Messages().Count(m => m[2] == 0x78);
+		}
 
 		/// <summary>MASPRO: BB frames of 5 + length (bytes 3-4) + 3 bytes; it answers nothing.</summary>
 		public static FakeSerialReader Maspro(int n)

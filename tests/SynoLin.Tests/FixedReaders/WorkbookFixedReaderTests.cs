@@ -160,11 +160,7 @@ namespace SynoLin.Tests.FixedReaders
 		public void ASI4300_KeepsPollingWithRepliesOfOneLengthWhileTR3IsBusy()
 		{
 			// The open command is answered once, and every status poll with the same 9 bytes.
-			var asi4300 = new FakeSerialReader(35, b => b.Count < 4 ? 0 : b[3] + 7);
-			asi4300.Answer = m =>
-				m[2] == 0x4E ? new byte[] { 0x02, 0x00, 0x30, 0x00, 0x03, 0x35, 0x0D } :
-				m[2] == 0x78 ? new byte[] { 0x02, 0x00, 0x30, 0x02, 0xF0, 0x00, 0x03, 0x00, 0x0D } : null;
-			using (asi4300)
+			using (var asi4300 = Fakes.ASI4300(35))
 			using (var tr3 = Fakes.TR3(44))
 			using (var wb = Open(Reader("ASI4300", 35) + Reader("TR3", 44)))
 			{
@@ -172,8 +168,34 @@ namespace SynoLin.Tests.FixedReaders
 				WaitIcon(wb, 12);
 				for (int i = 0; i < 50; i++, Thread.Sleep(150))
 					tr3.Send(Fakes.TR3Tag);
-				int polls = asi4300.Messages().Count(m => m[2] == 0x78);
+				int polls = Fakes.Polls(asi4300);
 				Assert.True(polls >= 10, polls + " polls");
+			}
+		}
+
+		[Fact]
+		public void TR3AndASI4300_UnpluggedComeBackWhenPluggedInAgain()
+		{
+			using (var wb = Open(Reader("ASI4300", 35) + Reader("TR3", 44)))
+			{
+				using (Fakes.ASI4300(35))
+				using (Fakes.TR3(44))
+				{
+					wb.Press("startButton");
+					WaitIcon(wb, 12);
+					WaitIcon(wb, 46);
+				}
+				WaitIcon(wb, 12, false);                  // their lines dropped CTS, DSR and CD
+				WaitIcon(wb, 46, false);
+				using (var asi4300 = Fakes.ASI4300(35))
+				using (var tr3 = Fakes.TR3(44))
+				{
+					WaitIcon(wb, 12);
+					WaitIcon(wb, 46);
+					tr3.Send(Fakes.TR3Tag);
+					WaitTag(wb, "8877665544332211");
+					Assert.True(Wait.Until(() => Fakes.Polls(asi4300) >= 4), "ASI4300 polls");
+				}
 			}
 		}
 

@@ -8,6 +8,7 @@ using System.Runtime.InteropServices;
 using System.Threading;
 using System.Windows.Forms;
 using System.Xml.Linq;
+using SynoLin.Tests.FixedReaders;
 using SynoLin.Tests.Workbook;
 using Xunit;
 using Office = Microsoft.Office.Core;
@@ -157,6 +158,26 @@ namespace SynoLin.Tests.Settings
 			_wb.Window.Excel.Log += log.Add;
 			_wb.Press("commandButton1");
 			Assert.Equal(new[] { "Run: Macro2()" }, log);
+		}
+
+		[Fact]
+		public void OkWithAChangedConnectionStopsAndStartsTheReadersAndASI4300PollsAgain()
+		{
+			// Off Windows OK saves no port, so ASI4300 starts again on its default, COM0.
+			using (var asi4300 = Fakes.ASI4300(0))
+			{
+				Open(("ASI4300", "True"));
+				Assert.True(Wait.Until(() => Fakes.Polls(asi4300) >= 2));
+				Do(() =>
+				{
+					Control<CheckBox>("checkBoxASI4300").Checked = false;
+					Control<CheckBox>("checkBoxASI4300").Checked = true;
+					Control<Button>("button2").PerformClick();
+				});
+				WaitForTheSettingButton();
+				int polls = Fakes.Polls(asi4300);
+				Assert.True(Wait.Until(() => Fakes.Polls(asi4300) >= polls + 4), "ASI4300 polls after OK");
+			}
 		}
 
 		[Theory]
