@@ -1,3 +1,5 @@
+Imports System.Net
+Imports System.Threading
 Imports CYTEREN.UHF
 Imports Xunit
 
@@ -23,6 +25,38 @@ Public Class GNetPlusTests
             Assert.True(reader.GetReplyValue(reply))
             Assert.Equal(FakeReader.Firmware, reply)
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' Over TCP a query checks the link while it waits, beside the pending receive; that check
+    ''' must not wait for bytes the receive takes (a tag read's several replies give it many
+    ''' chances, most on a new link's first replies). The reader's side closing is seen as the
+    ''' port closed.
+    ''' </summary>
+    <Fact>
+    Public Sub TagReadsOverTcpAreAnsweredAndTheReaderClosingIsSeen()
+        For link As Integer = 1 To 10
+            Using fake As New FakeReader(), reader As New UM800L(New IMSComm() {New TCPClientComm()})
+                Dim answered As Integer = -1
+                Dim work As New Thread(Sub()
+                                           If Not reader.Connect("TCP:127.0.0.1:" & CType(fake.Listener.LocalEndpoint, IPEndPoint).Port, "") Then Return
+                                           answered = 0
+                                           Do While answered < 10 AndAlso reader.MultiReadTag(UHF.DEFAULT_PASSWORD, Gen2.MemBank.User, 0, 2).Count > 0
+                                               answered += 1
+                                           Loop
+                                       End Sub) With {.IsBackground = True}
+                work.Start()
+                Assert.True(work.Join(10000), "link " & link & " hung after " & answered & " answers")
+                Assert.Equal(10, answered)
+
+                fake.Dispose()
+                For waited As Integer = 0 To 5000 Step 20
+                    If Not reader.PortOpen Then Exit For
+                    Thread.Sleep(20)
+                Next
+                Assert.False(reader.PortOpen)
+            End Using
+        Next
     End Sub
 
     <Fact>

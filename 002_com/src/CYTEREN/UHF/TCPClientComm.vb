@@ -438,9 +438,11 @@ Public Class TCPClientComm
     ''' <summary>判断连接是否已生效</summary>
     Private Function CheckIsConnected() As Boolean
         ' Connected only reflects the last socket operation. A readable socket whose Peek returns
-        ' 0 bytes means the peer closed the connection. Peek leaves any real data queued for the
-        ' pending BeginReceive. The one-byte buffer is shared by all instances and its contents
-        ' are never used.
+        ' 0 bytes without error means the peer closed the connection. Peek leaves any real data
+        ' queued for the pending BeginReceive; that receive may take the bytes between Poll and
+        ' Peek, so the Peek waits 1 ms at most and a timeout or other error leaves the link as
+        ' connected. The one-byte buffer is shared by all instances and its contents are never
+        ' used.
         Dim bResult As Boolean = False
         With Me
             Dim oComm As Socket = .m_oComm
@@ -450,7 +452,9 @@ Public Class TCPClientComm
                         bResult = .Connected
                         If bResult Then
                             If .Poll(0, SelectMode.SelectRead) Then
-                                If .Receive(m_bCheckConnectionBuffer, SocketFlags.Peek) = 0 Then
+                                Dim iPeekError As SocketError
+                                .ReceiveTimeout = 1
+                                If .Receive(m_bCheckConnectionBuffer, 0, 1, SocketFlags.Peek, iPeekError) = 0 AndAlso iPeekError = SocketError.Success Then
                                     bResult = False
                                 End If
                             End If
@@ -1058,13 +1062,15 @@ Public Class TCPClientComm
                     For I As Integer = 1 To 2
                         With oInfo.Comm
                             oTimeout.Reset()
-                            ' Polls Connected every millisecond. Application.DoEvents keeps a
-                            ' UI-thread caller pumping messages while it waits.
+                            ' Polls every millisecond until the socket is connected and
+                            ' EndAsyncConnect has made it the port's, which the getter checks.
+                            ' Application.DoEvents keeps a UI-thread caller pumping messages
+                            ' while it waits.
                             While Not oTimeout.IsTimeout
                                 Try
                                     Thread.Sleep(1)
                                     Application.DoEvents()
-                                    If .Connected Then Exit Property
+                                    If .Connected AndAlso oInfo.Comm Is m_oComm Then Exit Property
                                 Catch ex As Exception
                                     Exit While
                                 End Try
