@@ -1,5 +1,6 @@
 // An example caller of part 001's DOTR_Util: connects to a DOTR reader on the port given,
-// runs an inventory and prints the tags, reads one tag's TID memory and disconnects.
+// runs an inventory and prints the tags, reads the TID memory of each tag that answers and
+// disconnects.
 // Start: DotrExample.exe COM3   (under Mono, see the README's "Part 001 example")
 using System;
 using System.Threading;
@@ -34,7 +35,7 @@ namespace DotrExample
             util.InventoryTag(false, enMaskFlag.None, 1000);
             Thread.Sleep(1500);
 
-            // The first tag to answer gives 4 words of its TID bank.
+            // Each tag that answers the read gives 4 words of its TID bank, a line each.
             var read = new ManualResetEvent(false);
             util.ReadTagData += (port, data, epc) => { Console.WriteLine("tag " + epc + " TID " + data); read.Set(); };
             util.ClearAccessEPCList();
