@@ -343,9 +343,9 @@ Partial Public Class UM800L
                     End If
                     iMinValue = iMaxValue - 1
                 Loop
-                ' Only a scan whose last step succeeded is cached and restored, keyed by firmware
-                ' version. An empty result leaves m_iLastSensitivitys as Nothing, so the next call
-                ' scans again.
+                ' Only a scan whose last step succeeded is cached, keyed by firmware version. An
+                ' empty result leaves m_iLastSensitivitys as Nothing, so the next call scans
+                ' again.
                 If bResult Then
                     With oSensitivityList
                         If .Count > 0 Then
@@ -356,12 +356,12 @@ Partial Public Class UM800L
                         End If
                     End With
                     m_szLastSensitivityDeviceInfo = szFWVer
+                End If
 
-                    ' Puts back the sensitivity found before the scan, with one retry.
+                ' Puts back the sensitivity found before the scan, with one retry.
+                bResult = SetSensitivity(iOriginValue, False, iMaxValue)
+                If Not bResult Then
                     bResult = SetSensitivity(iOriginValue, False, iMaxValue)
-                    If Not bResult Then
-                        bResult = SetSensitivity(iOriginValue, False, iMaxValue)
-                    End If
                 End If
             End If
         End If
@@ -483,11 +483,12 @@ Partial Public Class UM800L
 
         iGValue = -1
         If (ReadRegister(10, bRegA)) AndAlso (ReadRegister(19, bReg13)) Then
-            If (bRegA = 0) Or (bReg13 = 0) Then iGValue = 0
+            If (bRegA = 0) Or (bReg13 = 0) Then
+                iGValue = 0
             ' An upper nibble of 5 in register 19 selects the first table, and the low three bits
             ' of register 10 index it. For example, &H5A and &H02 give 90. The function returns -1
             ' only when a register read fails.
-            If (bReg13 And MASK_REG19) = &H50 Then
+            ElseIf (bReg13 And MASK_REG19) = &H50 Then
                 Select Case bRegA And MASK_REG10
                     Case 0 : iGValue = 26
                     Case 1 : iGValue = 10
