@@ -1131,6 +1131,7 @@ Public Class DeviceDataSource
                                         bNotBitMask = (&HFF - bBitMask)
 
                                         bValueAtCurrentBit = (m_bRegisters(iSrcIndex) And bNotBitMask) Or ((value(nByteIndex) >> (nEndBitIndex And 7)) And bBitMask)
+                                        If m_bRegisters(iSrcIndex) <> bValueAtCurrentBit Then bIsValueChanged = True
                                         m_bRegisters(iSrcIndex) = bValueAtCurrentBit
 
                                         nBitCount = 0
@@ -1138,6 +1139,7 @@ Public Class DeviceDataSource
                                     Else
 
                                         bValueAtCurrentBit = (m_bRegisters(iSrcIndex) And bNotBitMask) Or ((value(nByteIndex) >> (nEndBitIndex And 7)))
+                                        If m_bRegisters(iSrcIndex) <> bValueAtCurrentBit Then bIsValueChanged = True
                                         m_bRegisters(iSrcIndex) = bValueAtCurrentBit
 
                                         nBitCount = nBitCount - iIndexBitIndex
@@ -1491,6 +1493,8 @@ Public Class DeviceDataSource
 
                 Array.Copy(bByte, 0, m_bRegisters, Index, Count)
                 bByte = Nothing
+
+                FireOnValueChanged()
 
             Catch ex As Exception
 
