@@ -1868,7 +1868,7 @@ Namespace CYTEREN.UHF
             Dim iReadLen As Integer
             iReadLen = 0
             If Nothing Is bBuffer Then Return iReadLen
-            If (iLength - iOffset) > bBuffer.Length Then iLength = bBuffer.Length - iOffset
+            If (iLength + iOffset) > bBuffer.Length Then iLength = bBuffer.Length - iOffset
             If 0 >= iLength Then Return iReadLen
             ReDim bBuff(0 To iLength - 1)
 
@@ -1898,7 +1898,7 @@ Namespace CYTEREN.UHF
             Dim iReadLen As Integer
             iReadLen = 0
             If Nothing Is bBuffer Then Return iReadLen
-            If (iLength - iOffset) > bBuffer.Length Then iLength = bBuffer.Length - iOffset
+            If (iLength + iOffset) > bBuffer.Length Then iLength = bBuffer.Length - iOffset
             If 0 >= iLength Then Return iReadLen
             ReDim bBuff(0 To iLength - 1)
             iReadLen = m_hHIDIOLib.ReadCtrl( _
@@ -2060,7 +2060,7 @@ Namespace CYTEREN.UHF
             Dim iWriteLen As Integer
             iWriteLen = 0
             If Nothing Is bBuffer Then Return iWriteLen
-            If (iLength - iOffset) > bBuffer.Length Then iLength = bBuffer.Length - iOffset
+            If (iLength + iOffset) > bBuffer.Length Then iLength = bBuffer.Length - iOffset
             If 0 >= iLength Then Return iWriteLen
 
             If m_bIsHIDControlMode Then
@@ -2088,7 +2088,7 @@ Namespace CYTEREN.UHF
             Dim iWriteLen As Integer
             iWriteLen = 0
             If Nothing Is bBuffer Then Return iWriteLen
-            If (iLength - iOffset) > bBuffer.Length Then iLength = bBuffer.Length - iOffset
+            If (iLength + iOffset) > bBuffer.Length Then iLength = bBuffer.Length - iOffset
             If 0 >= iLength Then Return iWriteLen
 
             bWriteOK = m_hHIDIOLib.WriteCtrl( _
@@ -2639,7 +2639,7 @@ Namespace CYTEREN.UHF
                                                     bResults, _
                                                     0, _
                                                     bResults.Length)
-                                                If iReadLen >= iDataLen Then
+                                                If iReadLen >= bCmdByte(1) Then
                                                     Exit While 'with response data
                                                 End If
                                             End If
