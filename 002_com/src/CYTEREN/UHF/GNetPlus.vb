@@ -892,7 +892,7 @@ Public Class GNetPlus
 
                     If iWrites > 0 Then
                         If (Me.CommMonitorType And (CommMonitorTypeConstants.comMonitorRAW)) <> 0 Then
-                            RaiseEvent OnMonitor(Me, (CommMonitorTypeConstants.comMonitorRAW), (CommMonitorEventConstants.comEvOutput), bBuffer)
+                            RaiseEvent OnMonitor(Me, (CommMonitorTypeConstants.comMonitorRAW), (CommMonitorEventConstants.comEvOutput), bOut)
                         End If
                     End If
 
@@ -1251,6 +1251,7 @@ Public Class GNetPlus
 
             If Not m_bIsSendCMD Then
                 m_bIsSendCMD = True
+                m_iGNetCMDMode = m_iGNetCMDMode Or GNetCMDModeConstants.GNetCMD_GNet
                 m_bIsCancel = False
 
                 Try
@@ -1351,6 +1352,7 @@ Public Class GNetPlus
                     End If
                 End If
 
+                m_iGNetCMDMode = m_iGNetCMDMode And GNetCMDModeConstants.GNetCMD_GNet_Mask
                 m_bIsSendCMD = False
             End If
 
@@ -1969,6 +1971,8 @@ Public Class GNetPlus
             End Try
 
         Loop
+
+        m_oAppExitToSetWaitHandle.Remove(oReceiveThreadWait)
 
         With oReceiveThreadWait.SafeWaitHandle
             If Not .IsClosed AndAlso Not .IsInvalid Then
@@ -2682,6 +2686,7 @@ Public Class GNetPlus
             bReply = Nothing
             If GetReplyValue(bReply) Then
                 If (bReply IsNot Nothing) AndAlso (bReply.Length > 0) Then
+                    Dim iReplyLength As Integer = bReply.Length
                     If bReply.Length < 4 Then
                         ReDim Preserve bReply(3)
                     End If
@@ -2689,7 +2694,7 @@ Public Class GNetPlus
                     ' the lowest byte. Example: reply 01 40 gives 0x4001 = 16385 and a package
                     ' size of 0x40 = 64.
                     Polling = BitConverter.ToInt32(bReply, 0)
-                    If bReply.Length >= 2 Then
+                    If iReplyLength >= 2 Then
                         iDataLength = bReply(1)
                     End If
                 End If
@@ -3314,7 +3319,7 @@ Public Class GNetPlus
 
     ''' <summary>
     ''' Recomputes LastErrorCode from one stored reply: OK or LOSTBYTE for an ACK, the NAK error
-    ''' code unmasked (ErrorCodeLength is not applied here), UNKNOWN otherwise.
+    ''' code cut to ErrorCodeLength bytes as the query does, UNKNOWN otherwise.
     ''' </summary>
     Private Function m_bCheckLostByte(ByVal oGNetBuffer As GNetBuffer, ByVal bResult As Boolean) As Boolean
         With oGNetBuffer
@@ -3329,6 +3334,7 @@ Public Class GNetPlus
                 Case GNET_NAK
                     Dim iError As Integer
                     .GNetCopyTo(iError)
+                    iError = iError And m_iErrorCodeMask
                     m_iGNetErrorCode = CType(iError, GNetErrorConstants)
 
                 Case Else
