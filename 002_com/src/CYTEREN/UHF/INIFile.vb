@@ -269,15 +269,11 @@ Namespace CYTEREN.UHF
                                     Do
                                         k = InStr(j + 1, szCompareName, """")
                                         If k > j Then
-                                            If k = j + 1 Then
+                                            If Mid(szCompareName, k + 1, 1) = """" Then
                                                 j = k + 1
                                             Else
-                                                If j = 1 Then
-                                                    j = k
-                                                Else
-                                                    szCompareName = Mid(szCompareName, 2, k - 2).Replace("""""", """")
-                                                    Exit Do
-                                                End If
+                                                szCompareName = Mid(szCompareName, 2, k - 2).Replace("""""", """")
+                                                Exit Do
                                             End If
                                         End If
                                     Loop While k > 0
@@ -492,6 +488,7 @@ Namespace CYTEREN.UHF
                 ' temp file is deleted and this call leaves the original as it was.
                 If bIsSuccess Then
                     bIsSuccess = oTempFile.Rename(m_oTextFile.FullPath, True)
+                    m_bIsFileChanged = True
                 Else
                     Try
                         System.IO.File.Delete(oTempFile.FullPath)
@@ -785,15 +782,11 @@ Namespace CYTEREN.UHF
                                 Do
                                     k = InStr(j + 1, szKeyValue, """")
                                     If k > j Then
-                                        If k = j + 1 Then
+                                        If Mid(szKeyValue, k + 1, 1) = """" Then
                                             j = k + 1
                                         Else
-                                            If j = 1 Then
-                                                j = k
-                                            Else
-                                                szKeyValue = Mid(szKeyValue, 2, k - 2).Replace("""""", """")
-                                                Exit Do
-                                            End If
+                                            szKeyValue = Mid(szKeyValue, 2, k - 2).Replace("""""", """")
+                                            Exit Do
                                         End If
                                     End If
                                 Loop While k > 0
@@ -917,6 +910,7 @@ Namespace CYTEREN.UHF
                 For i = 0 To ocInIFiles.Count - 1
                     szFoundFilePath = ocInIFiles.Item(i)
                     oINIFile = New INIFile(szFoundFilePath, bIsINIDefaultANSIEncoding)
+                    If oINIFile.m_oFileWatcher IsNot Nothing Then oINIFile.m_oFileWatcher.Dispose()
                     If oINIFile.GetKeyValue(szFindKey, szCompareValue, Nothing, szSection) Then
                         ' A value matches either whole, ignoring case, or as one trimmed entry of
                         ' a delimited list, with case. Example: finding "B" in "A, B,C" takes
@@ -938,7 +932,7 @@ Namespace CYTEREN.UHF
                                 If iEndIndex = 0 Then
                                     iEndIndex = szCompareValue.Length + 1
                                 Else
-                                    iDelimiterIndex = iDelimiterIndex + 1
+                                    iDelimiterIndex = InStr(iDelimiterIndex + 1, szCompareValue, szFindValue)
                                 End If
                                 If iStartIndex > 0 AndAlso StrComp(Trim(Mid(szCompareValue, iStartIndex, iEndIndex - iStartIndex)), szFindValue, CompareMethod.Binary) = 0 Then
                                     bIsFound = True
