@@ -129,7 +129,7 @@ Public Class IPAddressBook
                 Dim oValue As String
                 With m_oCommPort
                     oValue = .Name
-                    If szAddress Is Nothing Then
+                    If oValue Is Nothing Then
                         oValue = Nothing
                         If .IP IsNot Nothing Then oValue = .IP.ToString
                     End If
@@ -173,7 +173,7 @@ Public Class IPAddressBook
                 ' The column is updated only when the port differs from the current one.
                 If value <> m_oCommPort.Port Then
                     m_oCommPort.Port = value
-                    SubItems(ITEM_IDX_PORT).Text = value.ToString
+                    SubItems(ITEM_IDX_PORT).Text = m_oCommPort.Port.ToString
                 End If
             End Set
         End Property
