@@ -26,7 +26,7 @@ Public Class MSComm
     ''' <summary>
     ''' Guards opening, closing, reading, writing and buffer changes on m_oSerialPort.
     ''' </summary>
-    Private ReadOnly SerialPortSyncLock As String = "SerialPortSyncLock"
+    Private ReadOnly SerialPortSyncLock As String = New String("SerialPortSyncLock".ToCharArray())
 
     ''' <summary>
     ''' One enumerated COM port, fixed once built. PortClass holds the derived class name that
@@ -532,7 +532,7 @@ Public Class MSComm
                         Dim bIsPortOpen As Boolean
                         bIsPortOpen = .IsOpen
                         ' SerialPort rejects ReadBufferSize changes while open, so the port is
-                        ' closed, resized and reopened. Errors are swallowed and can leave the
+                        ' closed, resized and reopened. Errors reach the caller and can leave the
                         ' port closed.
                         If (bIsPortOpen) Then
                             .Close()
@@ -543,6 +543,7 @@ Public Class MSComm
                         End If
                     End With
                 Catch ex As Exception
+                    Throw
                 End Try
             End SyncLock
         End Set
@@ -982,7 +983,7 @@ Public Class MSComm
     Public Function IsMyCommPort(szPortName As String) As Boolean Implements IMSComm.IsMyCommPort
         Dim bResult As Boolean = False
         Dim iPortNumber As Int32 = Me.m_oPortsExistStatus.ToPortNumber(szPortName)
-        If (0 > iPortNumber) Then
+        If (0 >= iPortNumber) Then
             'It is not my port.
         Else
             bResult = True
@@ -1008,6 +1009,16 @@ Public Class MSComm
         End With
         Return iIndex
     End Function
+
+    ''' <summary>
+    ''' Closes a registry key if one is held and clears the reference.
+    ''' </summary>
+    Private Shared Sub CloseKey(ByRef oKey As RegistryKey)
+        If oKey IsNot Nothing Then
+            oKey.Close()
+            oKey = Nothing
+        End If
+    End Sub
 
     ''' <summary>
     ''' Reads the registry for COM ports and returns them sorted by port number, one entry per
@@ -1068,6 +1079,7 @@ Public Class MSComm
                 For iSvcIndex = 0 To UBound(sSvcNames)
 
                     'Open regedit Services Enum path to get details of all connected COMport
+                    CloseKey(oOpenKey)
                     oOpenKey = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\" & sSvcNames(iSvcIndex) & "\Enum")
 
                     If Not oOpenKey Is Nothing Then
@@ -1086,7 +1098,7 @@ Public Class MSComm
                     For iKeyPos = 0 To iSvcOpenKeyValueCnt - 1
                         szSvcOpenKeyValueName = oOpenKey.GetValue(iKeyPos)
 
-                        oRegLM_SvcEnum = Nothing
+                        CloseKey(oRegLM_SvcEnum)
 
                         'Just add a new SvcEnumeration key, if it doesn't in list.
                         'The flag will be check for every connected COM port.
@@ -1131,11 +1143,12 @@ Public Class MSComm
                                     szIDHardware = Join(CType(oRegLM_SvcEnum.GetValue("HardwareID"), String()), vbNullChar)
                                     sSvcDeviceName = Trim(oRegLM_SvcEnum.GetValue("Service"))
 
+                                    CloseKey(oRegLM_SvcEnum)
                                     oRegLM_SvcEnum = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Enum\" & szSvcOpenKeyValueName & "\Device Parameters")
                                     ' A missing "Device Parameters" key throws here, and the catch
                                     ' then skips the device.
                                     szPortName = oRegLM_SvcEnum.GetValue("PortName")
-                                    oRegLM_SvcEnum = Nothing
+                                    CloseKey(oRegLM_SvcEnum)
                                 End If
                             Catch ex As Exception
                                 szPortName = Nothing
@@ -1231,7 +1244,7 @@ Public Class MSComm
                                 Next
                             End If
 
-                            oRegLM_SvcEnum = Nothing
+                            CloseKey(oRegLM_SvcEnum)
                             If szPortName IsNot Nothing AndAlso szPortName.StartsWith("COM") Then
                                 ' "COM12" gives 12 through implicit conversion of the text after
                                 ' "COM".
@@ -1249,6 +1262,8 @@ Public Class MSComm
                         End If
                     Next
                 Next
+                CloseKey(oRegLM_SvcEnum)
+                CloseKey(oOpenKey)
 
                 sSvcNames = Nothing
 
