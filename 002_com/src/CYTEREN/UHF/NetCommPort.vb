@@ -83,16 +83,16 @@ Namespace CYTEREN.UHF
         '/* ---------------------------------------------------------------------------------------- Construct For Listen 0.0.0.0:1001 */
         Public Sub New(ByVal iNetworkInterfaceIndex As Integer, ByVal iPort As Integer, ByVal iProtocol As ProtocolType)
             ' Listen mode is marked by the interface index, not by the address; these listen
-            ' constructors store the loopback address.
-            Me.New(iNetworkInterfaceIndex, Nothing, System.Net.IPAddress.Loopback, iPort, Nothing, iProtocol)
+            ' constructors store IPAddress.Any.
+            Me.New(iNetworkInterfaceIndex, Nothing, System.Net.IPAddress.Any, iPort, Nothing, iProtocol)
         End Sub
 
         Public Sub New(ByVal iPort As Integer, ByVal iProtocol As ProtocolType)
-            Me.New(INTERFACE_INDEX_ALL, Nothing, System.Net.IPAddress.Loopback, iPort, Nothing, iProtocol)
+            Me.New(INTERFACE_INDEX_ALL, Nothing, System.Net.IPAddress.Any, iPort, Nothing, iProtocol)
         End Sub
 
         Public Sub New(ByVal iProtocol As ProtocolType)
-            Me.New(INTERFACE_INDEX_ALL, Nothing, System.Net.IPAddress.Loopback, DEFAULT_PORT, Nothing, iProtocol)
+            Me.New(INTERFACE_INDEX_ALL, Nothing, System.Net.IPAddress.Any, DEFAULT_PORT, Nothing, iProtocol)
         End Sub
         '/* ---------------------------------------------------------------------------------------- Construct For Connect 127.0.0.1:1001 */
         Public Sub New(ByVal oIPAddress As System.Net.IPAddress, ByVal iPort As Integer, ByVal iProtocol As ProtocolType)
@@ -282,7 +282,7 @@ Namespace CYTEREN.UHF
                     ' port compared with Nothing gives -1.
                     iResult = CInt(oPortA.Protocol) - CInt(oPortB.Protocol)
                     If iResult = 0 Then
-                        iResult = oPortA.NetworkInterfaceIndex - oPortB.NetworkInterfaceIndex
+                        iResult = oPortA.NetworkInterfaceIndex.CompareTo(oPortB.NetworkInterfaceIndex)
                         If iResult = 0 Then
                             iResult = oPortA.Port - oPortB.Port
                             If iResult = 0 Then
