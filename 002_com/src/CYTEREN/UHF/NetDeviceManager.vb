@@ -287,6 +287,7 @@ Public Class NetDeviceManager
         Dim oDevice As NetDeviceInfo
         Dim bIsExists As Boolean = False
 
+        SyncLock m_oDeviceList
         If m_oDeviceList IsNot Nothing Then
             For Each oDevice In m_oDeviceList
                 ' Devices are matched by ID only. The stored entry is replaced by the new one,
@@ -313,6 +314,10 @@ Public Class NetDeviceManager
         If Not bIsExists Then
             '新的設備
             m_oDeviceList.Add(e.DeviceInfo)
+        End If
+        End SyncLock
+
+        If Not bIsExists Then
             Try
                 ' Handler exceptions are caught so the receive callback that raised this event
                 ' goes on to post its next read.
@@ -529,7 +534,8 @@ Public Class NetDeviceManager
                 ' This is checked again inside the lock because Stop disposes the timer and clears
                 ' this field under the same lock.
                 If m_oSearchTimer IsNot Nothing Then
-                    m_oSearchTimer.Change(SEARCH_DEVICE_INTERVAL, m_iSearchInterval)
+                    m_oSearchTimer.Dispose()
+                    m_oSearchTimer = New Threading.Timer(m_oSearchTimerHandler, New TimerSearchArgs(Me), SEARCH_DEVICE_INTERVAL, m_iSearchInterval)
                 End If
             End SyncLock
         End If
@@ -1232,7 +1238,7 @@ Public Class NetDeviceManager
                                 ' ReuseAddress lets several sockets bind port 65535 at once, one
                                 ' per interface. EnableBroadcast is needed for SendTo to the
                                 ' broadcast address.
-                                .SetSocketOption(SocketOptionLevel.IP, SocketOptionName.ReuseAddress, True)
+                                .SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
                                 .Bind(Me.BindIPEndpoint)
                                 .EnableBroadcast = True
                             End With
