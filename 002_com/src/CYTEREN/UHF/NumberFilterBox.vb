@@ -52,10 +52,11 @@ Public Class NumberFilterBox
 
         iMaxLength = m_iMaxLength
 
-        ' Only the local copy falls back to 32. m_iMaxLength keeps the given value and is still
-        ' used for m_dblCharWidth.
+        ' Values below 2 fall back to 32. m_iMaxLength takes the same value, so m_dblCharWidth and
+        ' the clamps match the ruler.
         If (iMaxLength < 2) Then
             iMaxLength = &H20
+            m_iMaxLength = iMaxLength
         End If
 
         szNumber = m_szNumber
