@@ -55,7 +55,8 @@ Public Class TCPClientComm
         If oTcpClient IsNot Nothing Then
             m_oComm = oTcpClient.Client
             Me.m_oCommPort = NetCommPort.Parse("TCP:" + m_oComm.RemoteEndPoint.ToString)
-            m_oDelayDoConnectTimer = New Threading.Timer(m_oDelayDoConnectHandler, Nothing, 0, 100)
+            m_oDelayDoConnectTimer = New Threading.Timer(m_oDelayDoConnectHandler, Nothing, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
+            m_oDelayDoConnectTimer.Change(0, 100)
         End If
     End Sub
 
@@ -80,7 +81,7 @@ Public Class TCPClientComm
     End Sub
 
     Private m_oComm As Socket = Nothing
-    Private m_szCommLock As String = "Comm"
+    Private m_szCommLock As String = New String("Comm".ToCharArray())
     Private m_oCommPort As New NetCommPort(IPAddress.Any, ProtocolType.Tcp)
     Private Shared m_bCheckConnectionBuffer(0) As Byte
     Private m_oEndConnect As AsyncCallback = Nothing
@@ -266,6 +267,7 @@ Public Class TCPClientComm
             End With
         Catch ex As Exception
             fireOnError("TCPClientComm.AsyncOpen:Connect()", ex)
+            fireOnConnectStatusChanged(ConnectStatusConstants.Disconnect)
         End Try
         Return oResult
     End Function
@@ -334,6 +336,9 @@ Public Class TCPClientComm
                                 .m_oCommPort = oInfo.CommPort
                             End SyncLock
                             .doConnect()
+                        Else
+                            oNewComm.Close()
+                            .fireOnConnectStatusChanged(ConnectStatusConstants.Disconnect)
                         End If
                     End If
                 End If
@@ -477,7 +482,7 @@ Public Class TCPClientComm
     End Property
 
     Private m_bIsConnectionChecking As Boolean
-    Private TimerCheckConnectionSyncObject As String = "TimerCheckConnection"
+    Private TimerCheckConnectionSyncObject As String = New String("TimerCheckConnection".ToCharArray())
 
     Private Sub EndAsyncDisconnect(ByVal ar As IAsyncResult)
         With Me
@@ -540,7 +545,7 @@ Public Class TCPClientComm
                 If oComm IsNot Nothing Then
                     oComm.BeginReceive(.m_bCommReceiveBuffer, 0, .m_bCommReceiveBuffer.Length, _
                             SocketFlags.None, .m_oEndReceive, _
-                            Nothing)
+                            oComm)
                 End If
             Catch ex As SocketException
                 .CloseAndReOpen()
@@ -552,13 +557,14 @@ Public Class TCPClientComm
     End Sub
 
     ''' <summary>
-    ''' Always reissues beginRead at the end, even after an error. This keeps exactly one receive
-    ''' pending for as long as a socket exists.
+    ''' Reissues beginRead at the end, even after an error, when the completed receive belongs to
+    ''' the current socket and did not end with zero bytes. This keeps at most one receive pending.
     ''' </summary>
     Private Sub EndAsyncReceive(ByVal ar As IAsyncResult)
         With Me
+            Dim oComm As Socket = TryCast(ar.AsyncState, Socket)
+            Dim bIsReadAgain As Boolean = True
             Try
-                Dim oComm As Socket = .m_oComm
                 If oComm IsNot Nothing Then
                     With oComm
                         If .Connected Then
@@ -574,6 +580,8 @@ Public Class TCPClientComm
                                 appendReceiveDataToBuffer(iBytesToReceive, bBuffer)
                                 fireOnReceive(iBytesToReceive, bBuffer)
                                 m_bIsClosePortTest = False
+                            Else
+                                bIsReadAgain = False
                             End If
                         End If
                     End With
@@ -584,12 +592,12 @@ Public Class TCPClientComm
             Catch ex As Exception
                 .fireOnError("TCPClientComm.EndAsyncConnect:EndAsyncReceive()", ex)
             End Try
-            .beginRead()
+            If bIsReadAgain AndAlso oComm Is .m_oComm Then .beginRead()
         End With
     End Sub
 
     ''' <summary>
-    ''' Returns -1 for a null buffer, a negative length or an exception. A length of 0 returns 0
+    ''' Returns -1 for a null buffer, a negative length, no socket or an exception. A length of 0 returns 0
     ''' without sending. BeginSend uses bBuffer asynchronously, so the caller must not change it
     ''' until the send completes.
     ''' </summary>
@@ -603,6 +611,8 @@ Public Class TCPClientComm
                         Dim oComm As Socket = .m_oComm
                         If oComm IsNot Nothing Then
                             oComm.BeginSend(bBuffer, iOffset, iLength, SocketFlags.None, .m_oEndSend, Nothing)
+                        Else
+                            Return -1
                         End If
                         ' Only the most recent requested length is kept. OutBufferCount reports
                         ' this value.
@@ -638,6 +648,8 @@ Public Class TCPClientComm
         SyncLock Me.m_oEndReceive
             If m_iRxBufferCount > 0 Then
                 If iLength = 0 OrElse iLength > m_iRxBufferCount Then iLength = m_iRxBufferCount
+            Else
+                iLength = 0
             End If
         End SyncLock
         If iLength > 0 Then
@@ -925,6 +937,7 @@ Public Class TCPClientComm
             ' Sizes below 4096 are raised to 4096. Buffered bytes are kept when the size changes.
             If value < 4096 Then value = 4096
             If value <> Me.m_bRxBuffer.Length Then ReDim Preserve m_bRxBuffer(0 To value - 1)
+            If m_iRxBufferCount > value Then m_iRxBufferCount = value
         End Set
     End Property
 
