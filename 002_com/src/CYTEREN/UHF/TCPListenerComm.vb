@@ -39,7 +39,7 @@ Namespace CYTEREN.UHF
         ''' </summary>
         Private m_iListenStatus As ListenStatusConstants = ListenStatusConstants.Idle
         Private m_oComm As TcpListener = Nothing
-        Private m_szCommLock As String = "Comm"
+        Private m_szCommLock As String = New String("Comm".ToCharArray())
         Private m_szListenWith As String = Nothing
 
         ''' <summary>
@@ -177,19 +177,27 @@ Namespace CYTEREN.UHF
                 ' After the listener is stopped, EndAcceptTcpClient throws. That lands in the
                 ' Catch, is reported through OnError, and no new accept is armed.
                 Dim oTcpClient As TCPClientComm = NewTCPClient(oComm.EndAcceptTcpClient(ar))
-                m_oTCPClientList.Add(oTcpClient)
-                With oTcpClient
-                    AddHandler .OnError, m_oOnErrorHandler
-                    AddHandler .OnComm, m_oOnCommEventHandler
-                    AddHandler .OnPort, m_oOnPortEventHandler
-                    AddHandler .OnReceive, m_oOnReceiveHandler
-                    AddHandler .OnConnectStatusChanged, m_oOnConnectStatusChangedHandler
+                SyncLock m_szCommLock
+                    If (oComm IsNot m_oComm) OrElse (Not oComm.Server.IsBound) Then
+                        ' The listener was closed while this client was being accepted.
+                        oTcpClient.Close()
+                        Return
+                    End If
 
-                    ' The buffer-size setters only reach clients already in the list, so each new
-                    ' client takes the current sizes here.
-                    .InBufferSize = m_iInBufferSize
-                    .OutBufferSize = m_iOutBufferSize
-                End With
+                    m_oTCPClientList.Add(oTcpClient)
+                    With oTcpClient
+                        AddHandler .OnError, m_oOnErrorHandler
+                        AddHandler .OnComm, m_oOnCommEventHandler
+                        AddHandler .OnPort, m_oOnPortEventHandler
+                        AddHandler .OnReceive, m_oOnReceiveHandler
+                        AddHandler .OnConnectStatusChanged, m_oOnConnectStatusChangedHandler
+
+                        ' The buffer-size setters only reach clients already in the list, so each new
+                        ' client takes the current sizes here.
+                        .InBufferSize = m_iInBufferSize
+                        .OutBufferSize = m_iOutBufferSize
+                    End With
+                End SyncLock
 
                 ' The next accept is armed before OnPort is raised, so a slow handler does not
                 ' delay further connections.
@@ -216,9 +224,16 @@ Namespace CYTEREN.UHF
                         For i = 0 To .Count - 1
                             With .Item(i)
                                 .Close()
+                                RemoveHandler .OnError, m_oOnErrorHandler
+                                RemoveHandler .OnComm, m_oOnCommEventHandler
+                                RemoveHandler .OnPort, m_oOnPortEventHandler
+                                RemoveHandler .OnReceive, m_oOnReceiveHandler
+                                RemoveHandler .OnConnectStatusChanged, m_oOnConnectStatusChangedHandler
                             End With
                         Next
+                        .Clear()
                     End With
+                    m_oTCPClient = Nothing
 
                     iListenStatus = ListenStatusConstants.Idle
                 End SyncLock
@@ -259,6 +274,8 @@ Namespace CYTEREN.UHF
                         If (iLength = 0) OrElse (iLength > iBytesToRead) Then
                             iLength = iBytesToRead
                         End If
+                    Else
+                        iLength = 0
                     End If
                 End With
 
@@ -429,18 +446,20 @@ Namespace CYTEREN.UHF
 
             If (oTCPClient Is Nothing) OrElse (oTCPClient.InBufferCount = 0) Then
                 Dim i As Integer
-                With m_oTCPClientList
-                    For i = 0 To .Count - 1
-                        If (.Item(i).InBufferCount > 0) Then
-                            oTCPClient = .Item(i)
-                            Exit For
-                        End If
-                    Next
+                SyncLock m_szCommLock
+                    With m_oTCPClientList
+                        For i = 0 To .Count - 1
+                            If (.Item(i).InBufferCount > 0) Then
+                                oTCPClient = .Item(i)
+                                Exit For
+                            End If
+                        Next
 
-                    If (oTCPClient Is Nothing) AndAlso (.Count > 0) Then
-                        oTCPClient = .Item(0)
-                    End If
-                End With
+                        If (oTCPClient Is Nothing) AndAlso (.Count > 0) Then
+                            oTCPClient = .Item(0)
+                        End If
+                    End With
+                End SyncLock
             End If
 
             Return oTCPClient
@@ -459,11 +478,13 @@ Namespace CYTEREN.UHF
                 ' ignored.
                 If (Value = 0) Then
                     Dim i As Integer
-                    With m_oTCPClientList
-                        For i = 0 To .Count - 1
-                            .Item(i).InBufferCount = Value
-                        Next
-                    End With
+                    SyncLock m_szCommLock
+                        With m_oTCPClientList
+                            For i = 0 To .Count - 1
+                                .Item(i).InBufferCount = Value
+                            Next
+                        End With
+                    End SyncLock
                 End If
             End Set
         End Property
@@ -482,11 +503,13 @@ Namespace CYTEREN.UHF
                 m_iInBufferSize = Value
 
                 Dim i As Integer
-                With m_oTCPClientList
-                    For i = 0 To .Count - 1
-                        .Item(i).InBufferSize = Value
-                    Next
-                End With
+                SyncLock m_szCommLock
+                    With m_oTCPClientList
+                        For i = 0 To .Count - 1
+                            .Item(i).InBufferSize = Value
+                        Next
+                    End With
+                End SyncLock
             End Set
         End Property
 
@@ -591,11 +614,13 @@ Namespace CYTEREN.UHF
                 m_iOutBufferSize = Value
 
                 Dim i As Integer
-                With m_oTCPClientList
-                    For i = 0 To .Count - 1
-                        .Item(i).OutBufferSize = Value
-                    Next
-                End With
+                SyncLock m_szCommLock
+                    With m_oTCPClientList
+                        For i = 0 To .Count - 1
+                            .Item(i).OutBufferSize = Value
+                        Next
+                    End With
+                End SyncLock
             End Set
         End Property
 
@@ -605,14 +630,16 @@ Namespace CYTEREN.UHF
         ''' </summary>
         Public Function Write(ByVal bBuffer() As Byte, ByVal iOffset As Integer, ByVal iLength As Integer) As Integer Implements IMSComm.Write
             Dim iNumberOfBytesWrite As Integer, totalNumberOfBytesWrite As Integer = 0
-            With m_oTCPClientList
-                For i As Integer = 0 To .Count - 1
-                    iNumberOfBytesWrite = .Item(i).Write(bBuffer, iOffset, iLength)
-                    If (iNumberOfBytesWrite > totalNumberOfBytesWrite) Then
-                        totalNumberOfBytesWrite = iNumberOfBytesWrite
-                    End If
-                Next
-            End With
+            SyncLock m_szCommLock
+                With m_oTCPClientList
+                    For i As Integer = 0 To .Count - 1
+                        iNumberOfBytesWrite = .Item(i).Write(bBuffer, iOffset, iLength)
+                        If (iNumberOfBytesWrite > totalNumberOfBytesWrite) Then
+                            totalNumberOfBytesWrite = iNumberOfBytesWrite
+                        End If
+                    Next
+                End With
+            End SyncLock
 
             Return totalNumberOfBytesWrite
         End Function
