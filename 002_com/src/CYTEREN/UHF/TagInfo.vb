@@ -256,6 +256,7 @@ Public Class TagInfo
       ' Nothing.
       iEPCsLength = Gen2.GetPCEPCByteLength(bXEPCs(0))
       If iXEPCsLength > iEPCsLength Then
+        bIsXEPCWithTID = True
         iTIDsLength = iXEPCsLength - iEPCsLength
         bTIDs = New Byte(iTIDsLength - 1) {}
         Array.Copy(bXEPCs, iEPCsLength, bTIDs, 0, iTIDsLength)
