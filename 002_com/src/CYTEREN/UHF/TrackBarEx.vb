@@ -188,7 +188,11 @@ Public Class TrackBarEx(Of ItemValueType)
                         End If
                     Else
                         With m_oTrackBar
-                            .Value = .Minimum
+                            If m_iSortOrder = System.Windows.Forms.SortOrder.Descending Then
+                                .Value = .Minimum
+                            Else
+                                .Value = .Maximum
+                            End If
                         End With
                     End If
                 End If
