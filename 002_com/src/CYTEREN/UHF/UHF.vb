@@ -728,7 +728,7 @@ Public Class UHF
 
             ' The scan is started by command only for AlwaysScan. With the other sources, the
             ' device waits for its input or sensor.
-            If _commandTrigger = True Then
+            If bResult = True AndAlso _commandTrigger = True Then
                 bResult = _um800l.Trigger(0, UM800L.TriggerActionConstants.Start)
             End If
         End If
@@ -998,6 +998,10 @@ Public Class UHF
         Dim bIsValid As Boolean = False
         Dim counter As Integer = 0
         Dim shortValue As Integer = GetUM800LRegister(0)
+
+        If shortValue = REGISTER_ERROR_VALUE Then
+            Return REGISTER_ERROR_VALUE
+        End If
 
         ' A stored 0 reads as 27. Values still outside 1 to 27 after that are clamped and written
         ' back permanently.
