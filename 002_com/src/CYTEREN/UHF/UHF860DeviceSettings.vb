@@ -57,8 +57,8 @@ Public Class UHF860DeviceSettings
     Inherits ValueConverterBase
 
     Public Overrides Function ToOriginal(ByVal Value As Byte) As Byte
-      ' Only a Value of 0 avoids the clamp to 0, so this overload always yields 0.
-      Return ((ToOriginal(CInt(Value)) And Byte.MaxValue))
+      ' The low byte is read as a signed value, so 242 becomes -14.
+      Return ((ToOriginal((CInt(Value) Xor 128) - 128) And Byte.MaxValue))
     End Function
 
     Public Overrides Function ToValue(ByVal RegisterValue As Byte) As Byte
