@@ -904,7 +904,7 @@ Public MustInherit Class UHFDeviceSettingsBase
                         iCount = vAddressList.Count
                         If iCount > 0 Then iTotal = iLength * iCount
                     End If
-                    If value.Length <> iLength Then ReDim Preserve value(0 To iTotal - 1)
+                    If value.Length <> iTotal Then ReDim Preserve value(0 To iTotal - 1) Else value = CType(value.Clone(), Byte())
                     If Me.ValueInfo.IsBigEndian Then Array.Reverse(value)
                     ' Mirror of the getter: the already-reversed buffer is cut into Length-byte
                     ' parts. The first part goes to the element offset and the rest go to the
@@ -967,14 +967,14 @@ Public MustInherit Class UHFDeviceSettingsBase
                 Dim iValue As Short = BitConverter.ToInt16(vData, 0)
                 iValue = CShort(Me.ValueConverter.ToValue(CInt(iValue)))
                 With Me.ValueInfo
-                    If iValue < .MinValue OrElse iValue > .MaxValue Then iValue = CShort(.DefaultValue And &HFFFFL)
+                    If iValue < .MinValue OrElse iValue > .MaxValue Then iValue = CShort(((.DefaultValue And &HFFFFL) Xor &H8000L) - &H8000L)
                 End With
                 Return iValue
             End Get
             Set(ByVal value As Short)
                 Dim vData As Byte()
                 With Me.ValueInfo
-                    If value < .MinValue OrElse value > .MaxValue Then value = CShort(.DefaultValue And &HFFFFL)
+                    If value < .MinValue OrElse value > .MaxValue Then value = CShort(((.DefaultValue And &HFFFFL) Xor &H8000L) - &H8000L)
                 End With
                 value = CShort(Me.ValueConverter.ToOriginal(CInt(value)))
                 vData = BitConverter.GetBytes(value)
@@ -990,14 +990,14 @@ Public MustInherit Class UHFDeviceSettingsBase
                 Dim iValue As Integer = BitConverter.ToInt32(vData, 0)
                 iValue = Me.ValueConverter.ToValue(iValue)
                 With Me.ValueInfo
-                    If iValue < .MinValue OrElse iValue > .MaxValue Then iValue = CInt(.DefaultValue And &HFFFFFFFFL)
+                    If iValue < .MinValue OrElse iValue > .MaxValue Then iValue = CInt(((.DefaultValue And &HFFFFFFFFL) Xor &H80000000L) - &H80000000L)
                 End With
                 Return iValue
             End Get
             Set(ByVal value As Integer)
                 Dim vData As Byte()
                 With Me.ValueInfo
-                    If value < .MinValue OrElse value > .MaxValue Then value = CInt(.DefaultValue And &HFFFFFFFFL)
+                    If value < .MinValue OrElse value > .MaxValue Then value = CInt(((.DefaultValue And &HFFFFFFFFL) Xor &H80000000L) - &H80000000L)
                 End With
                 value = Me.ValueConverter.ToOriginal(value)
                 ' Example: 258 gives 02 01 00 00. The Bytes setter trims this to Length 2, keeping
