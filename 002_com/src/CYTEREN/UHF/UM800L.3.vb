@@ -8,6 +8,7 @@ Partial Public Class UM800L
     Public Function MultiReadTag(ByVal AccessPassword As String, ByVal EPC As String, ByVal ParamArray TagMemBankList() As Gen2.MemBankData) As MultiResultList
 
         Dim bRet As Boolean = False
+        Dim bInvalidParam As Boolean = False
 
         Dim lstAllResult As MultiResultList = Nothing
 
@@ -47,10 +48,12 @@ Partial Public Class UM800L
                             With s
                                 If .MemBank < Gen2.MemBank.Bin00 OrElse .MemBank > Gen2.MemBank.Bin11 Then
                                     bRet = False
+                                    bInvalidParam = True
                                     Exit For
                                 End If
                                 If .StartWordAddress < 0 OrElse .WordLength < 0 Then
                                     bRet = False
+                                    bInvalidParam = True
                                     Exit For
                                 End If
 
@@ -79,7 +82,11 @@ Partial Public Class UM800L
             lstAllResult = New MultiResultList(m_oCurrentTag)
 
             If bRet = False Then
-                lstAllResult.Add(New MultiResultItem(LastErrorCode))
+                If bInvalidParam = True Then
+                    lstAllResult.Add(New MultiResultItem(UM800LErrorCode.UNKNOWN))
+                Else
+                    lstAllResult.Add(New MultiResultItem(LastErrorCode))
+                End If
             Else
                 Dim iReplyValueCount As Integer
 
@@ -421,7 +428,7 @@ Partial Public Class UM800L
 
 
                                 iWordAddress = .StartWordAddress
-                                Do While iCodeCount < .BankDatas.Length
+                                Do While iCodeCount < .BankDatas.Length - 1
                                     iBankDatasLength = 5 + (.BankDatas.Length - iCodeCount)
                                     If iIndex + iBankDatasLength >= bMaxPackageDataSize Then
                                         iBankDatasLength = bMaxPackageDataSize - iIndex
