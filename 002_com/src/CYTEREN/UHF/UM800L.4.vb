@@ -641,7 +641,7 @@ Namespace CYTEREN.UHF
                 ' makes the call return False without sending.
                 PasswordBytes = modByte.HexToBytes(KillPassword) 'Nothing or 4 bytes
                 iPasswordLen = 4
-                If PasswordBytes Is Nothing OrElse PasswordBytes.Length = iPasswordLen Then
+                If PasswordBytes IsNot Nothing AndAlso PasswordBytes.Length = iPasswordLen Then
                     bRet = MakePasswordWithEPCHeader(Params, iOffset, AccessPassword, [EPC])
                     If bRet Then
                         ' Five bytes are added after the header. The four password bytes go first,
@@ -1399,7 +1399,6 @@ Namespace CYTEREN.UHF
                 iFrequencyStep = (CInt(Data(4)) << 8) Or Data(5)
                 iTunerCycle = (CInt(Data(6)) << 8) Or Data(7)
 
-                oFrequencyList = New UHFFrequencyList(iProfileID, iStartFrequency, iFrequencyStep, iTunerCycle)
                 Data = Nothing
 
                 If iStartFrequency = &HFFFF Then
@@ -1411,6 +1410,8 @@ Namespace CYTEREN.UHF
                 If iTunerCycle = &HFFFF Then
                     iTunerCycle = 0
                 End If
+
+                oFrequencyList = New UHFFrequencyList(iProfileID, iStartFrequency, iFrequencyStep, iTunerCycle)
 
                 Dim iStep, iLen As Integer
                 If bIsRSSIThreshHoldOnHead Then
