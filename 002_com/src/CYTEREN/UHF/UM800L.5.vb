@@ -377,7 +377,7 @@ Partial Public Class UM800L
 
                 ' Mid and InStr are 1-based. With no further comma, the field runs to the end of
                 ' the string.
-                While (iPrev < iLen)
+                While (iPrev <= iLen)
                     iPos = InStr(iPrev, szEvent, ",")
                     If (iPos = 0) Then iPos = iLen + 1
                     szValue = Mid(szEvent, iPrev, iPos - iPrev)
@@ -467,7 +467,7 @@ Partial Public Class UM800L
 
                         iRFU = bBuffer(iOffset)
                         iRSSI = SByteToInteger(bBuffer(iOffset + 1))
-                        iTime = (bBuffer(iOffset + 4) Or (bBuffer(iOffset + 3) << 8) Or (bBuffer(iOffset + 2) << 16))
+                        iTime = (CInt(bBuffer(iOffset + 4)) Or (CInt(bBuffer(iOffset + 3)) << 8) Or (CInt(bBuffer(iOffset + 2)) << 16))
 
                         bIsOverTime = False
                         iOffset = iOffset + 6
@@ -589,8 +589,8 @@ Partial Public Class UM800L
                     Case Asc("C"c)
                         If (iLen = 6) Then
                             Dim iType As InventoryInfoTypeConstants = bBuffer(1)
-                            Dim iTagCount As Integer = (bBuffer(2) << 8) Or bBuffer(3)
-                            Dim iUniqueTagCount As Integer = (bBuffer(4) << 8) Or bBuffer(5)
+                            Dim iTagCount As Integer = (CInt(bBuffer(2)) << 8) Or bBuffer(3)
+                            Dim iUniqueTagCount As Integer = (CInt(bBuffer(4)) << 8) Or bBuffer(5)
 
                             Dim oInventoryInfo As InventoryInfoBase = New InventoryTagCountInfo(iType, iTagCount, iUniqueTagCount)
                             Try
@@ -617,7 +617,7 @@ Partial Public Class UM800L
                         ElseIf (iLen = 4) Then
                             Try
                                 Dim _sensorType As Integer = bBuffer(1)
-                                Dim iValue As Integer = (bBuffer(2) << 8) Or bBuffer(3)
+                                Dim iValue As Integer = (CInt(bBuffer(2)) << 8) Or bBuffer(3)
                                 RaiseEvent OnSensorEvent(Me, New SersorValueChangedArgs(iAddress, _sensorType, iValue))
 
                             Catch ex As Exception
@@ -636,8 +636,8 @@ Partial Public Class UM800L
                                         ' Only GPIO frames whose bytes 2 and 3 are 6 and 0 are
                                         ' reported.
                                         If (bBuffer(2) = &H6) AndAlso (bBuffer(3) = &H0) Then
-                                            Dim iOldStatus As Integer = (bBuffer(5) << 8) Or bBuffer(4)
-                                            Dim iNewStatus As Integer = (bBuffer(7) << 8) Or bBuffer(6)
+                                            Dim iOldStatus As Integer = (CInt(bBuffer(5)) << 8) Or bBuffer(4)
+                                            Dim iNewStatus As Integer = (CInt(bBuffer(7)) << 8) Or bBuffer(6)
 
                                             Try
                                                 RaiseEvent OnDeviceEvent(Me, New GPIOStatusChangedArgs(iAddress, iID, iOldStatus, iNewStatus))
@@ -908,6 +908,7 @@ Partial Public Class UM800L
                     Dim bRetBuffer As Byte() = Nothing
                     m_iGPIOMaxPins = 0
                     m_bGPIOMaxPinNo = 0
+                    m_bIsCheckGPIOMaxPins = False
                     If (m_oGNetPlus.Query(TMSCMDs.SET_GPIO_CONFIGt, bBuffer)) Then
                         If (m_oGNetPlus.GetReplyValue(bRetBuffer)) Then
                             If (bRetBuffer IsNot Nothing) Then
@@ -1017,7 +1018,7 @@ Partial Public Class UM800L
 
                     If (iTotalPins >= 6) Then
                         oRetList = New GPIOStatusList
-                        iStatus = (bRetBuffer(5) << 8) Or bRetBuffer(4)
+                        iStatus = (CInt(bRetBuffer(5)) << 8) Or bRetBuffer(4)
 
                         If (iLen <= 0) Then
                             For iNdx = GPIOPinNoConstants.GPIO0 To GPIOPinNoConstants.GPIO15
