@@ -163,6 +163,7 @@ Partial Public Class UM800L
                 bTriggerConfigs = {1, 0, bConfigMode}
                 Dim byTriggerCfgs As Byte() = Nothing
                 m_iTriggerMaxSourceCount = 0
+                m_bIsCheckTriggerMaxSourceCount = False
                 If m_oGNetPlus.Query(&HDC, bTriggerConfigs, -1, 0, 0, 0, -1) Then
 
                     If Not m_oGNetPlus.GetReplyValue(byTriggerCfgs, -1, 0) Then
@@ -554,7 +555,7 @@ Partial Public Class UM800L
                     Array.Copy(bTagDatas, 0, bCmdData, 2, bLen)
                     ' For DataWithHeader, the first data byte is the header and is carried into
                     ' the result.
-                    If bDataType = TagDataTypeConstants.DataWithHeader Then
+                    If (bDataType And &H7F) = TagDataTypeConstants.DataWithHeader Then
                         iHeader = bTagDatas(0)
                     End If
                     If m_oGNetPlus.Query(&H80, bCmdData, -1, 0, 0, 0, -1) Then
@@ -699,7 +700,7 @@ Partial Public Class UM800L
 
                     ' With a header, the header value is reply byte 2 and the data length byte
                     ' moves to offset 3. Without one, the length byte is the first reply byte.
-                    If bDataType = TagDataTypeConstants.DataWithHeader Then
+                    If (bDataType And &H7F) = TagDataTypeConstants.DataWithHeader Then
                         iHeader = bReplyData(2)
                         i = 3
                     End If
@@ -708,14 +709,14 @@ Partial Public Class UM800L
                     ' The length byte counts the data bytes that follow it, and all of them must
                     ' be present in the reply. Otherwise the read is reported as UNKNOWN even
                     ' though the reader answered.
-                    If iLen > i AndAlso i + iLen + 1 <= bReplyData.Length Then
+                    If iLen > 0 AndAlso i + iLen + 1 <= bReplyData.Length Then
                         ReDim bTagDatas(iLen - 1)
                         Array.Copy(bReplyData, i + 1, bTagDatas, 0, iLen)
                         i += iLen + 1
                         oErrorCode = UM800LErrorCode.SUCCESS
                     End If
 
-                    If bDataType = TagDataTypeConstants.DataWithHeader Then
+                    If (bDataType And &H7F) = TagDataTypeConstants.DataWithHeader Then
                         If iHeader = &H30 Then
 
                             ' A 0x30 header block is 3 fixed bytes plus the EPC. The EPC length in
