@@ -204,10 +204,12 @@ Partial Public Class UM800L
                             End If
                             iNextStartWordAddress = .StartByteAddress
                             iNextWordLength = .ByteLength
-                            ' The byte buffer is resized to end at the last byte of the current
-                            ' result, and that result's bytes are copied at their own byte offset.
-                            ' Bytes not covered by any result stay zero.
-                            ReDim Preserve bMemBankDatas(iNextStartWordAddress + iNextWordLength - 1I)
+                            ' The byte buffer is grown, never shrunk, to reach the last byte of the
+                            ' current result, and that result's bytes are copied at their own byte
+                            ' offset. Bytes not covered by any result stay zero.
+                            If bMemBankDatas Is Nothing OrElse bMemBankDatas.Length < iNextStartWordAddress + iNextWordLength Then
+                                ReDim Preserve bMemBankDatas(iNextStartWordAddress + iNextWordLength - 1I)
+                            End If
                             If oResult.BankDatas IsNot Nothing Then
                                 Array.Copy(oResult.BankDatas, 0I, bMemBankDatas, iNextStartWordAddress, iNextWordLength)
                             End If
