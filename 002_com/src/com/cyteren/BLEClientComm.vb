@@ -122,6 +122,9 @@ Friend Class BLEClientComm
             SyncLock _receiveBufferLock
                 If (value <> _receiveBuffer.Length) Then
                     ReDim Preserve _receiveBuffer(value - 1)
+                    If (_receiveBufferCurrentLength > value) Then
+                        _receiveBufferCurrentLength = value
+                    End If
                 End If
             End SyncLock
         End Set
@@ -692,7 +695,9 @@ Friend Class BLEClientComm
 
         If (length > 0) Then
             resultBuffer = New Byte(length - 1) {}
-            Me.Read(resultBuffer, 0, length)
+            If Me.Read(resultBuffer, 0, length) = 0 Then
+                resultBuffer = Nothing
+            End If
         End If
 
         Return resultBuffer
