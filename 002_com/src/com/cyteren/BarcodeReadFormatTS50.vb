@@ -75,7 +75,7 @@ Namespace com.cyteren
             Dim bc As Integer = CInt(BarcodeReadFormat)
 
             originalByteValue = originalByteValue And &HFC
-            originalByteValue = originalByteValue Or bc
+            originalByteValue = originalByteValue Or (bc And &H3)
 
             Return originalByteValue
         End Function
