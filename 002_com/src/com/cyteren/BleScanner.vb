@@ -110,9 +110,12 @@ Friend Class BleScanner
                 AddHandler tmp.Elapsed, Sub(ByVal s As Object, ByVal e As ElapsedEventArgs)
                                             ' Reports OnRemoved with the stored address and name
                                             ' after taking the entry out of the dictionary.
-                                            CType(s, Timer).Stop()
-                                            Dim tmp2 = _allDevices(key)
+                                            Dim tmp2 As DeviceData = Nothing
                                             SyncLock _allDevicesLock
+                                                If Not _allDevices.TryGetValue(key, tmp2) OrElse tmp2.TimeOutTimer IsNot s OrElse tmp2.TimeOutTimer.Enabled Then
+                                                    Return
+                                                End If
+                                                CType(s, Timer).Stop()
                                                 _allDevices.Remove(key)
                                             End SyncLock
                                             RaiseEvent OnRemoved(tmp2.MacAddressInUlong, tmp2.Name)
