@@ -55,7 +55,7 @@ Friend Class BluetoothLeDeviceInfo
     End Function
 
     Public Overloads Overrides Function Equals(ByVal obj As Object) As Boolean
-        Return Equals(CType(obj, BluetoothLeDeviceInfo))
+        Return Equals(TryCast(obj, BluetoothLeDeviceInfo))
     End Function
 
     ''' <summary>
@@ -63,7 +63,7 @@ Friend Class BluetoothLeDeviceInfo
     ''' count as one device.
     ''' </summary>
     Public Overloads Function Equals(ByVal another As BluetoothLeDeviceInfo) As Boolean
-        Return another.MacAddress = MacAddress
+        Return another IsNot Nothing AndAlso another.MacAddress = MacAddress
     End Function
 
 End Class
