@@ -531,7 +531,7 @@ Namespace com.cyteren
                 End If
                 Dim bBuffer() As Byte = DecryptECBData(bCipherDatas, bKeyCodes)
                 Dim iDataLength As Integer = BitConverter.ToInt32(bBuffer, 0)
-                If ((4 + iDataLength) <= bCipherDatas.Length) Then
+                If ((iDataLength >= 0) AndAlso (iDataLength <= (bBuffer.Length - 4))) Then
                     bPlainDatas = New Byte((iDataLength) - 1) {}
                     Array.Copy(bBuffer, 4, bPlainDatas, 0, iDataLength)
                 End If
