@@ -87,8 +87,8 @@ Namespace com.cyteren
             ElseIf TypeOf eventType Is Parameters.SR5.TagRawData Then
 
                 Dim er As Parameters.SR5.TagRawData = eventType
-                ' A set bit 7 tells ByteToValue that this is not the plain-text layout.
-                value = value Or &H80
+                ' A set bit 7 tells ByteToValue that this is not the plain-text layout; bit 4 marks raw data.
+                value = value Or &H80 Or &H10
 
                 'bit 0 (output TID data)
                 If er.OutputTID Then
