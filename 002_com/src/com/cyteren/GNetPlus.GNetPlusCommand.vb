@@ -23,7 +23,7 @@ Partial Friend Class GNetPlus
 		End Sub
 
 		''' <summary>
-		''' Lays out SOH, the ANY_ADDRESS byte, the code, the parameter count and the parameters,
+		''' Lays out SOH, the address byte, the code, the parameter count and the parameters,
 		''' followed by the CRC high and low bytes. The total length is 6 plus the parameter count.
 		''' </summary>
 		Public Function ToBytes()
@@ -32,7 +32,7 @@ Partial Friend Class GNetPlus
 			Dim _Commands(GNETPLUS_MIN_LENGTH + iIndex - 1) As Byte
 
 			_Commands(GNETPACKAGE_ADDR) = SOH
-			_Commands(GNETPACKAGE_FUNCTION) = ANY_ADDRESS
+			_Commands(GNETPACKAGE_FUNCTION) = Address
 			_Commands(GNETPACKAGE_LENGTH) = Code
 			_Commands(GNETPACKAGE_DATA) = CByte(iIndex And GNETPLUS_PACKAGE_MAX_DATA_SIZE)
 
