@@ -705,7 +705,11 @@ Partial Friend Class GNetPlus
 			End If
 
 			If Me.InputMode = IMSComm.InputModeConstants.comInputModeText Then
-				_oInput = Encoding.Default.GetString(bInput)
+				If bInput Is Nothing Then
+					_oInput = ""
+				Else
+					_oInput = Encoding.Default.GetString(bInput)
+				End If
 			Else
 				_oInput = bInput
 			End If
@@ -783,7 +787,8 @@ Partial Friend Class GNetPlus
 					iWriteCount = m_oMSComm.Write(bOutput, 0, iLength)
 					If iWriteCount > 0 Then
 						If (CommMonitorType And CommMonitorTypeConstants.comMonitorRAW) <> 0 Then
-							RaiseEvent OnMonitor(Me, CommMonitorTypeConstants.comMonitorRAW, CommMonitorEventConstants.comEvOutput, bBuffer)
+							If iWriteCount < iLength Then ReDim Preserve bOutput(iWriteCount - 1)
+							RaiseEvent OnMonitor(Me, CommMonitorTypeConstants.comMonitorRAW, CommMonitorEventConstants.comEvOutput, bOutput)
 						End If
 					End If
 				Catch ex As Exception
@@ -3174,6 +3179,7 @@ Partial Friend Class GNetPlus
 
 				Case GNET_NAK
 					.GNetCopyTo(iErrorCode)
+					iErrorCode = iErrorCode And m_iErrorCodeMask
 					m_iGNetErrorCode = CType(iErrorCode, GNetErrorConstants)
 
 				Case Else
@@ -3454,7 +3460,7 @@ Partial Friend Class GNetPlus
 
 	<System.Diagnostics.DebuggerNonUserCode()> _
 	Private Sub fireOnCommEvent(ByVal iCommEvent As IMSComm.CommEventConstants)
-		' A receive event reaches OnComm only while the driver's own InBufferCount is at least
+		' A receive event reaches OnComm only while the buffered InBufferCount is at least
 		' RThreshold at dispatch time. CommEvent shows the event only during the handler call.
 		If IMSComm.CommEventConstants.comEvReceive = iCommEvent Then
 
@@ -3462,7 +3468,7 @@ Partial Friend Class GNetPlus
 				Dim iInBufferCount As Integer
 
 				Try
-					iInBufferCount = m_oMSComm.InBufferCount
+					iInBufferCount = Me.InBufferCount
 				Catch ex As Exception
 					iInBufferCount = 0
 				End Try
