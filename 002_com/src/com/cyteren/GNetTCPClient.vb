@@ -123,7 +123,7 @@ Namespace com.cyteren
         ''' <summary>
         ''' Splits the TCP stream into frames. Each chunk is queued under the lock, and only a call
         ''' that finds m_bIsOnReceive clear takes the whole queue and parses it outside the lock.
-        ''' Calls that arrive in the meantime only queue their chunk for a later call. One packet is
+        ''' Calls that arrive in the meantime only queue their chunk for the draining call. One packet is
         ''' kept in m_bRxBuffer across calls, so a packet may span several chunks.
         ''' </summary>
         Protected Overrides Sub fireOnReceive(ByVal iBytesToReceive As Integer, ByVal bBuffer() As Byte)
@@ -131,6 +131,7 @@ Namespace com.cyteren
             Dim oRxBufList As List(Of Byte()) = Nothing
             Dim iCurTickCount As Integer
             Dim bIsOnReceive As Boolean
+            Dim bIsRepeat As Boolean
 
             SyncLock RECEIVE_BUFFER_LOCK
                 bIsOnReceive = m_bIsOnReceive
@@ -157,7 +158,7 @@ Namespace com.cyteren
                     fireOnError("GNetTCPClient.fireOnReceive()", ex)
                 End Try
                 ' Only the call that finds the flag clear drains the queue; its bIsOnReceive stays
-                ' False, and the flag is restored to that value at the end.
+                ' False, and only that call clears the flag at the end.
                 If Not bIsOnReceive Then
                     m_bIsOnReceive = True
 
@@ -174,6 +175,8 @@ Namespace com.cyteren
                 End If
             End SyncLock
 
+ParseQueue:
+            oGNetList.Clear()
             Try
                 If oRxBufList IsNot Nothing Then
                     Dim bTmp() As Byte
@@ -228,9 +231,8 @@ Namespace com.cyteren
                                                 bCheckSum = CInt(m_bRxBuffer(PACKAGE_DATA_LENGTH))
                                                 If m_iRxBufferCount >= (PACKAGE_HEADER_SIZE + bCheckSum) Then
                                                     bDataByte = GNetPlusCRC16(m_bRxBuffer, PACKAGE_ADDRESS, PACKAGE_HEADER_SIZE + bCheckSum - PACKAGE_CRC16_SIZE - PACKAGE_ADDRESS)
-                                                    ' On a CRC mismatch the bytes stay in the buffer and
-                                                    ' collection goes on, so the packet is dropped only
-                                                    ' by the size or time reset.
+                                                    ' On a CRC mismatch the packet is dropped and the
+                                                    ' next byte starts a new frame.
                                                     If bDataByte = (CInt(m_bRxBuffer(PACKAGE_DATA + bCheckSum)) << 8 Or CInt(m_bRxBuffer(PACKAGE_DATA + bCheckSum + PACKAGE_ADDRESS))) Then
                                                         ' The packet is copied out before the count is
                                                         ' reset, so the handler gets its own array and the
@@ -239,6 +241,8 @@ Namespace com.cyteren
                                                         System.Array.Copy(m_bRxBuffer, 0, bTmp, 0, m_iRxBufferCount)
                                                         m_iRxBufferCount = 0 'reset
                                                         OnGNetPlusPackage(bTmp)
+                                                    Else
+                                                        m_iRxBufferCount = 0 'reset
                                                     End If
                                                 End If
                                             End If
@@ -298,11 +302,22 @@ Namespace com.cyteren
                 fireOnError("GNetTCPClient.fireOnReceive()", ex)
             End Try
 
-            ' Restores the flag to the value read on entry, so the draining call clears it and
-            ' other calls leave it set.
+            ' Only the draining call touches the flag here: chunks queued while it parsed are
+            ' taken and parsed again, and the flag is cleared once the queue is empty.
+            bIsRepeat = False
             SyncLock RECEIVE_BUFFER_LOCK
-                m_bIsOnReceive = bIsOnReceive
+                If Not bIsOnReceive Then
+                    If m_oRxBufferList.Count > 0 Then
+                        oRxBufList = New List(Of Byte())
+                        oRxBufList.AddRange(m_oRxBufferList)
+                        m_oRxBufferList.Clear()
+                        bIsRepeat = True
+                    Else
+                        m_bIsOnReceive = False
+                    End If
+                End If
             End SyncLock
+            If bIsRepeat Then GoTo ParseQueue
         End Sub
 
         ''' <summary>
@@ -725,7 +740,7 @@ Namespace com.cyteren
                 Else
                     Dim iLength As Integer = bPackageBuffer.Length
 
-                    If iLength > 2 Then iLength -= 2
+                    If iLength >= 2 Then iLength -= 2
                     Try
                         fireGNetEvent(System.Text.Encoding.Default.GetString(bPackageBuffer, 1, iLength))
                     Catch ex As Exception
@@ -847,19 +862,19 @@ Namespace com.cyteren
                                 iGNetLen = m_bGNetBuffer.Length
                             End If
 
-                            ' The checksum covers bytes 1 through iGNetLen - 3. After the loop, i
-                            ' is iGNetLen - 2, so the last two bytes of the package are read as
-                            ' the hex checksum. The returned text is iGNetLen - 3 bytes starting
+                            ' The checksum covers bytes 1 through iGNetLen - 4. After the loop, i
+                            ' is iGNetLen - 3, so the two bytes before the closing CR are read as
+                            ' the hex checksum. The returned text is iGNetLen - 4 bytes starting
                             ' at index 1.
                             If bIsRxChkSum Then
                                 bChecksum = 0
-                                If iGNetLen > 2 Then
-                                    For i = 1 To iGNetLen - 3
+                                If iGNetLen > 3 Then
+                                    For i = 1 To iGNetLen - 4
                                         bChecksum += m_bGNetBuffer(i)
                                         bChecksum = bChecksum And &HFF
                                     Next
                                     If bChecksum = Int("&H" & Chr(CInt(m_bGNetBuffer(i))) & Chr(CInt(m_bGNetBuffer(i + 1)))) Then
-                                        szResult = System.Text.Encoding.Default.GetString(m_bGNetBuffer, 1, iGNetLen - 3)
+                                        szResult = System.Text.Encoding.Default.GetString(m_bGNetBuffer, 1, iGNetLen - 4)
                                         If Left(szResult, 1) = "A" Then
                                             bSuccess = True
                                         End If
