@@ -32,7 +32,7 @@ Friend Class GSensorThresholdSRSeries
     End Function
 
     Friend Shared Function ValueToByte(threshold As Integer) As Byte()
-        Dim result As Byte() = New Byte(2) {}
+        Dim result As Byte() = New Byte(1) {}
         ' High byte first, so 300 becomes 0x01, 0x2C, matching the two-byte read in ByteToValue.
         result(0) = (threshold >> 8) And &HFF
         result(1) = threshold And &HFF
