@@ -22,8 +22,8 @@ Public Class Host
 
 #Region "Events"
     ''' <summary>
-    ''' RaiseCommEvent converts an IMSComm.CommPortEventConstants to this enum by its number.
-    ''' _gNetPlus_OnPort instead maps each value explicitly.
+    ''' RaiseCommEvent and _gNetPlus_OnPort map each IMSComm.CommPortEventConstants value
+    ''' to this enum explicitly.
     ''' </summary>
     Public Enum PortState
         PlugIn = 0
@@ -131,7 +131,7 @@ Public Class Host
 
     End Sub
     Private Sub RaiseCommEvent(ByVal action As IMSComm.CommPortEventConstants, ByVal CommPort As String)
-        RaiseEvent OnPortStateChanged(Me, CommPort, action)
+        _gNetPlus_OnPort(Me, action, CommPort)
     End Sub
 
 #End Region
