@@ -158,9 +158,13 @@ Friend Class NetTCPClient
     ''' </summary> 
     <DebuggerNonUserCode()> _
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-        ' Only the designer container is disposed here; an open connection or keep-alive timer is
-        ' not closed by this override.
+        ' The designer container is disposed here, and an open connection and keep-alive timer are
+        ' closed by this override.
         Try
+            If disposing Then
+                Me.Close()
+            End If
+
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
             End If
@@ -529,11 +533,13 @@ Friend Class NetTCPClient
 
         If oComm IsNot Nothing Then
             Try
-                ' A failed connect is reported here but still continues to Attach, which then
+                ' A failed connect is reported here and the client is closed, which then
                 ' fires the Disconnected status.
                 oComm.EndConnect(ar)  'complete connect
             Catch ex As Exception
                 fireOnError("MyTCPClient.EndAsyncConnect()", ex)
+                Me.Close()
+                Exit Sub
             End Try
 
             ' Disposes any previous timer before Attach overwrites m_oKeepAliveTimer with a new
@@ -997,6 +1003,8 @@ Friend Class NetTCPClient
                 Else
                     iLength = 0
                 End If
+            Else
+                iLength = 0
             End If
         End SyncLock
 
