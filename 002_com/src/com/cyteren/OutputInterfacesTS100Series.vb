@@ -40,6 +40,8 @@ Namespace com.cyteren
                             Exit For
                         End If
                     Next
+                Else
+                    result.SetInValid(String.Format("Keyboard Simulation ({0}) is not defined.", simulationMode))
                 End If
             Else
                 result.SetInValid("OutputInterfaces.Stream can not be null.")
