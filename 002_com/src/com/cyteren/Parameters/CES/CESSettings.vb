@@ -235,12 +235,13 @@ Namespace com.cyteren.Parameters.CES
         ''' <remarks>Only SR5 could use this function.</remarks>
         Friend Shared Overloads Function EventTypeToByte(ByVal eventType As BaseEvent) As Byte
             ' Encodes in the inverted form ByteToEventType reads: the value starts at 0xFF, and
-            ' each enabled option targets its bit with 0. No call here targets bit 7, which
-            ' ByteToEventType requires to be set. Nothing, or any BaseEvent other than TagRawData
-            ' and TagDecodedData, returns 0xFF, which ByteToEventType reads back as TagRawData
+            ' each enabled option targets its bit with 0. Nothing clears bit 7, giving 0x7F, which
+            ' ByteToEventType reads back as Nothing. Any BaseEvent other than TagRawData
+            ' and TagDecodedData returns 0xFF, which ByteToEventType reads back as TagRawData
             ' with every option off.
             EventTypeToByte = Byte.MaxValue
             If eventType Is Nothing Then
+                EventTypeToByte.SetBit(7, 0)
             ElseIf TypeOf eventType Is TagRawData Then
                 EventTypeToByte.SetBit(4, 1)
                 Dim rawDataType As TagRawData = DirectCast(eventType, TagRawData)
@@ -290,7 +291,7 @@ Namespace com.cyteren.Parameters.CES
             Profile = BytesToProfile(eepromBytes.SubArray(30, 220))
             TagPresentedRepeatInterval = ByteToTagPresentedRepeatInterval(eepromBytes(20))
             ' A byte with bit 7 clear makes EventType Nothing, which EventTypeToByte later writes
-            ' as 0xFF.
+            ' as 0x7F.
             EventType = ByteToEventType(eepromBytes(14))
             InventoryActiveMode = ByteToInventoryActiveMode(eepromBytes(18))
         End Sub
