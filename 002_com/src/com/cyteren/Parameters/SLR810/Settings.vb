@@ -450,6 +450,7 @@ Namespace com.cyteren.Parameters.SLR810
             Set(value As Byte())
                 ' Clearing first means no bytes survive from a previous, longer prefix. Example:
                 ' after a 5-byte prefix, setting a 2-byte one leaves bytes 2 to 15 zero.
+                If value Is _Prefix Then Exit Property
                 Array.Clear(_Prefix, 0, KeyboardPrefixMaxByteLength)
                 ' Nothing leaves the buffer all zeros. A value longer than 16 bytes is cut to its
                 ' first 16, and a shorter one is zero-padded.
@@ -486,6 +487,7 @@ Namespace com.cyteren.Parameters.SLR810
             Set(value As Byte())
                 ' Follows the same clear-then-copy rule as Prefix: Nothing gives all zeros, longer
                 ' input is cut to 16 bytes, and shorter input is zero-padded.
+                If value Is _Suffix Then Exit Property
                 Array.Clear(_Suffix, 0, KeyboardSuffixMaxByteLength)
                 If value IsNot Nothing Then
                     Array.Copy(value, _Suffix, Math.Min(value.Length, KeyboardSuffixMaxByteLength))
