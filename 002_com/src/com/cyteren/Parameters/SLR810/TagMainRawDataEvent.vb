@@ -24,6 +24,7 @@ Namespace com.cyteren.Parameters.SLR810
         ''' </summary>
         Friend Sub New(ByVal eventType As TagMainRawDataEvent)
             OutputTID = eventType.OutputTID
+            OutputTagRemovalEvent = eventType.OutputTagRemovalEvent
         End Sub
     End Class
 End Namespace
