@@ -751,13 +751,16 @@ Namespace com.cyteren.Parameters.SR5
                 newConfig.WriteEEPROMBytesHereWithAllProperty(newEeprom)
 
                 ' Loading that buffer copies every mapped setting and carries along the bytes this
-                ' class does not map. The g-sensor values are not part of that mapping, so the
-                ' lines below copy them directly.
+                ' class does not map. The g-sensor values and the inventory active mode are not part
+                ' of that mapping, so the lines below copy them directly.
                 Me.SetAllPropertiesWithEEPROMBytesInternal(newEeprom)
 
                 ' g-sensor settings
                 Me.GSensorEnable = newConfig.GSensorEnable
                 Me.GSensorThreshold = newConfig.GSensorThreshold
+
+                ' inventory active mode
+                Me.InventoryActiveMode = newConfig.InventoryActiveMode
             End If
         End Sub
 #End Region
