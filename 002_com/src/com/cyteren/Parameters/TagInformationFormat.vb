@@ -52,12 +52,11 @@ Namespace com.cyteren.Parameters
 
         Public ReadOnly Property Antenna() As Integer
             Get
-                ' Depends on whether Data exists, not on the antenna value itself, so a tag
-                ' without Data reports 0.
+                ' Reports the antenna value whether or not the tag carries Data.
                 If _tagInfo.Data IsNot Nothing Then
                     Antenna = _tagInfo.Antenna
                 Else
-                    Antenna = 0
+                    Antenna = _tagInfo.Antenna
                 End If
             End Get
         End Property
