@@ -43,6 +43,7 @@ Friend Class ProfileCommon
         result.SetSByte(9, profile.RssiThreshold)
         Dim iAmount As Integer = profile.Frequencies.Count
         'Max frequency set is 70
+        If iAmount > 70 Then iAmount = 70
         Dim hopFrequency((iAmount * 3) - 1) As Byte
         Dim cFrqencies(profile.Frequencies.Count - 1) As Decimal
         profile.Frequencies.CopyTo(cFrqencies)
