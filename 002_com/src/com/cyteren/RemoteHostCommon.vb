@@ -31,9 +31,9 @@ Friend Class RemoteHostCommon
             Dim addressBytes As Byte() = System.Text.Encoding.[Default].GetBytes(ipEndpoint.Address.ToString())
             Dim bytes As Byte() = New Byte(addressBytes.Length - 1 + 3) {}
             Array.Copy(addressBytes, 0, bytes, 3, addressBytes.Length)
-            ' CByte throws an OverflowException for values outside 0–255; values from 8 to 255 are
-            ' clamped to 7.
-            Dim connectSetting As Byte = CByte(connectTimeout200Ms)
+            ' CByte throws an OverflowException for values above 255; negative values fall back to
+            ' setting 3; values from 8 to 255 are clamped to 7.
+            Dim connectSetting As Byte = If(connectTimeout200Ms < 0, CByte(3), CByte(connectTimeout200Ms))
             If connectSetting > 7 Then
                 connectSetting = 7
             ElseIf connectSetting < 0 Then
@@ -66,10 +66,11 @@ Friend Class RemoteHostCommon
         If data IsNot Nothing AndAlso data.Datas IsNot Nothing Then
             If data.Datas.Length > 3 Then
                 ipString = [Encoding].[Default].GetString(data.Datas, 3, data.Datas.Length - 3)
-                ' If the text does not parse, address stays Nothing and is passed on as such.
-                IPAddress.TryParse(ipString, address)
-                port = (CInt(data.Datas(1)) << 8) Or data.Datas(2)
-                result = New IPEndPoint(address, port)
+                ' If the text does not parse, no endpoint is built and Nothing is returned.
+                If IPAddress.TryParse(ipString, address) Then
+                    port = (CInt(data.Datas(1)) << 8) Or data.Datas(2)
+                    result = New IPEndPoint(address, port)
+                End If
             End If
         End If
         Return result
