@@ -97,12 +97,14 @@ Public Class SR5
                                 Dim cLen As Integer = bBuffer(pos)
                                 pos += cLen + 1
                                 Dim bLen As Byte = bBuffer(pos)
+                                pos += 1
                                 If bLen > 0 Then pos += (bLen - 1) \ 8 + 1
 
                                 Dim cardType As Byte = bBuffer(pos)
                                 ' Only card type &HBF raises the event. The ID and the name are
                                 ' read as ASCII strings, each prefixed by a one-byte length.
                                 If cardType = &HBF Then
+                                    pos += 1
                                     Dim idLen As Integer = bBuffer(pos)
                                     pos += 1
                                     Dim idData() As Byte = bBuffer.SubArray(pos, idLen)
