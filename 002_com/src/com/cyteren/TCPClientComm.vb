@@ -63,7 +63,7 @@ Namespace com.cyteren
         ''' it, so other threads read Nothing rather than a socket being torn down.
         ''' </summary>
         Private m_oComm As Socket = Nothing
-        Private ReadOnly m_szCommLock As String = "Comm"
+        Private ReadOnly m_szCommLock As String = New String("Comm".ToCharArray())
         ''' <summary>
         ''' Set when a socket error reports NotConnected or ConnectionReset. The next
         ''' TimerCheckConnection tick then closes the port and raises comEvRemoveClosed rather than
@@ -109,7 +109,8 @@ Namespace com.cyteren
                     oCommPort = NetCommPort.Parse("TCP:" & .ToString())
                 End With
                 m_oCommPort = oCommPort
-                m_oDelayUpdateConnectionTimer = New Threading.Timer(m_oDelayUpdateConnectionHandler, Nothing, 0, 100)
+                m_oDelayUpdateConnectionTimer = New Threading.Timer(m_oDelayUpdateConnectionHandler, Nothing, System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite)
+                m_oDelayUpdateConnectionTimer.Change(0, System.Threading.Timeout.Infinite)
             End If
         End Sub
 
@@ -239,6 +240,7 @@ Namespace com.cyteren
                     m_oComm = Nothing
                     m_bIsDisconnectedException = False
                 End SyncLock
+                If oComm Is Nothing Then Return
 
                 If (Not oComm Is Nothing) Then
                     Try
@@ -282,6 +284,7 @@ Namespace com.cyteren
                                 End If
                             Catch ex As Exception
                                 bIsConnected = False
+                                oComm.Close()
                                 fireOnError("TCPClientComm.Connect()", ex)
                             End Try
                         End With
@@ -352,13 +355,14 @@ Namespace com.cyteren
                     bToConnect = True
                 End If
             End SyncLock
+            Dim oComm As Socket = Nothing
             Try
                 ' Any existing socket is closed and the receive FIFO emptied, so bytes from an old
                 ' link never mix with the new one.
                 Close()
                 m_bIsPortReOpen = False
                 m_bIsDisconnectedException = False
-                Dim oComm = NewSocket(oNetCommPort)
+                oComm = NewSocket(oNetCommPort)
                 m_iRxBufferCount = 0
 
                 Dim szHost As String
@@ -407,7 +411,9 @@ Namespace com.cyteren
                 End With
             Catch ex As Exception
                 fireOnError("TCPClientComm.AsyncOpen:Connect()", ex)
+                oConnectToPortInfo = Nothing
             End Try
+            If oConnectToPortInfo Is Nothing AndAlso oComm IsNot Nothing Then oComm.Close()
             ' Only the call that set m_bIsConnecting clears it here, and only when no BeginConnect
             ' is pending. Otherwise EndAsyncConnect clears it.
             If bToConnect Then
@@ -533,9 +539,8 @@ Namespace com.cyteren
 #End Region
         ''' <summary>
         ''' The connecting flag is cleared before EndConnect, so a failed connect still lets
-        ''' PortOpen start another. Only a connected socket is installed. A failure raises OnError
-        ''' and reports Disconnect, and the half-opened socket is left to the caller, which is how
-        ''' PortOpen closes it after its wait.
+        ''' PortOpen start another. Only a connected socket is installed. A failure raises OnError,
+        ''' closes the half-opened socket and reports Disconnect.
         ''' </summary>
         Private Sub EndAsyncConnect(ar As System.IAsyncResult)
             SyncLock m_szCommLock
@@ -559,6 +564,7 @@ Namespace com.cyteren
                         If (bIsConnected) OrElse (oAsyncState Is Nothing) Then
                             UpdateConnection(oComm, oConnectToPortInfo.CommPort)
                         Else
+                            oComm.Close()
                             fireOnConnectStatusChanged(ConnectStatusConstants.Disconnect)
                         End If
                     End If
@@ -636,7 +642,7 @@ Namespace com.cyteren
             End Try
         End Sub
 
-        Private ReadOnly m_szTimerCheckConnectionSyncObject As String = "TimerCheckConnection"
+        Private ReadOnly m_szTimerCheckConnectionSyncObject As String = New String("TimerCheckConnection".ToCharArray())
         Private m_bIsConnectionChecking As Boolean
         ''' <summary>
         ''' Runs every 500 ms while a connection exists. The flag stops re-entry from the same
@@ -797,7 +803,7 @@ Namespace com.cyteren
         End Sub
         ''' <summary>
         ''' Only one receive is outstanding at a time: it is armed here from UpdateConnection and
-        ''' then re-armed from EndAsyncReceive after each completion. All receives share
+        ''' then re-armed from EndAsyncReceive after each completion carrying data. All receives share
         ''' m_bCommReceiveBuffer, whose declared upper bound 5120 gives 5121 bytes.
         ''' </summary>
         Private Sub beginRead()
@@ -819,7 +825,7 @@ Namespace com.cyteren
         ''' Copies the received bytes into a new array so handlers get their own data while the
         ''' shared receive buffer is reused by the next BeginReceive. The bytes are appended to the
         ''' FIFO first, which may raise OnComm, and then passed to OnReceive. A zero-byte completion
-        ''' raises nothing, but the receive is still re-armed.
+        ''' raises nothing and leaves the receive unarmed, so the connection check handles the link.
         ''' </summary>
         Private Sub EndAsyncReceive(ar As System.IAsyncResult)
             Dim oComm = m_oComm
@@ -834,6 +840,8 @@ Namespace com.cyteren
                                 appendReceiveDataToBuffer(iAsyncReceiveByte, bBuffer)
                                 fireOnReceive(iAsyncReceiveByte, bBuffer)
                                 m_bIsClosePortTest = False
+                            Else
+                                Return
                             End If
                         End If
                     End With
@@ -850,7 +858,7 @@ Namespace com.cyteren
         ''' <summary>
         ''' Queues the bytes with BeginSend, and EndAsyncSend reports completion. It returns
         ''' iLength, which is 0 for an empty write, and returns -1 for a null buffer, a negative
-        ''' length or any exception. Only a SocketException also triggers an immediate reconnect
+        ''' length, a missing socket or any exception. Only a SocketException also triggers an immediate reconnect
         ''' attempt.
         ''' </summary>
         Public Function Write(ByVal bBuffer() As Byte, ByVal iOffset As Integer, ByVal iLength As Integer) As Integer Implements IMSComm.Write
@@ -862,6 +870,8 @@ Namespace com.cyteren
                             Dim oComm As Socket = m_oComm
                             If oComm IsNot Nothing Then
                                 oComm.BeginSend(bBuffer, iOffset, iLength, SocketFlags.None, m_oEndSend, Nothing)
+                            Else
+                                Return iRes
                             End If
                             ' Remembers the last requested length, which OutBufferCount reports.
                             m_iBytesToAsyncSend = iLength
@@ -893,6 +903,8 @@ Namespace com.cyteren
             SyncLock m_oEndReceive
                 If m_iRxBufferCount > 0 Then
                     If iLength = 0 OrElse iLength > m_iRxBufferCount Then iLength = m_iRxBufferCount
+                Else
+                    iLength = 0
                 End If
             End SyncLock
             If (iLength > 0) Then
