@@ -1180,6 +1180,7 @@ Namespace com.cyteren
             Dim result As Boolean = False
             ' All settings
             Dim currentSettings As Parameters.TS100.Settings = GetAllSettings(temporary)
+            If currentSettings Is Nothing Then Return result
             ' Validation of the new interfaces comes before the combination check. Either failure
             ' raises ERR_PARAM and returns False.
             If Parameters.TS100.Settings.OutputInterfacesValid(outputInterfaces).Valid Then
