@@ -181,7 +181,7 @@ Public Class TS50
     End Function
 
     Public Function LockTag(hexSelectedPcEpc As String, hexAccessPassword As String, lockInfos As Dictionary(Of MemoryBank, LockAction)) As Boolean
-        Return _tagAccessAgent.LockTag(hexAccessPassword, lockInfos)
+        Return _tagAccessAgent.LockTag(hexSelectedPcEpc, hexAccessPassword, lockInfos)
     End Function
 
     Public Function LockTag(hexAccessPassword As String, lockInfos As Dictionary(Of MemoryBank, LockAction)) As Boolean
@@ -473,7 +473,7 @@ Public Class TS50
 
             ' Goes through this class's SetAllSettings overload, so the buzzer OFF-then-reapply
             ' sequence also wraps this write.
-            result = SetAllSettings(False, currentSettings)
+            result = SetAllSettings(temporary, currentSettings)
         End If
 
         Return result
@@ -540,7 +540,7 @@ Public Class TS50
 
             End If
 
-            result = SetAllSettings(False, currentSettings)
+            result = SetAllSettings(temporary, currentSettings)
         End If
 
         Return result
