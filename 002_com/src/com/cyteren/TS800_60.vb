@@ -681,10 +681,10 @@ Namespace com.cyteren
             If Me.HasBle Then
                 ret = Me._bleAgent.SetBleDeviceName(name)
                 If ret Then
-                    If Me.SettingsMemory(False) IsNot Nothing Then
+                    If Me.SettingsMemory(False) IsNot Nothing AndAlso Me.SettingsMemory(False).BLE IsNot Nothing Then
                         Me.SettingsMemory(False).BLE.Name = name
                     End If
-                    If Me.SettingsMemory(True) IsNot Nothing Then
+                    If Me.SettingsMemory(True) IsNot Nothing AndAlso Me.SettingsMemory(True).BLE IsNot Nothing Then
                         Me.SettingsMemory(True).BLE.Name = name
                     End If
                 End If
@@ -1073,7 +1073,7 @@ Namespace com.cyteren
             ' VirtualComPort USB interface, even when each value passed its own check.
             If newTS800_60Settings.OutputInterfaces.KeyboardSimulation = Parameters.TS800_60.KeyboardSimulation.HID AndAlso newTS800_60Settings.UsbInterface = Parameters.TS800_60.UsbInterface.VirtualComPort Then
                 ret = False
-                RaiseOnError(New ErrorEventArgs(ErrorCode.ERR_PARAM, r.ErrorMessage))
+                RaiseOnError(New ErrorEventArgs(ErrorCode.ERR_PARAM, "HID keyboard simulation cannot be used with the VirtualComPort USB interface"))
             End If
 
             r = Parameters.TS800_60.Settings.FilterValid(newTS800_60Settings.Filter)
