@@ -414,7 +414,7 @@ Namespace com.cyteren
                 dataToWrite(0) = header
                 dataToWrite(1) = CByte(barcode.Length)
                 Array.Copy(System.Text.Encoding.ASCII.GetBytes(barcode), 0, dataToWrite, 2, barcode.Length)
-                Dim tagDataResult = _um800l.WriteTagDataEx(hexAccessPassword, UM800L.TagDataTypeConstants.SGTIN, dataToWrite)
+                Dim tagDataResult = _um800l.WriteTagDataEx(hexAccessPassword, hexSelectedPcEpc, UM800L.TagDataTypeConstants.SGTIN, dataToWrite)
                 If tagDataResult.IsSuccess Then
                     result = True
                 Else
