@@ -60,13 +60,13 @@ Friend Class TagInfoServer
                     ' bit &H80 of byte 3 is also set, a second XPC word follows.
                     If (bPCBytes(0) And &H2) <> 0 Then
                         iXPCByteLength += 2
-                        If (bPCAndEPCBytes(3) And &H80) <> 0 Then
+                        If 3 < iPCAndEPCByteLength AndAlso (bPCAndEPCBytes(3) And &H80) <> 0 Then
                             iXPCByteLength += 2
                         End If
                         ' If the XPC words would run past the buffer, the PC is dropped too. EPC
                         ' then starts at offset 0 and takes the whole buffer.
                         If iXPCByteLength + 2 <= iPCAndEPCByteLength Then
-                            ReDim bXPCBytes(iXPCByteLength)
+                            ReDim bXPCBytes(iXPCByteLength - 1)
                             Array.Copy(bPCAndEPCBytes, 2, bXPCBytes, 0, iXPCByteLength)
                         Else
                             bPCBytes = Nothing
@@ -314,12 +314,13 @@ Friend Class TagInfoServer
                                         iDatasLength = iDataLength
                                     Else
                                         iLength = bBuffer.Length - iOffset
-                                        If CStr(iLength) & CStr(1) Then
+                                        If (iLength And 1) <> 0 Then
                                             iLength -= 1
                                         End If
-                                        ' Here the tag block is treated as PC+EPC with nothing
-                                        ' left over for TID.
+                                        ' The block is PC+EPC followed by the 2-byte CRC (as in
+                                        ' UM800L.6), which lands in the TID slot below.
                                         iPCEPCBytesLength = iLength - 2
+                                        iDatasLength = 0
                                     End If
                                 End If
                             Else
