@@ -21,7 +21,7 @@ Friend Class TagMemorySelectionTS100Series
     Friend Shared Function CheckIsValid(value As HashSet(Of Byte)) As CheckValidResult
         Dim result As New CheckValidResult()
         result.SetValid()
-        If value IsNot Nothing Then
+        If value IsNot Nothing AndAlso value.Count > 0 Then
             ' Every byte in the set has to be 1, 2, 4 or 8; a combined value such as 3 is not
             ' defined and fails.
             For Each item As Byte In value
