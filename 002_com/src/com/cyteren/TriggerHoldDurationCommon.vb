@@ -20,13 +20,13 @@ Namespace com.cyteren
         End Function
 
         ''' <summary>
-        ''' A low byte of &amp;HFF reads as the default 25 whatever the high byte is. Otherwise the
+        ''' A low byte and a high byte both of &amp;HFF read as the default 25. Otherwise the
         ''' two bytes form a little-endian count that is multiplied by 0.2 and rounded, so &amp;HE8,
         ''' &amp;H03 gives 1000 units, which is 200. Any exception leaves 25.
         ''' </summary>
         Friend Shared Function ByteToValue(ByVal valueLow As Byte, ByVal valueHigh As Byte) As Integer
             Dim valueByte As Integer = 25
-            If valueLow = &HFF Then
+            If valueLow = &HFF AndAlso valueHigh = &HFF Then
                 valueByte = 25
             Else
                 Try
