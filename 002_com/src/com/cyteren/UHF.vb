@@ -293,8 +293,8 @@ Namespace com.cyteren
 
             If bestResult Then
                 Dim response = _um800l.GetDeviceData(254)
-                ' An empty or missing reply turns an opened port into a failed connection, but the
-                ' port is not closed here.
+                ' An empty or missing reply turns an opened port into a failed connection, and the
+                ' port is closed again.
                 If response.Datas IsNot Nothing AndAlso response.Datas.Length >= 1 Then
                     ' The reader counts as locked when bit 0 of the first data byte is clear: a
                     ' first byte of 0x02 gives True and 0x03 gives False.
@@ -346,6 +346,7 @@ Namespace com.cyteren
                     End If
 
                 Else
+                    _um800l.PortOpen = False
                     bestResult = False
                 End If
 
@@ -513,13 +514,13 @@ Namespace com.cyteren
                             Dim new1() As Byte = newSettingsEEPROMBytes.SubArray(0, 256)
                             Dim cur1() As Byte = curSettingEEPROMBytes.SubArray(0, 256)
                             ' GetDifference yields only the changed runs, so unchanged settings
-                            ' cause no writes. Each run's start is used as the device address, and
+                            ' cause no writes. Each run's start is offset by the start address, and
                             ' the loop stops at the first failed write. With no differences,
                             ' bestResult keeps the True it got from validation.
                             Dim ranges1 As List(Of BytesExtension.Range) = BytesExtension.GetDifference(new1, cur1)
                             For Each range1 In ranges1
                                 Dim buf() As Byte = newSettingsEEPROMBytes.SubArray(range1.Start, range1.Length)
-                                bestResult = Me.SetEEPROM(temporary, range1.Start, buf)
+                                bestResult = Me.SetEEPROM(temporary, Me.EEPROMStartAddress + range1.Start, buf)
                                 If Not bestResult Then
                                     Exit For
                                 End If
@@ -544,7 +545,7 @@ Namespace com.cyteren
                             Dim ranges As List(Of BytesExtension.Range) = BytesExtension.GetDifference(newSettingsEEPROMBytes, curBuf)
                             For Each range In ranges
                                 Dim buf() As Byte = newSettingsEEPROMBytes.SubArray(range.Start, range.Length)
-                                bestResult = Me.SetEEPROM(temporary, range.Start, buf)
+                                bestResult = Me.SetEEPROM(temporary, Me.EEPROMStartAddress + range.Start, buf)
                                 If Not bestResult Then
                                     Exit For
                                 End If
@@ -589,9 +590,11 @@ Namespace com.cyteren
 
 
             Catch ex As Exception
-                ' Exceptions are only logged. The method then returns whatever bestResult held
-                ' when the exception occurred.
+                ' Exceptions are logged, both caches are dropped and the method returns False.
                 ErrorLog.WriteLine(ex.ToString())
+                bestResult = False
+                Me.SettingsMemory(False) = Nothing
+                Me.SettingsMemory(True) = Nothing
             End Try
             Return bestResult
         End Function
