@@ -880,12 +880,12 @@ Partial Class UM800L
                     '若有多組 Read Tag 的資料就只有把最後一組複製到指定的 Buffer
 
                     Try
-                        ' Copy errors, such as a buffer that is too small or a bad offset, are
-                        ' swallowed, so the method still returns True while bRxBuffer may stay
+                        ' Copy errors, such as a buffer that is too small or a bad offset, make
+                        ' the method return False, since bRxBuffer may stay
                         ' unfilled.
                         m_oGNetPlusBitsReplyWithoutEPC.CopyTo(bRxBuffer, iRxBufferOffset, iRxBufferLength)
                     Catch ex As Exception
-
+                        bResult = False
                     End Try
                 End If
             End If
