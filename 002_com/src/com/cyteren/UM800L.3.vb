@@ -479,7 +479,7 @@ Namespace com.cyteren
                                 Dim nCurrentWordLength As Integer
 
                                 iRemainLen = 0
-                                While (iRemainLen < .BankDatas.Length)
+                                While (iRemainLen + 1 < .BankDatas.Length)
                                     ' Candidate chunk: five descriptor bytes plus all remaining
                                     ' data, cut down to the room left in the packet.
                                     nCurrentDataLen = 5 + (.BankDatas.Length - iRemainLen)
