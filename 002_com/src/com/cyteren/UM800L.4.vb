@@ -240,7 +240,7 @@ Partial Friend Class UM800L
     ''' Uses the reader's current address and passes Params, iLength and iOffset through unchanged.
     ''' </summary>
     Public Function QueryWithReplyEPC(ByVal bFunction As Byte, ByVal Params() As Byte, Optional ByVal iLength As Integer = -1, Optional ByVal iOffset As Integer = 0, Optional ByVal iTimeout As Integer = 0, Optional ByVal iReSendCmdTimeout As Integer = 0) As Boolean
-        Return QueryExWithReplyEPC(m_oGNetPlus.CurrentAddress, bFunction, Params, iLength, iOffset, iReSendCmdTimeout, 0)
+        Return QueryExWithReplyEPC(m_oGNetPlus.CurrentAddress, bFunction, Params, iLength, iOffset, iTimeout, iReSendCmdTimeout)
     End Function
 
 #End Region
@@ -457,7 +457,7 @@ Partial Friend Class UM800L
         bIsSuccess = False
         If KillPassword IsNot Nothing Then
             bKillPassword = modByte.HexToBytes(KillPassword)
-            If bKillPassword Is Nothing OrElse bKillPassword.Length = 4 Then
+            If bKillPassword IsNot Nothing AndAlso bKillPassword.Length = 4 Then
                 bIsSuccess = MakePasswordWithXEPCHeader(bPassword, iLen, AccessPassword, EPC, m_bXEPCExternFlag)
                 If bIsSuccess Then
                     ReDim Preserve bPassword(iLen + 4 + 1 - 1)
@@ -788,11 +788,6 @@ Partial Friend Class UM800L
                 End If
                 If bIsSuccess Then
                     Dim bReplyValue() As Byte = Nothing
-                    ' A one-byte payload sets only the mode and does not count as checking
-                    ' event-type support. A read (iLen = 0) or a longer payload does.
-                    If iLen <> 1 Then
-                        m_bIsTagEventTypeChecked = True
-                    End If
                     bIsSuccess = .GetReplyValue(bReplyValue, -1, 0)
                     If bIsSuccess Then
                         If bReplyValue IsNot Nothing AndAlso bReplyValue.Length > 0 Then
@@ -809,6 +804,12 @@ Partial Friend Class UM800L
                             End If
 
                             oActiveModeSettings = New ActiveModeSettings(iActiveMode, iTagEventType)
+                            ' A one-byte payload sets only the mode and does not count as checking
+                            ' event-type support. A read (iLen = 0) or a longer payload does.
+                            If iLen <> 1 Then
+                                m_bIsTagEventTypeSupported = bIsTagEventTypeSupported
+                                m_bIsTagEventTypeChecked = True
+                            End If
                         Else
                             bIsSuccess = False
                         End If
@@ -819,7 +820,6 @@ Partial Friend Class UM800L
         Catch ex As Exception
             modDebug.DisplayException("UM800L.SetActiveMode - ", ex)
         End Try
-        m_bIsTagEventTypeSupported = bIsTagEventTypeSupported
         m_bIsSetActiveMode = False
 
         Return oActiveModeSettings
@@ -905,7 +905,6 @@ Partial Friend Class UM800L
             iFixedChannelIndex = (CInt(bReplyValue(2)) << 8) Or bReplyValue(3)
             iStartFrequency = (CInt(bReplyValue(4)) << 8) Or bReplyValue(5)
             iStepFrequency = (CInt(bReplyValue(6)) << 8) Or bReplyValue(7)
-            oUHFFrequencyList = New UHFFrequencyList(iProfileID, iFixedChannelIndex, iStartFrequency, iStepFrequency)
             bReplyValue = Nothing
             If iFixedChannelIndex = &HFFFF Then
                 iFixedChannelIndex = 1
@@ -916,6 +915,7 @@ Partial Friend Class UM800L
             If iStepFrequency = &HFFFF Then
                 iStepFrequency = 0
             End If
+            oUHFFrequencyList = New UHFFrequencyList(iProfileID, iFixedChannelIndex, iStartFrequency, iStepFrequency)
             Dim iStep As Integer
             If bIsRSSIThreshHoldOnHead Then
                 iStep = 3
