@@ -95,13 +95,15 @@ Partial Friend Class UM800L
                                 End If
 
                             Else
-                                ' Each command overwrites bIsSetSuccess and the loop goes on after
-                                ' a failure, so the returned value reflects the last command sent.
+                                ' Each command overwrites bIsSetSuccess, and the loop stops at the
+                                ' first failed command.
                                 bIsSetSuccess = OperateFrequency(FrequencyOperationContstants.AddToFrequencyList, bParams)
                             End If
 
 
                             bParams = Nothing
+
+                            If Not bIsSetSuccess Then Exit While
 
                         End While
 
@@ -637,7 +639,7 @@ Partial Friend Class UM800L
                     iDesMinSensitivity = iDesMaxSensitivity - 1
                 End While
 
-                ' Only a scan that ended without a failed set is cached and followed by a restore.
+                ' Only a scan that ended without a failed set is cached; the restore follows either way.
                 If bIsSuccess Then
                     '2016-3-8
                     With iListList
@@ -658,6 +660,8 @@ Partial Friend Class UM800L
                     If Not bIsSuccess Then
                         bIsSuccess = SetSensitivity(iCurrentSensitivity, False, iDesMaxSensitivity)
                     End If
+                Else
+                    SetSensitivity(iCurrentSensitivity, False, iDesMaxSensitivity)
                 End If
 
             End If
@@ -755,7 +759,7 @@ Partial Friend Class UM800L
             End With
 
         Catch oExcep As Exception
-
+            SetSensitivity = False
         End Try
 
     End Function
