@@ -499,7 +499,7 @@ Namespace com.cyteren
 					' Splits the text by hand with 1-based InStr and Mid. When no comma remains,
 					' the end is set just past the text so the last field runs to the end. Fields
 					' after index 2 are cut out but ignored.
-					While (iBeginIndexOfItem < iTotalCount)
+					While (iBeginIndexOfItem <= iTotalCount)
 						iIndexOfItem = InStr(iBeginIndexOfItem, szEvent, ",")
 						If (iIndexOfItem = 0) Then
 							iIndexOfItem = iTotalCount + 1
@@ -622,10 +622,11 @@ Namespace com.cyteren
 											iMem = iSubDataLenTemp
 										Else
 											iPCEPCCRCLen = iTotalBufferSize - iOffset
-											If (iPCEPCCRCLen Or 1) Then
+											If ((iPCEPCCRCLen And 1) <> 0) Then
 												iPCEPCCRCLen -= 1
 											End If
 											iExpectReadLen = iPCEPCCRCLen - 2	'' PCEPC[CRC]
+											iMem = 0
 										End If
 									End If
 								Else
