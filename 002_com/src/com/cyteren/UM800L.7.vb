@@ -749,7 +749,7 @@ Partial Friend Class UM800L
                     ' The data block is a length byte followed by that many bytes; only when it
                     ' passes these bounds checks is it copied and the result marked SUCCESS,
                     ' otherwise it stays UNKNOWN.
-                    If iDataLen > iIndex AndAlso (iDataLen + iIndex + 1 <= iResultBuff2.Length) Then
+                    If iDataLen > 0 AndAlso (iDataLen + iIndex + 1 <= iResultBuff2.Length) Then
                         ReDim iDatas(0 To iDataLen - 1)
                         Array.Copy(iResultBuff2, iIndex + 1, iDatas, 0, iDataLen)
                         iIndex += iDataLen + 1
@@ -763,14 +763,14 @@ Partial Friend Class UM800L
                         ' turns the result into UNKNOWN.
                         If iUHFPCLen = &H30 Then
                             iTotal = 3
-                            If iIndex + iTotal < iResultBuff2.Length Then
+                            If iIndex + iTotal <= iResultBuff2.Length Then
                                 Dim iPCWordLen As Integer = iResultBuff2(iIndex + 2)
                                 If iPCWordLen > 0 Then
                                     iTotal = iTotal + ((iPCWordLen + 7) >> 3)
                                 End If
                             End If
 
-                            If iIndex + iTotal < iResultBuff2.Length Then
+                            If iIndex + iTotal <= iResultBuff2.Length Then
                                 ReDim bUHFPC(0 To iTotal - 1)
                                 Array.Copy(iResultBuff2, iIndex, bUHFPC, 0, iTotal)
                                 iIndex += iTotal
