@@ -309,7 +309,7 @@ Namespace com.cyteren
                         ' A mismatch is reported as a checksum error only when data was actually
                         ' sent. An empty fill keeps its earlier code even though the values
                         ' differ.
-                        If Nothing IsNot bBuffer Then
+                        If 0 < iLength Then
                             emResult = UM800LErrorCode.GNETPLUS_GNETCHKERR
                         End If
                     End If
