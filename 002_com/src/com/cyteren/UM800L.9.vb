@@ -432,6 +432,8 @@ Partial Class UM800L
                     If Not 0 > iBitLength Then
                         oMemBuffer = New UM800L.ReplyWithTagInfoBuffer(eErrorCode, oTag, eLengthType)
                         If 0 < iBitLength Then oMemBuffer.Append(bBuffer, iDataOffset, iBitLength)
+                    ElseIf (eErrorCode = UM800LErrorCode.SUCCESS) Then
+                        eErrorCode = UM800LErrorCode.GNETPLUS_LOSTBYTE
                     End If
 
                 ElseIf (iDataOffset > iPayloadSize) Then
@@ -441,8 +443,9 @@ Partial Class UM800L
             End If
 
             ' Every failure path falls back to the error-only object. Its code is PARAMETER for a
-            ' Nothing buffer, LOSTBYTE when the offset ran past the payload, and otherwise
-            ' whatever code was read so far.
+            ' Nothing buffer, LOSTBYTE when the offset ran past the payload or the data layout did
+            ' not check out without an error code already read, and otherwise whatever code was
+            ' read so far.
             If (oMemBuffer Is Nothing) Then
                 oMemBuffer = New UM800L.ReplyWithTagInfoBuffer(eErrorCode)
             End If
