@@ -878,7 +878,7 @@ Namespace com.cyteren
         ''' as Nothing.
         ''' </summary>
         Public Shadows Function GetAllSettings(ByVal temporary As Boolean, Optional ByVal forceRead As Boolean = False) As Parameters.UR0250.Settings
-            Dim settings As Parameters.SettingsBase = MyBase.GetAllSettings(temporary, False)
+            Dim settings As Parameters.SettingsBase = MyBase.GetAllSettings(temporary, forceRead)
             Return CType(settings, Parameters.UR0250.Settings)
         End Function
 #End Region 'Public Methods
