@@ -31,6 +31,15 @@ Namespace com.cyteren
         End Sub
 
         ''' <summary>
+        ''' Puts a backslash before each backslash, quote and comma so the value can sit between
+        ''' quotes in a command.
+        ''' </summary>
+        Private Shared Function EscapeCommandValue(ByVal value As String) As String
+            If value Is Nothing Then Return Nothing
+            Return value.Replace("\", "\\").Replace("""", "\""").Replace(",", "\,")
+        End Function
+
+        ''' <summary>
         ''' Returns the address in upper case, or Nothing when there is no reader, the command fails
         ''' or no reply value holds a quoted string. A successful command stores the result even
         ''' when it is Nothing, which leaves the cache empty so that a later call retries.
@@ -105,7 +114,7 @@ Namespace com.cyteren
         Friend Function SetAp(ByVal ssid As String, ByVal password As String) As Boolean
             SetAp = True
             Const CommandToResetWiFiList As String = "+CWQAP"
-            Dim concateCommand As String = "+CWJAP_DEF=""" + ssid + """,""" + password + """"
+            Dim concateCommand As String = "+CWJAP_DEF=""" + EscapeCommandValue(ssid) + """,""" + EscapeCommandValue(password) + """"
 
             Try
                 With _um800l
@@ -125,6 +134,7 @@ Namespace com.cyteren
                     .Timeout = oldTimeout
                 End With
             Catch ex As Exception
+                SetAp = False
 
             End Try
         End Function
@@ -173,6 +183,7 @@ Namespace com.cyteren
                     Dim oldWaitMultipleTimeout As Integer = _um800l.GNetPlus.WaitMultipleReplyTimeout
                     _um800l.Timeout = 5000
                     _um800l.WaitMultipleReplyTimeout = 5000
+                    Try
                     extraSuccess = _um800l.ExtraCommand(UM800L.ExtraIdConstants.None, CommandToGetDHCPSettings)
                     If (extraSuccess) Then
                         Dim tmp As String
@@ -234,8 +245,10 @@ Namespace com.cyteren
                         End With
                     End If
 
+                    Finally
                     _um800l.Timeout = oldTimeout
                     _um800l.WaitMultipleReplyTimeout = oldWaitMultipleTimeout
+                    End Try
                 End If
             Catch ex As Exception
                 extraSuccess = False
@@ -278,6 +291,7 @@ Namespace com.cyteren
                     End If
                 End With
             Catch ex As Exception
+                SetWiFiSettings = False
 
             End Try
         End Function
