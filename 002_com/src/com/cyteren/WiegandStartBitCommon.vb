@@ -4,11 +4,11 @@ Namespace com.cyteren
         Friend Shared Function CheckIsValid(ByVal startBit As Integer) As CheckValidResult
             Dim result As New CheckValidResult
 
-            ' Any value that fits in one byte, 0 to 255, is valid.
-            If Not startBit < 0 AndAlso Not startBit > &HFF Then
+            ' Any value from 0 to 254 is valid; the stored byte &HFF reads back as 0.
+            If Not startBit < 0 AndAlso Not startBit >= &HFF Then
                 result = CheckValidResult.IsValidObject
             Else
-                result.SetInValid("Wiegand Start Bit must be within the range 0 ~ 255.")
+                result.SetInValid("Wiegand Start Bit must be within the range 0 ~ 254.")
             End If
 
             Return result
