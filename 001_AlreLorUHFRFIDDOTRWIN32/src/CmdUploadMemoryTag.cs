@@ -48,10 +48,16 @@ namespace AlreLor.UHF_RFID.DOTR_WIN32
 
             // The EPC ends at the first comma, less the last 4 characters before it.
             int firstCammaIndex = message.IndexOf(",");
+            // A line with fewer than 4 characters before its first comma, or without ",f=", is
+            // dropped with no event, as CmdReadTag drops the lines it cannot parse.
+            if (firstCammaIndex < 4 || message.IndexOf(",FIRST", firstCammaIndex) < 0)
+            {
+                return;
+            }
             string epc = message.Substring(0, firstCammaIndex - 4);
             string time = message.Substring(firstCammaIndex);
             // Only the COUNT part is kept; everything from ",FIRST" on is dropped. A reply without
-            // ",f=" throws.
+            // ",f=" is dropped above.
             int endIndex = time.IndexOf(",FIRST");
             time = time.Substring(0, endIndex);
             eventArgs.Data = epc + time;
