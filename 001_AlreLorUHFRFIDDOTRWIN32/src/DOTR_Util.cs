@@ -738,10 +738,13 @@ namespace AlreLor.UHF_RFID.DOTR_WIN32
                     // _accessEPCList is shared by inventory, read and write events, so a tag seen
                     // by one kind of event also suppresses the others. It is emptied only by
                     // ClearAccessEPCList.
-                    if (_accessEPCList.Contains(work))
-                        return;
+                    lock (_accessEPCList)
+                    {
+                        if (_accessEPCList.Contains(work))
+                            return;
 
-                    _accessEPCList.Add(work);
+                        _accessEPCList.Add(work);
+                    }
                 }
 
                 OnInventoryEPC(inventoryEventArgs.PortNo, inventoryEventArgs.EPC);
@@ -754,10 +757,13 @@ namespace AlreLor.UHF_RFID.DOTR_WIN32
                 {
                     // Read and write events are keyed on the full EPC string, without cutting at a
                     // comma.
-                    if (_accessEPCList.Contains(readTagEventArgs.EPC))
-                        return;
+                    lock (_accessEPCList)
+                    {
+                        if (_accessEPCList.Contains(readTagEventArgs.EPC))
+                            return;
 
-                    _accessEPCList.Add(readTagEventArgs.EPC);
+                        _accessEPCList.Add(readTagEventArgs.EPC);
+                    }
                 }
 
                 OnReadTagData(readTagEventArgs.PortNo, readTagEventArgs.Data, readTagEventArgs.EPC);
@@ -768,10 +774,13 @@ namespace AlreLor.UHF_RFID.DOTR_WIN32
                 WriteTagEventArgs writeTagEventArgs = (WriteTagEventArgs)e;
                 if (_isNoRepeat)
                 {
-                    if (_accessEPCList.Contains(writeTagEventArgs.EPC))
-                        return;
+                    lock (_accessEPCList)
+                    {
+                        if (_accessEPCList.Contains(writeTagEventArgs.EPC))
+                            return;
 
-                    _accessEPCList.Add(writeTagEventArgs.EPC);
+                        _accessEPCList.Add(writeTagEventArgs.EPC);
+                    }
                 }
 
                 OnWriteTagData(writeTagEventArgs.PortNo, writeTagEventArgs.EPC);
@@ -1276,6 +1285,8 @@ namespace AlreLor.UHF_RFID.DOTR_WIN32
                 {
                     // Parse errors are rethrown as an argument error, so the caller only gets
                     // false.
+                    if (writeData.Length % 2 != 0)
+                        throw new FormatException();
                     writedata = ToBytesFromHexStr(writeData);
                 }
                 catch
@@ -1483,7 +1494,10 @@ namespace AlreLor.UHF_RFID.DOTR_WIN32
         public void ClearAccessEPCList()
         {
             // Lets tags that were already reported be raised again when IsNoRepeat is on.
-            _accessEPCList.Clear();
+            lock (_accessEPCList)
+            {
+                _accessEPCList.Clear();
+            }
         }
         #endregion
 
