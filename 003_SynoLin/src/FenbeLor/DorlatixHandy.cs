@@ -314,7 +314,14 @@ namespace FenbeLor
 			{
 				if (_com == null || _com.IsOpen == false)
 				{
-					Connect(_comPort, _rfPower);
+					try
+					{
+						Connect(_comPort, _rfPower);
+					}
+					catch
+					{
+
+					}
 				}
 
 				if (_com != null && _com.IsOpen == true)
@@ -446,7 +453,10 @@ namespace FenbeLor
 
 			public void clearRequest()
 			{
-				requestQueue.Clear();
+				lock (lockObject)
+				{
+					requestQueue.Clear();
+				}
 			}
 		}
 
