@@ -37,13 +37,21 @@ namespace SynoLin
 
         private void _a312_InventoryTag(object sender, Apulsetech.Rfid.Types.Events.InventoryEventArgs e)
         {
-            if (_tagList.ContainsKey(e.EPC))
+            bool isNew = false;
+            lock (_tagList)
             {
-                _tagList[e.EPC] = Environment.TickCount;
+                if (_tagList.ContainsKey(e.EPC))
+                {
+                    _tagList[e.EPC] = Environment.TickCount;
+                }
+                else
+                {
+                    _tagList.Add(e.EPC, Environment.TickCount);
+                    isNew = true;
+                }
             }
-            else
+            if (isNew)
             {
-                _tagList.Add(e.EPC, Environment.TickCount);
                 OnFindTag(e.EPC);
             }
         }
@@ -128,7 +136,10 @@ namespace SynoLin
                     {
                         if (_a312.ConnectWIthNetwork(_ipaddress, 20058))
                         {
-                            _tagList.Clear();
+                            lock (_tagList)
+                            {
+                                _tagList.Clear();
+                            }
                             _inventoryRunning = false;
                         }
                     }
@@ -156,6 +167,7 @@ namespace SynoLin
                     }
 
                     //清除过期的标签
+                    lock (_tagList)
                     if (_tagList.Count > 0)
                     {
                         // Runs every second, so a tag is dropped 3 to 4 s after its last read and
