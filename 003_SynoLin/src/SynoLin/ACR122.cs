@@ -170,6 +170,10 @@ namespace SynoLin
                                             }
                                         }
                                     }
+                                    if (_readerName.Equals(""))
+                                    {
+                                        ModWinsCard.SCardReleaseContext(hContext);
+                                    }
                                 }
                             }
                             catch
@@ -231,6 +235,10 @@ namespace SynoLin
 
                                                 retCode = ModWinsCard.SCardDisconnect(hCard, 0);
                                                 Thread.Sleep(1500);
+                                            }
+                                            else
+                                            {
+                                                retCode = 0;
                                             }
                                         }
                                     }
