@@ -126,13 +126,20 @@ namespace SynoLin
                             reader.Disconnect();
                             // Clearing the list makes every tag present after a reconnect report
                             // again.
-                            _tagList.Clear();
+                            lock (this)
+                            {
+                                _tagList.Clear();
+                            }
                             _connected = true;
                             // The loop ends after the first successful setup. A later
                             // ServerConnectionEnded only raises OnDisconnected and does not
                             // restart this thread.
                             _liveThreadStop = true;
                             OnConnected();
+                        }
+                        else
+                        {
+                            reader.Disconnect();
                         }
                     }
                 }
