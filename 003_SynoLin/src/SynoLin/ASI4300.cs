@@ -13,13 +13,13 @@ namespace SynoLin
     public class ASI4300 : HandyClass
     {
         //! 送信データ
-        private static List<byte> _sendData = new List<byte>();
+        private List<byte> _sendData = new List<byte>();
 
         /// <summary>
-        /// Static and shared by all instances. It survives between DataReceived calls, so a frame
+        /// Held per instance. It survives between DataReceived calls, so a frame
         /// split across events keeps assembling.
         /// </summary>
-        private static List<byte> _receiveData = new List<byte>();
+        private List<byte> _receiveData = new List<byte>();
 
         private const byte STX = 0x02;
         private const byte ETX = 0x03;
@@ -127,6 +127,7 @@ namespace SynoLin
                     if (_com == null)
                     {
                         _readOK = false;
+                        _connected = false;
                         _com = new SerialPort("COM" + _port);
                         _com.BaudRate = 38400;
                         _com.RtsEnable = true;
@@ -220,7 +221,7 @@ namespace SynoLin
         /// </summary>
         private void _com_PinChanged(object sender, SerialPinChangedEventArgs e)
         {
-            if (e.EventType == SerialPinChange.DsrChanged)
+            if (e.EventType == SerialPinChange.CDChanged)
             {
                 if (_com.CDHolding)
                 {
@@ -301,13 +302,16 @@ namespace SynoLin
                                 }
                                 else
                                 {// NAK
-                                    _sendData.Clear();
-                                    _sendData.Add(0x4F);                    // O
-                                    _sendData.Add(0x03);
-                                    _sendData.Add(0x54);	                // T
-                                    _sendData.Add(0x00);
-                                    _sendData.Add(_receiveData[5]);
-                                    SendData();
+                                    lock (_lock)
+                                    {
+                                        _sendData.Clear();
+                                        _sendData.Add(0x4F);                    // O
+                                        _sendData.Add(0x03);
+                                        _sendData.Add(0x54);	                // T
+                                        _sendData.Add(0x00);
+                                        _sendData.Add(_receiveData[5]);
+                                        SendData();
+                                    }
                                 }
                             }
                             if (_receiveData[2] == 0x30 && _receiveData.Count > 15)
