@@ -16,6 +16,7 @@ namespace SynoLin
 
         private Thread _liveCheckThread;
         private volatile bool _liveThreadStop;
+        private volatile bool _ddActive;
 
         private object _lock = new object();
 
@@ -161,7 +162,8 @@ namespace SynoLin
             }
 
             _liveThreadStop = true;
-            _liveCheckThread.Join(5000);
+            if (_liveCheckThread != null)
+                _liveCheckThread.Join(5000);
             _liveCheckThread = null;
 
             if (_com != null && _com.IsOpen)
@@ -235,11 +237,12 @@ namespace SynoLin
                         string btext = Convert.ToBase64String(sendBytesRaw);
                         byte[] sendBytes = System.Text.Encoding.GetEncoding(932).GetBytes(btext);
                         int icrc = calcrc(sendBytes, sendBytes.Length);
-                        System.IO.File.AppendAllText(@"c:\temp\dd.log", "DD:" + btext + icrc.ToString("X08") + "\r\n");
+                        try { System.IO.File.AppendAllText(@"c:\temp\dd.log", "DD:" + btext + icrc.ToString("X08") + "\r\n"); } catch { }
                         // Frame is "DD:" + Base64 + checksum + CRLF. The checksum is written as 8
                         // uppercase hex digits, e.g. 0x1A2B is written "00001A2B".
                         sendBytes = System.Text.Encoding.GetEncoding(932).GetBytes("DD:" + btext + icrc.ToString("X08") + "\r\n");
                         string indata = "";
+                        _ddActive = true;
                         // An exception, such as a 25 s read timeout, ends the exchange. The item
                         // is already taken and is not sent again.
                         try
@@ -257,12 +260,13 @@ namespace SynoLin
                                     lock (_lock)
                                     {
                                         indata = _com.ReadLine();
-                                        System.IO.File.AppendAllText(@"c:\temp\dd.log", indata + "\r\n");
+                                        try { System.IO.File.AppendAllText(@"c:\temp\dd.log", indata + "\r\n"); } catch { }
                                     }
                                 } while (indata != "OK" && indata != "NG");
                             }
                         }
                         catch (Exception) { }
+                        finally { _ddActive = false; }
                     }
                 }
                 else
@@ -277,7 +281,7 @@ namespace SynoLin
         {
             if (_com == null)
                 return;
-            if (e.EventType == SerialPinChange.DsrChanged)
+            if (e.EventType == SerialPinChange.CDChanged)
             {
                 if (_com.CDHolding)
                     OnConnected();
@@ -300,6 +304,8 @@ namespace SynoLin
                         string indata;
                         lock (_lock)
                         {
+                            if (_ddActive)
+                                return;
                             indata = _com.ReadLine();
                         }
                         // Status lines change state only when they differ from IsConnected. They
