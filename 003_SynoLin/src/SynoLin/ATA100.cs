@@ -24,10 +24,10 @@ namespace SynoLin
         object _lock = new object();
         Hashtable _tagList = new Hashtable();
         /// <summary>
-        /// The list is static, so the partial-frame buffer is shared by all instances and survives
+        /// The list is a field, so each instance keeps its own partial-frame buffer and it survives
         /// across DataReceived events.
         /// </summary>
-        static List<byte> _receiveData = new List<byte>();
+        List<byte> _receiveData = new List<byte>();
 
         public ATA100() : base()
         {
@@ -140,7 +140,11 @@ namespace SynoLin
 		
 		private void _com_PinChanged(object sender, SerialPinChangedEventArgs e)
 		{
-			if (e.EventType == SerialPinChange.DsrChanged)
+			if (_com == null)
+			{
+				return;
+			}
+			if (e.EventType == SerialPinChange.CDChanged)
 			{
 				if (_com.CDHolding)
 				{
@@ -240,7 +244,14 @@ namespace SynoLin
 					}
 					_receiveData.Clear();
 				}
-				if (_com.BytesToRead == 0)
+				try
+				{
+					if (_com.BytesToRead == 0)
+					{
+						break;
+					}
+				}
+				catch
 				{
 					break;
 				}
