@@ -66,8 +66,8 @@ namespace SynoLin
         }
 
         /// <summary>
-        /// Waits for the live thread with no timeout. It then only signals the inventory thread,
-        /// stops the current operation and closes the reader. Clearing the list makes every tag
+        /// Waits for the live thread with no timeout. It then signals the inventory thread, stops
+        /// the current operation, closes the reader and waits for the inventory thread. Clearing the list makes every tag
         /// report again after the next Start.
         /// </summary>
         public override void Stop()
@@ -86,6 +86,10 @@ namespace SynoLin
             _reader.StopOperation();
 
             _reader.Close();
+            if (_inventoryThread != null)
+            {
+                _inventoryThread.Join();
+            }
             _inventoryThread = null;
 
             _tagList.Clear();
@@ -99,6 +103,11 @@ namespace SynoLin
             {
                 if (!_reader.IsOpened)
                 {
+                    if (_inventoryThread != null && _inventoryThread.IsAlive)
+                    {
+                        _inventoryThreadStop = true;
+                        _inventoryThread.Join();
+                    }
                     try
                     {
                         // A failed open or an exception is retried on the next pass, 3000 ms
