@@ -106,7 +106,8 @@ namespace SynoLin
         public override void Stop()
         {
             _liveThreadStop = true;
-            _liveCheckThread.Join(5000);
+            if (_liveCheckThread != null)
+                _liveCheckThread.Join(5000);
             _liveCheckThread = null;
 
             if (_com != null && _com.IsOpen)
@@ -216,10 +217,11 @@ namespace SynoLin
         /// <param name="e"></param>
         private void _com_DataReceived(object sender, SerialDataReceivedEventArgs e)
         {
-            if (_com == null || !_com.IsOpen)
+            SerialPort com = _com;
+            if (com == null || !com.IsOpen)
                 return;
 
-            while (_com.IsOpen && _com.BytesToRead > 3)
+            while (com.IsOpen && com.BytesToRead > 3)
             {
                 try
                 {
