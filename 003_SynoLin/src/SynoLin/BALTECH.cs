@@ -13,7 +13,7 @@ namespace SynoLin
     public class BALTECH : HandyClass
     {
         //! 送信データ
-        private static List<byte> _sendData = new List<byte>();
+        private List<byte> _sendData = new List<byte>();
 
         //! 受信データ
         private static List<byte> _receiveData = new List<byte>();
@@ -126,10 +126,11 @@ namespace SynoLin
         {
             // The reader is driven through _status 0..5. This thread sends the status 0 and 4
             // requests when _sendOK is set, and _com_DataReceived advances the state and sends the
-            // others. Port handling here is not under _lock; only the tag list is.
+            // others. Each pass runs under _lock, as does the reply handling.
             int check = 0;
             while (!_liveThreadStop)
             {
+                lock (_lock)
                 {
                     // 接続されていないときオープン
                     if (_com == null)
@@ -294,6 +295,8 @@ namespace SynoLin
             }
 
             // 処理
+            lock (_lock)
+            {
             switch (_status)
             {
                 case 0:
@@ -369,7 +372,7 @@ namespace SynoLin
                 case 5:
                     // Byte 3 is the ID length, which must be below 13. The ID bytes start at index
                     // 5 and are reversed, so length 4 with bytes 11 22 33 44 gives "44332211".
-                    if (_receiveData.Count > 8 && _receiveData[3] < 13)
+                    if (_receiveData.Count > 8 && _receiveData[3] < 13 && _receiveData.Count >= 5 + _receiveData[3])
                     {
                         byte[] id = new byte[_receiveData[3]];
                         for (int i = 0; i < _receiveData[3]; i++)
@@ -408,6 +411,7 @@ namespace SynoLin
                     _sendData.Add(0x00);			// チェック
                     SendData();
                     break;
+            }
             }
         }
 
