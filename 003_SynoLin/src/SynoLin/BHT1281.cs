@@ -151,14 +151,18 @@ namespace SynoLin
 
             _liveThreadStop = true;
             // Waits at most 5 s. The loop checks the stop flag only after each 3 s sleep.
-            _liveCheckThread.Join(5000);
+            if (_liveCheckThread != null)
+                _liveCheckThread.Join(5000);
             _liveCheckThread = null;
 
-            if (_com != null && _com.IsOpen)
-                _com.Close();
-            if (_com != null)
-                _com.Dispose();
-            _com = null;
+            lock (_lock)
+            {
+                if (_com != null && _com.IsOpen)
+                    _com.Close();
+                if (_com != null)
+                    _com.Dispose();
+                _com = null;
+            }
             OnDisconnected();
         }
 
@@ -170,6 +174,8 @@ namespace SynoLin
             {
                 lock (_lock)
                 {
+                    if (_liveThreadStop)
+                        break;
                     if (_com == null)
                     {
                         _com = new System.IO.Ports.SerialPort("COM" + _port.ToString());
