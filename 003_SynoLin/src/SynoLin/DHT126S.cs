@@ -100,7 +100,8 @@ namespace SynoLin
         public override void Stop()
         {
             _liveThreadStop = true;
-            _liveCheckThread.Join(5000);
+            if (_liveCheckThread != null)
+                _liveCheckThread.Join(5000);
             _liveCheckThread = null;
 
             if (_com != null && _com.IsOpen)
@@ -168,7 +169,7 @@ namespace SynoLin
         {
             if (_com == null)
                 return;
-            if (e.EventType == SerialPinChange.DsrChanged)
+            if (e.EventType == SerialPinChange.CDChanged)
             {
                 if (_com.CDHolding)
                     OnConnected();
@@ -179,19 +180,20 @@ namespace SynoLin
 
         private void _com_DataReceived(object sender, SerialDataReceivedEventArgs e)
         {
-            if (_com == null || !_com.IsOpen)
+            SerialPort com = _com;
+            if (com == null || !com.IsOpen)
                 return;
 
             // Reads only while more than 3 bytes wait. IsOpen is rechecked because the reconnect
             // pass can close the port between reads.
-            while (_com.IsOpen && _com.BytesToRead > 3)
+            while (com.IsOpen && com.BytesToRead > 3)
             {
                 try
                 {
                     string indata;
                     lock (_lock)
                     {
-                        indata = _com.ReadLine();
+                        indata = com.ReadLine();
                     }
                     // Skips leading chars outside '!'..'~', and any '@' or '?', e.g. "@?X12" gives
                     // "X12". A line made only of such chars is not reported.
