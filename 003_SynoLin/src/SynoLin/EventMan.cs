@@ -176,7 +176,10 @@ namespace SynoLin
 
             public void clearRequest()
             {
-                requestQueue.Clear();
+                lock (lockObject)
+                {
+                    requestQueue.Clear();
+                }
             }
         }
     }
