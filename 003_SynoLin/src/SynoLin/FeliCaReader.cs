@@ -89,6 +89,8 @@ namespace SynoLin
             {
                 try
                 {
+                    // Made again here when the constructor or an earlier pass found no reader.
+                    if (_felica == null) _felica = new Felica.Felica();
                     if (_felica.Polling())
                     {
                         if (_hash)
