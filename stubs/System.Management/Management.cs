@@ -12,7 +12,7 @@ using System.Text;
 
 namespace System.Management
 {
-    public class ManagementObject
+    public class ManagementObject : IDisposable
     {
         readonly Dictionary<string, object> _properties = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
 
@@ -33,6 +33,10 @@ namespace System.Management
         public object GetPropertyValue(string propertyName)
         {
             return this[propertyName];
+        }
+
+        public void Dispose()
+        {
         }
 
         /// <summary>Every instance of the class in the WMI_DATA_FILE file, in file order.</summary>
@@ -60,7 +64,7 @@ namespace System.Management
         }
     }
 
-    public class ManagementObjectCollection : IEnumerable
+    public class ManagementObjectCollection : IEnumerable, IDisposable
     {
         readonly List<ManagementObject> _objects;
 
@@ -73,9 +77,13 @@ namespace System.Management
         {
             return _objects.GetEnumerator();
         }
+
+        public void Dispose()
+        {
+        }
     }
 
-    public class ManagementClass
+    public class ManagementClass : IDisposable
     {
         readonly string _className;
 
@@ -87,6 +95,10 @@ namespace System.Management
         public ManagementObjectCollection GetInstances()
         {
             return ManagementObject.Instances(_className);
+        }
+
+        public void Dispose()
+        {
         }
     }
 

@@ -84,6 +84,10 @@ namespace SynoLin
                 }
                 if (c == 0)
                 {
+                    if (_client != null)
+                    {
+                        _client.Close();
+                    }
                     _ns = null;
                     OnDisconnected();
                 }
@@ -163,16 +167,22 @@ namespace SynoLin
 
         protected bool IsZennolioAP(int port)
         {
-            ManagementClass module = new ManagementClass("Win32_PnPEntity");
-            foreach (ManagementObject obj in module.GetInstances())
+            using (ManagementClass module = new ManagementClass("Win32_PnPEntity"))
+            using (ManagementObjectCollection instances = module.GetInstances())
             {
-                object name = obj.GetPropertyValue("Name");
-                if (name != null)
+                foreach (ManagementObject obj in instances)
                 {
-                    String nameString = name.ToString();
-                    if (nameString.IndexOf("(COM" + port + ")") > 0)
+                    using (obj)
                     {
-                        return (nameString.IndexOf("CP210x USB to UART Bridge") >= 0);
+                        object name = obj.GetPropertyValue("Name");
+                        if (name != null)
+                        {
+                            String nameString = name.ToString();
+                            if (nameString.IndexOf("(COM" + port + ")") > 0)
+                            {
+                                return (nameString.IndexOf("CP210x USB to UART Bridge") >= 0);
+                            }
+                        }
                     }
                 }
             }
