@@ -112,7 +112,10 @@ namespace SynoLin
 				return;
 			}
 			_liveThreadStop = true;
-			_liveCheckThread.Join(5000);
+			if (_liveCheckThread != null)
+			{
+				_liveCheckThread.Join(5000);
+			}
 			_liveCheckThread = null;
 			if (_com != null && _com.IsOpen)
 			{
@@ -217,10 +220,8 @@ namespace SynoLin
 			{
 				return;
 			}
-			if (e.EventType == SerialPinChange.DsrChanged)
+			if (e.EventType == SerialPinChange.CDChanged)
 			{
-				// The event is triggered by a DSR change, but the state is judged from carrier
-				// detect.
 				if (_com.CDHolding)
 				{
 					OnConnected();
@@ -251,7 +252,14 @@ namespace SynoLin
 			}
 			while (true)
 			{
-				c = (byte)_com.ReadByte();
+				try
+				{
+					c = (byte)_com.ReadByte();
+				}
+				catch (TimeoutException)
+				{
+					break;
+				}
 				if (count == 0)
 				{
 					// Bytes are skipped until the 0xBB start byte so reading resynchronizes.
