@@ -144,10 +144,11 @@ namespace SynoLin
 
         private void _com_DataReceived(object sender, SerialDataReceivedEventArgs e)
         {
-            if (_com == null || _com.IsOpen == false)
+            SerialPort com = _com;
+            if (com == null || com.IsOpen == false)
                 return;
 
-            while (_com.IsOpen && _com.BytesToRead > 0)
+            while (com.IsOpen && com.BytesToRead > 0)
             {
                 try
                 {
