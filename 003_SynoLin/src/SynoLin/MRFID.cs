@@ -98,9 +98,12 @@ namespace SynoLin
         {
             // _sendData and _receiveData are static, so every MRFID instance shares the same
             // buffers.
-            _sendData.Clear();
-            _sendData.AddRange(System.Text.Encoding.ASCII.GetBytes(data));
-            SendData(false);
+            lock (_lock)
+            {
+                _sendData.Clear();
+                _sendData.AddRange(System.Text.Encoding.ASCII.GetBytes(data));
+                SendData(false);
+            }
         }
 
         public override void Stop()
@@ -224,7 +227,7 @@ namespace SynoLin
         /// </summary>
         private void _com_PinChanged(object sender, SerialPinChangedEventArgs e)
         {
-            if (e.EventType == SerialPinChange.DsrChanged)
+            if (e.EventType == SerialPinChange.CDChanged)
             {
                 if (_com.CDHolding)
                 {
@@ -308,9 +311,13 @@ namespace SynoLin
                         // 残りのデータを受信
                         try
                         {
-                            // Reads the body plus its two trailing bytes in one call; a short read
+                            // Reads the body plus its two trailing bytes; a read timeout
                             // drops the whole frame.
-                            readCount = _com.Read(moreBuffer, 0, size + 2);
+                            readCount = 0;
+                            while (readCount < size + 2)
+                            {
+                                readCount += _com.Read(moreBuffer, readCount, size + 2 - readCount);
+                            }
                         }
                         catch
                         {
@@ -411,22 +418,25 @@ namespace SynoLin
         {
             // The ACK is a bare 8-byte header with no checksum. It echoes the received packet
             // number from _receiveData[4] and [5], so it must run before _receiveData is cleared.
-            _sendData.Clear();
-            _sendData.Add(0x7f);    // ST1
-            _sendData.Add(0x80);    // ST2
-            _sendData.Add(0x00);
-            _sendData.Add(0x70);    // ACKコマンド;
-            _sendData.Add(_receiveData[4]);
-            _sendData.Add(_receiveData[5]);
-            _sendData.Add(0x00);    // パケットサイズ 
-            _sendData.Add(0x00);
-            byte[] sendBuf = _sendData.ToArray();
-            try
+            lock (_lock)
             {
-                _com.Write(sendBuf, 0, sendBuf.Length);
-            }
-            catch
-            {
+                _sendData.Clear();
+                _sendData.Add(0x7f);    // ST1
+                _sendData.Add(0x80);    // ST2
+                _sendData.Add(0x00);
+                _sendData.Add(0x70);    // ACKコマンド;
+                _sendData.Add(_receiveData[4]);
+                _sendData.Add(_receiveData[5]);
+                _sendData.Add(0x00);    // パケットサイズ 
+                _sendData.Add(0x00);
+                byte[] sendBuf = _sendData.ToArray();
+                try
+                {
+                    _com.Write(sendBuf, 0, sendBuf.Length);
+                }
+                catch
+                {
+                }
             }
         }
 
