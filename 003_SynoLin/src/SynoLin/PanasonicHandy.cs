@@ -71,7 +71,8 @@ namespace SynoLin
         {
             _liveThreadStop = true;
             // Waits at most 5 s. The loop checks the stop flag only after each 3 s sleep.
-            _liveCheckThread.Join(5000);
+            if (_liveCheckThread != null)
+                _liveCheckThread.Join(5000);
             _liveCheckThread = null;
 
             if (_com != null && _com.IsOpen)
@@ -138,7 +139,7 @@ namespace SynoLin
             if (_com == null)
                 return;
 
-            if (e.EventType == SerialPinChange.DsrChanged)
+            if (e.EventType == SerialPinChange.CDChanged)
             {
                 if (_com.CDHolding)
                     OnConnected();
@@ -149,18 +150,23 @@ namespace SynoLin
 
         private void _com_DataReceived(object sender, SerialDataReceivedEventArgs e)
         {
-            if (_com == null || !_com.IsOpen)
-                return;
+            lock (_lock)
+            {
+                if (_com == null || !_com.IsOpen)
+                    return;
+            }
 
             // ReadLine waits up to 500 ms for a newline. A timeout is caught, and the loop tries
             // again while bytes remain.
-            while (_com.BytesToRead > 0)
+            while (true)
             {
                 try
                 {
                     string indata;
                     lock (_lock)
                     {
+                        if (_com == null || !_com.IsOpen || _com.BytesToRead <= 0)
+                            break;
                         indata = _com.ReadLine();
                     }
                     if (indata.Length > 0)
