@@ -71,7 +71,8 @@ namespace SynoLin
         public override void Stop()
         {
             _liveThreadStop = true;
-            _liveCheckThread.Join(5000);
+            if (_liveCheckThread != null)
+                _liveCheckThread.Join(5000);
             _liveCheckThread = null;
 
             if (_com != null && _com.IsOpen)
@@ -138,9 +139,9 @@ namespace SynoLin
             if (_com == null)
                 return;
 
-            if (e.EventType == SerialPinChange.DsrChanged)
+            if (e.EventType == SerialPinChange.CtsChanged)
             {
-                if (_com.CDHolding)
+                if (_com.CtsHolding)
                     OnConnected();
                 else
                     OnDisconnected();
@@ -154,7 +155,7 @@ namespace SynoLin
 
             // Reads only while more than 3 bytes wait. Up to 3 bytes stay buffered until the next
             // DataReceived.
-            while (_com.BytesToRead > 3)
+            while (canReadLine())
             {
                 try
                 {
@@ -179,6 +180,14 @@ namespace SynoLin
                         OnFindTag(indata);
                 }
                 catch { }
+            }
+        }
+
+        private bool canReadLine()
+        {
+            lock (_lock)
+            {
+                return _com != null && _com.IsOpen && _com.BytesToRead > 3;
             }
         }
     }
