@@ -91,13 +91,13 @@ namespace SynoLin.Printing
             int tearCount = 0;
             int readingResult = 0;
             byte[] rcvdata = new byte[1024];
-            // A one-byte reply counts as a failed read, so the label is fed and the query is sent
+            // A reply of one byte or less counts as a failed read, so the label is fed and the query is sent
             // again, giving up after three feeds. A longer reply ends the loop at once.
             while ((tearCount < 3) && (readingResult <= 1))
             {
                 con.Send(Encoding.ASCII.GetBytes("UHF QUERY H,0,0\r\n"));
                 readingResult = con.Read(out rcvdata);
-                if (readingResult == 1)
+                if (readingResult <= 1)
                 {
                     //Dial tear
                     con.Send(Encoding.ASCII.GetBytes("FORMFEED\r\n"));
@@ -106,7 +106,7 @@ namespace SynoLin.Printing
             }
 
             // This holds only when all three feeds were used without a longer reply.
-            if (readingResult == 1)
+            if (readingResult <= 1)
             {
                 EPC = "";
                 return "ERROR";
