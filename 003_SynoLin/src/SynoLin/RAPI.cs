@@ -173,7 +173,7 @@ namespace SynoLin
             public int nFileSizeHigh;
             public int nFileSizeLow;
             public int dwOID;
-            [MarshalAs(UnmanagedType.ByValTStr, SizeConst = 256)]
+            [MarshalAs(UnmanagedType.ByValTStr, SizeConst = 260)]
             public string sFileName;
         }
         #endregion
@@ -607,7 +607,8 @@ namespace SynoLin
                     return RAPIW_FILE_NO_PATH;
                 }
                 // 通信接続
-                if (CeRapiInitEx(ref rapiInit) != HRESULT.S_OK)
+                if (CeRapiInitEx(ref rapiInit) != HRESULT.S_OK
+                    || WaitForSingleObjectEx((IntPtr)rapiInit.heRapiInit, 5000, true) != WAIT_OBJECT_0)
                 {
                     // Rapi の解放処理
                     CeRapiUninit();
@@ -700,7 +701,8 @@ namespace SynoLin
                 uint fileSizeHigh = 0;
 
                 // Rapi 通信準備
-                if (CeRapiInitEx(ref rapiInit) != HRESULT.S_OK)
+                if (CeRapiInitEx(ref rapiInit) != HRESULT.S_OK
+                    || WaitForSingleObjectEx((IntPtr)rapiInit.heRapiInit, 5000, true) != WAIT_OBJECT_0)
                 {
                     // Rapi の解放処理
                     CeRapiUninit();
@@ -917,7 +919,8 @@ namespace SynoLin
                 uint fileSizeHigh = 0;
 
                 // Rapi 通信準備
-                if (CeRapiInitEx(ref rapiInit) != HRESULT.S_OK)
+                if (CeRapiInitEx(ref rapiInit) != HRESULT.S_OK
+                    || WaitForSingleObjectEx((IntPtr)rapiInit.heRapiInit, 5000, true) != WAIT_OBJECT_0)
                 {
                     CeRapiUninit();
                     return RAPIW_PDA_NO_CONNECT;
@@ -1152,7 +1155,6 @@ namespace SynoLin
                 Marshal.FreeCoTaskMem(pOut);
                 // RetCode holds the search handle from CeFindFirstFile here, not a result code.
                 CeFindClose(RetCode);
-                CeCloseHandle(RetCode);
                 // Rapi の解放処理
                 CeRapiUninit();
 
