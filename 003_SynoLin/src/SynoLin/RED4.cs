@@ -136,7 +136,18 @@ namespace SynoLin
                 {
                     // No sleep on this path, because read(false) paces the loop.
                     string epc = read(false);
-                    if (_tagList.ContainsKey(epc))
+                    if (epc.Length == 0)
+                    {
+                        uint nd = 0;
+                        SLABHIDTOUART.HidUart_GetNumDevices(ref nd, VID, PID);
+                        if (nd == 0)
+                        {
+                            SLABHIDTOUART.HidUart_Close(_hidUart);
+                            _hidUart = IntPtr.Zero;
+                            OnDisconnected();
+                        }
+                    }
+                    else if (_tagList.ContainsKey(epc))
                     {
                         _tagList[epc] = Environment.TickCount;
                     }
@@ -252,6 +263,7 @@ namespace SynoLin
                     if (pos > 5 && pos == 5 + len + 1 && recBuf[0] != 0x7e)
                     {
                         pos = 0;
+                        len = 0;
                         continue;
                     }
 
