@@ -52,6 +52,7 @@ namespace SynoLin
             }
             catch
             {
+                _rl700s = null;
             }
         }
 
