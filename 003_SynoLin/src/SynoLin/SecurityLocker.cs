@@ -57,7 +57,7 @@ namespace SynoLin
 
             _ipaddress = ipaddress;
 
-            if (_liveCheckThread == null)
+            if (_liveCheckThread == null || !_liveCheckThread.IsAlive)
             {
                 _liveCheckThread = new Thread(liveCheck);
                 _liveCheckThread.IsBackground = true;
@@ -116,15 +116,15 @@ namespace SynoLin
             // it can reconnect once the receive callback clears _connected.
             if (_connected)
             {
+                _connected = false;
                 if (_socket != null)
                 {
                     _socket.Shutdown(SocketShutdown.Both);
                     _socket.Close();
                     _socket = null;
                 }
-                _connected = false;
+                OnDisconnected();
             }
-            OnDisconnected();
         }
 
         public override void SendData(string data)
@@ -159,6 +159,7 @@ namespace SynoLin
                 }
                 catch (Exception)
                 {
+                    _socket.Close();
                     return false;
                 }
             }
@@ -180,16 +181,23 @@ namespace SynoLin
             }
             catch (ObjectDisposedException)
             {
-                // Closing the socket from Stop lands here. Clearing _connected makes liveCheck
-                // reconnect on its next pass.
-                _connected = false;
-                OnDisconnected();
+                // Closing the socket from Stop lands here, after liveCheck has already cleared
+                // _connected and raised the event.
+                if (_connected)
+                {
+                    _connected = false;
+                    OnDisconnected();
+                }
                 return;
             }
             catch (SocketException)
             {
-                _connected = false;
-                OnDisconnected();
+                stateObject.Socket.Close();
+                if (_connected)
+                {
+                    _connected = false;
+                    OnDisconnected();
+                }
                 return;
             }
 
@@ -236,7 +244,7 @@ namespace SynoLin
                             // 5-character header that is removed here. Entries that are not
                             // exactly 22 characters are skipped.
                             string[] tags = S.Split(',');
-                            tags[0] = tags[0].Substring(5);
+                            tags[0] = tags[0].Length >= 5 ? tags[0].Substring(5) : string.Empty;
                             for (int i = 0; i < tags.Length; i++)
                             {
                                 if (tags[i].Length == 22)
