@@ -491,8 +491,9 @@ namespace SynoLin
 
         private void SettingForm_FormClosing(object sender, FormClosingEventArgs e)
         {
-            // Closing is always cancelled and the form is hidden instead. The same instance and
+            // A close by the user is cancelled and the form is hidden instead. The same instance and
             // its control values survive for the next time it is shown.
+            if (e.CloseReason != CloseReason.UserClosing) return;
             e.Cancel = true;
             Hide();
         }
