@@ -116,6 +116,8 @@ namespace SynoLin
             // is still closed, then expires tags. Runs about once a second.
             while (!_liveThreadStop)
             {
+                lock (_lock)
+                {
                 if (_com == null)
                 {
                     _com = new SerialPort("COM" + _port.ToString());
@@ -149,7 +151,7 @@ namespace SynoLin
 
                 // A failed open leaves the port closed. It is disposed here and rebuilt on the
                 // next pass, and a disconnect is reported only if the link was up.
-                if (_com.IsOpen == false)
+                if (_com != null && _com.IsOpen == false)
                 {
                     _com.Close();
                     _com.Dispose();
@@ -159,6 +161,7 @@ namespace SynoLin
                         this.OnDisconnected();
                         this._connected = false;
                     }
+                }
                 }
 
                 lock (_lock)
@@ -193,6 +196,7 @@ namespace SynoLin
             }
 
             // Sent after the loop so the reader gets this frame before Stop closes the port.
+            lock (_lock)
             if (_com != null && _com.IsOpen)
             {
                 // Stop
@@ -214,9 +218,9 @@ namespace SynoLin
             if (_com == null)
                 return;
 
-            // A DSR change while carrier detect is low counts as a lost link. The thread then
-            // finds the port closed and rebuilds it.
-            if (e.EventType == SerialPinChange.DsrChanged && _com.CDHolding == false)
+            // Carrier detect going low counts as a lost link. The thread then finds the port
+            // closed and rebuilds it.
+            if (e.EventType == SerialPinChange.CDChanged && _com.CDHolding == false)
             {
                 this._com.Close();
                 this._connected = false;
@@ -272,7 +276,7 @@ namespace SynoLin
                 // Also reached with a partial frame when the buffer runs dry. receiveDataHandle
                 // ignores that by the same length check, and the bytes are cleared on the next
                 // pass.
-                receiveDataHandle();
+                lock (_lock) receiveDataHandle();
             }
         }
 
