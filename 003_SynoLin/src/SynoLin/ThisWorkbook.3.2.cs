@@ -82,12 +82,18 @@ namespace SynoLin
                 // the fifth character onward.
                 if (e.TagID.Length > 3 && e.TagID.Substring(0, 3).Equals(">PI"))
                 {
+                    if (nowSheet == null || nowSelect == null)
+                    {
+                        return;
+                    }
+
                     /* 写真は一旦ファイルに保存してから貼り付け */
 
                     Bitmap bitmap = new Bitmap(new MemoryStream(Convert.FromBase64String(e.TagID.Substring(4))));
                     StringBuilder sb = new StringBuilder(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData));
                     sb.Append("\\MyImage.jpg");
                     bitmap.Save(sb.ToString(), ImageFormat.Jpeg);
+                    bitmap.Dispose();
                     // The picture is placed over the current selection and sized to it. It is
                     // embedded rather than linked (LinkToFile false, SaveWithDocument true), so
                     // the temporary file can be deleted right after.
@@ -104,7 +110,7 @@ namespace SynoLin
                 object objRes = Application.Run(_clientUtil.GetStrValue("CIDSMacro", Properties.Settings.Default.CIDSMacro), e.TagID, nowDT, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag);
                 // The macro's return value is sent back to the locker only when it is a non-empty
                 // string. A null return sends nothing.
-                if (objRes != null && (objRes as string).Length > 0)
+                if (objRes is string && (objRes as string).Length > 0)
                 {
                     ((SecurityLocker)sender).SendData(objRes as string);
                 }
@@ -118,11 +124,18 @@ namespace SynoLin
                 {
                     // ">DU" carries Base64 text from the fourth character on. The decoded bytes
                     // are read as code page 932 before being passed to the DataUpload macro.
+                    try
+                    {
                     byte[] temp = Convert.FromBase64String(e.TagID.Substring(3));
                     string strDate = Encoding.GetEncoding(932).GetString(temp, 0, temp.Length);
 
                     //マクロ呼び出し
                     Application.Run("DataUpload", strDate, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag);
+                    }
+                    catch (Exception ex)
+                    {
+                        MessageBox.Show(ex.Message, string.Empty, MessageBoxButtons.OK, MessageBoxIcon.Warning);
+                    }
                 }
                 // A ">DU" from any other device is swallowed here, so it never reaches the command
                 // or tag-ID handling below.
@@ -723,9 +736,8 @@ namespace SynoLin
             }
             catch (Exception ex)
             {
-                // Any Excel or macro failure during tag handling is discarded, so the scan ends
-                // silently.
-                _ = ex.Message;
+                // Any Excel or macro failure during tag handling is shown to the user.
+                MessageBox.Show(ex.Message, string.Empty, MessageBoxButtons.OK, MessageBoxIcon.Warning);
             }
         }
     }
