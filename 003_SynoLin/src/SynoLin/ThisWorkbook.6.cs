@@ -374,6 +374,8 @@ namespace SynoLin
                     telriviaConnParam.Timeout = 3000 * 10;
                     if (telriviaConn.open(telriviaConnParam) == 0)
                     {
+                        try
+                        {
                         for (int aidx = 1; aidx <= printRange.Areas.Count; aidx++)
                         {
                             for (int ridx = printRange.Areas[aidx].Row; ridx < printRange.Areas[aidx].Row + printRange.Areas[aidx].Rows.Count; ridx++)
@@ -434,8 +436,12 @@ namespace SynoLin
                                 }
                             }
                         }
-                        // Reached only after all rows; an exception skips the close.
-                        telriviaConn.close();
+                        }
+                        finally
+                        {
+                            // Reached after all rows, or when an exception ends the loop.
+                            telriviaConn.close();
+                        }
                     }
                     else
                     {
