@@ -482,6 +482,7 @@ namespace SynoLin {
 
             //画像ファイル転送
             if ( sender is AT870Handy && e.TagID.Length > 3 && e.TagID.Substring(0, 3).Equals(">PI")) {
+                if (worksheet == null || selection == null) return;
                 // The Base64 image data starts at index 4, one character after the ">PI" prefix.
                 byte[] imageByte = Convert.FromBase64String(e.TagID.Substring(4));
                 System.IO.MemoryStream memoryStream = new System.IO.MemoryStream(imageByte);
@@ -492,6 +493,8 @@ namespace SynoLin {
                 // The image passes through a temporary JPEG in the common application data folder.
                 // It is inserted at the selected cell's position and size and then deleted.
                 mapImage.Save(image.ToString(), System.Drawing.Imaging.ImageFormat.Jpeg);
+                mapImage.Dispose();
+                memoryStream.Dispose();
                 worksheet.Shapes.AddPicture(image.ToString(), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue
                     , Convert.ToSingle(((Excel.Range)selection).Left), Convert.ToSingle(((Excel.Range)selection).Top)
                     , Convert.ToSingle(((Excel.Range)selection).Width), Convert.ToSingle(((Excel.Range)selection).Height));
@@ -734,7 +737,7 @@ namespace SynoLin {
                             ((Excel.Range)worksheet.Cells[currentRow + offsetRow, currentColumn]).EntireColumn.AutoFit();
                         }
                         if (sender.Equals(_mrfid)) {
-                            _mrfid.SendData("RFI writelrdata proid=01,tagid=3000" + e.TagID + ",addr=0002,len=000E,data=3000" + ((Excel.Range)worksheet.Cells[currentRow, currentColumn + 1]).Text.ToString() + ",area=02");
+                            _mrfid.SendData("RFI writelrdata proid=01,tagid=3000" + e.TagID + ",addr=0002,len=000E,data=3000" + ((Excel.Range)worksheet.Cells[currentRow + offsetRow, currentColumn + 1]).Text.ToString() + ",area=02");
                         }
                         // An ACRNDEF value of 0 or less disables NDEF writing, and blank text
                         // skips the write. A write failure is only shown, so ExecMacro1 below
