@@ -256,6 +256,22 @@ namespace SynoLin
         }
 
         /// <summary>
+        /// Reports whether the current port is open and has unread bytes.
+        /// </summary>
+        private bool hasData()
+        {
+            try
+            {
+                SerialPort com = _com;
+                return com != null && com.IsOpen && com.BytesToRead > 0;
+            }
+            catch
+            {
+                return false;
+            }
+        }
+
+        /// <summary>
         /// データ受信
         /// </summary>
         private void _com_DataReceived(object sender, SerialDataReceivedEventArgs e)
@@ -269,7 +285,7 @@ namespace SynoLin
             // The RFUU reply leads to RFUPS with the power value. The RFUPS reply leads to
             // RFURF,00,00. The RFURF reply starts polling in trigger mode only. Each step returns
             // after writing its command.
-            while (_com.IsOpen && _com.BytesToRead > 0)
+            while (hasData())
             {
                 try
                 {
