@@ -108,17 +108,21 @@ namespace SynoLin
             _liveThreadStop = true;
             // Waits at most 5 s. The thread reference is cleared even if it has not finished, so
             // Start can create a new one.
-            _liveCheckThread.Join(5000);
+            if (_liveCheckThread != null)
+                _liveCheckThread.Join(5000);
             _liveCheckThread = null;
-            if (_com != null && _com.IsOpen)
+            lock (_lock)
             {
-                _com.Close();
+                if (_com != null && _com.IsOpen)
+                {
+                    _com.Close();
+                }
+                if (_com != null)
+                {
+                    _com.Dispose();
+                }
+                _com = null;
             }
-            if (_com != null)
-            {
-                _com.Dispose();
-            }
-            _com = null;
             // Raised on every Stop, whether or not a connection was reported.
             OnDisconnected();
         }
@@ -129,6 +133,10 @@ namespace SynoLin
             {
                 lock (_lock)
                 {
+                    if (_liveThreadStop || _liveCheckThread != Thread.CurrentThread)
+                    {
+                        break;
+                    }
                     if (_com == null)
                     {
                         // A port number of 3 gives "COM3".
@@ -227,6 +235,7 @@ namespace SynoLin
                     }
                     catch
                     {
+                        break;
                     }
                 }
             }
