@@ -197,8 +197,9 @@ namespace SynoLin
                 {
                     XmlDocument xml = new XmlDocument();
                     xml.Load(appConfigPath);
-                    // The file must contain this section under Configuration, or this loop fails
-                    // on null. A key listed twice makes Add throw.
+                    // When this section is missing under Configuration, no keys are loaded.
+                    // A key listed twice makes Add throw.
+                    if (xml["Configuration"][_section] != null)
                     foreach (XmlNode node in xml["Configuration"][_section])
                     {
                         if (node.Name == "add")
