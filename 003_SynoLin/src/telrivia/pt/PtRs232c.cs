@@ -402,6 +402,7 @@ namespace telrivia.pt
 			{
 				Common.outputLog(CLASS_NAME, "outputLabel", ex.Message);
 				structRetPtOutputResult.Ret = ANOTHER_SENDING_RECEIVING_ERR;
+				grvBlnPrintingNow = false;
 			}
 
 			Common.outputDebugLog(CLASS_NAME, "outputLabel", "戻り値：" + structRetPtOutputResult.Ret);
