@@ -54,12 +54,15 @@ namespace FenbeLor
             }
 
             /// <summary>
-            /// Not locked; only the event thread calls it, after ClearEvent has queued a null to
+            /// Only the event thread calls it, after ClearEvent has queued a null to
             /// wake it.
             /// </summary>
             public void clearRequest()
             {
-                requestQueue.Clear();
+                lock (lockObject)
+                {
+                    requestQueue.Clear();
+                }
             }
         }
 
@@ -288,9 +291,15 @@ namespace FenbeLor
                 //切断
                 if (_com == null || !_com.IsOpen)
                 {
-                    // portNum is first checked here, on the monitor thread, so an out-of-range
-                    // value throws there rather than from MonitorStart.
-                    Connect(_comPort, _rfPower);
+                    // portNum is first checked here, on the monitor thread; an out-of-range value
+                    // fails this pass and is tried again on the next.
+                    try
+                    {
+                        Connect(_comPort, _rfPower);
+                    }
+                    catch
+                    {
+                    }
                 }
 
                 //Inventory
@@ -407,7 +416,7 @@ namespace FenbeLor
                     ReceiveData();
 
                     //デバイスが接続されていない
-                    if (_receiveData.Count == 0)
+                    if (_receiveData.Count < 11)
                     {
                         _com.Close();
                         _com = null;
@@ -552,7 +561,7 @@ namespace FenbeLor
                             ReceiveData();
                             // A timeout partway through the stream still returns the tags already
                             // collected.
-                            if (_receiveData.Count < 5)
+                            if (_receiveData.Count < 6)
                             {
                                 if (tagID.Length > 0)
                                 { return tagID.ToString(); }
@@ -600,15 +609,18 @@ namespace FenbeLor
         /// </summary>
         public static void Disconnect()
         {
-            try
+            lock (_lock)
             {
-                if (_com != null) { _com.Close(); }
+                try
+                {
+                    if (_com != null) { _com.Close(); }
+                }
+                catch { }
+                _com = null;
+                // Raised on every call, even if no port was open.
+                _eventChannel.putRequest(new DorlatixHandyEventArgs(DorlatixHandyEventArgs.EventType.DISCONNECTED, ""));
+                _readerVersion = "";
             }
-            catch { }
-            _com = null;
-            // Raised on every call, even if no port was open.
-            _eventChannel.putRequest(new DorlatixHandyEventArgs(DorlatixHandyEventArgs.EventType.DISCONNECTED, ""));
-            _readerVersion = "";
         }
 
 
