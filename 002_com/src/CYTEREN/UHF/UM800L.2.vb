@@ -647,7 +647,7 @@ Partial Public Class UM800L
                     iLen += iByteLen
                     bParams(0) = CByte((bParams(0) Or (iByteLen And &H7F)))
 
-                    Dim bIsXEPCWithTID As Boolean 'dummy
+                    Dim bIsXEPCWithTID As Boolean
 
                     Dim bNewTIDs As Byte() = Nothing
 
@@ -657,6 +657,7 @@ Partial Public Class UM800L
                     If iByteLen > iPCEPCLen Then
                         Dim iNewEPCLen As Integer
 
+                        bIsXEPCWithTID = True
                         iNewEPCLen = iByteLen - iPCEPCLen
                         ReDim bNewTIDs(0 To iNewEPCLen - 1)
                         Array.Copy(bTemps, iPCEPCLen, bNewTIDs, 0, iNewEPCLen)
