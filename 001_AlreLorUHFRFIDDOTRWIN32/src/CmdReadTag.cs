@@ -98,9 +98,13 @@ namespace AlreLor.UHF_RFID.DOTR_WIN32
             data = message.Substring(0, commaIndex);
             epc = message.Substring(epcIndex);
 
+            // Drops the last four characters after "e="; a line with a shorter tail is dropped
+            // with no event. For "e=ABCD1234" the EPC is "ABCD".
+            if (epc.Length < 4)
+            {
+                return;
+            }
             e.Data = data;
-            // Drops the last four characters after "e="; a shorter tail throws. For "e=ABCD1234"
-            // the EPC is "ABCD".
             e.EPC = epc.Substring(0, epc.Length - 4);
             
             OnCommandEvent(this, e);
