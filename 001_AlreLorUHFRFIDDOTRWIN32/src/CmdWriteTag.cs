@@ -90,7 +90,11 @@ namespace AlreLor.UHF_RFID.DOTR_WIN32
 				// 変更後のタグを取得
 				string newMessage = message.Substring(index);
 				// The last 4 characters after "e=" are removed, e.g. "e=ABCD1234WXYZ" gives
-				// "ABCD1234". A tail shorter than 4 characters would throw.
+				// "ABCD1234". A line with a tail shorter than 4 characters is dropped with no event.
+				if (newMessage.Length < 4)
+				{
+					return;
+				}
 				eventArgs.EPC = newMessage.Substring(0, newMessage.Length - 4);
 
 				OnCommandEvent(this, eventArgs);
