@@ -79,7 +79,11 @@ namespace AlreLor.UHF_RFID.DOTR_WIN32
             }
 
             // The last 4 characters are removed from the remaining text; a line shorter than 4
-            // characters throws.
+            // characters is dropped with no event.
+            if (message.Length < 4)
+            {
+                return;
+            }
             string mainMessage = message.Substring(0, message.Length - 4);
             // The output order is EPC, then ",TIME=", then ",RSSI=", regardless of their order in
             // the reply.
