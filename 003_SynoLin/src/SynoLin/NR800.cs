@@ -123,7 +123,8 @@ namespace SynoLin
         public override void Stop()
         {
             _liveThreadStop = true;
-            _liveCheckThread.Join(5000);
+            if (_liveCheckThread != null)
+                _liveCheckThread.Join(5000);
             _liveCheckThread = null;
 
             if (_nr800.IsConnected)
