@@ -164,13 +164,7 @@ namespace SerialStubs
 				if (_failed)
 					return;
 
-				int lines = Lines();
-				for (int i = 0; i < PinEvents.Length; i++)
-					if (((lines ^ _lines) & (1 << i)) != 0)
-					{
-						_lines ^= 1 << i;
-						Raise(RaisePin, PinEvents[i]);
-					}
+				RaisePins();
 
 				// New bytes, or bytes a handler read a part of, raise an event; bytes that a
 				// handler left wholly unread wait for more.
@@ -180,7 +174,24 @@ namespace SerialStubs
 				_arrived = arrived;
 				_waiting = waiting;
 				if (raise)
+				{
 					Raise(RaiseData, Chars);
+					// The driver raises pin events apart from data events, so a line that changed
+					// while a handler ran (its read failing as the device went) is raised at once.
+					if (_port.IsOpen)
+						RaisePins();
+				}
+			}
+
+			void RaisePins()
+			{
+				int lines = Lines();
+				for (int i = 0; i < PinEvents.Length; i++)
+					if (((lines ^ _lines) & (1 << i)) != 0)
+					{
+						_lines ^= 1 << i;
+						Raise(RaisePin, PinEvents[i]);
+					}
 			}
 
 			int Lines()
