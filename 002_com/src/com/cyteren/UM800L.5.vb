@@ -813,9 +813,10 @@ Partial Friend Class UM800L
         If GetRegisterValue(&HA, bLowValue) Then '0xA: Low reg value
             If GetRegisterValue(&H13, bHigValue) Then '0x13: High reg value
 
-                If bHigValue = 0 Or bLowValue = 0 Then GetGValue = 0
+                If bHigValue = 0 Or bLowValue = 0 Then
+                    GetGValue = 0
 
-                If (bHigValue And &HF0) = &H50 Then
+                ElseIf (bHigValue And &HF0) = &H50 Then
 
                     Select Case bLowValue And &H7
                         Case &H0
