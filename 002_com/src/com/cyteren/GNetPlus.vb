@@ -1149,6 +1149,7 @@ Partial Friend Class GNetPlus
 		SyncLock Me.m_oMSCommList
 			If Not m_bIsSendCMD Then
 				m_bIsSendCMD = True
+				m_iGNetCMDMode = m_iGNetCMDMode Or GNetCMDModeConstants.GNetCMD_GNet
 				m_bIsCancel = False
 
 				Try
@@ -1269,6 +1270,7 @@ Partial Friend Class GNetPlus
 					Me.WaitReceiveEmpty(MyClass.HalfDuplexTimeout)
 				End If
 
+				m_iGNetCMDMode = m_iGNetCMDMode And GNetCMDModeConstants.GNetCMD_GNet_Mask
 				m_bIsSendCMD = False
 			End If
 		End SyncLock
@@ -1866,6 +1868,8 @@ Partial Friend Class GNetPlus
 				Exit Do
 			End Try
 		Loop
+
+		m_oAppExitToSetWaitHandle.Remove(oReceiveThreadWait)
 
 		With oReceiveThreadWait.SafeWaitHandle
 			If Not .IsClosed AndAlso Not .IsInvalid Then
@@ -2520,8 +2524,8 @@ Partial Friend Class GNetPlus
 	''' <summary>
 	''' Sends function 0 to the given address. It returns -1 on failure, 0 for a reply without data,
 	''' or the first reply bytes read as a little-endian Int32. Reply byte 1 becomes the packet data
-	''' size. For example 05 80 gives 32773 and size 128. A one-byte reply pads to a size of 0,
-	''' which GetRegister and SetRegister replace with 128.
+	''' size. For example 05 80 gives 32773 and size 128. A one-byte reply keeps the default
+	''' size of 128.
 	''' </summary>
 	Public Function Polling(ByVal bAddress As Byte) As Integer
 		Dim iResult As Integer = -1
@@ -2533,10 +2537,11 @@ Partial Friend Class GNetPlus
 
 			If (GetReplyValue(bDatas)) Then
 				If Not bDatas Is Nothing AndAlso 0 < bDatas.Length Then
+					Dim iLen As Integer = bDatas.Length
 					If (bDatas.Length < 4) Then ReDim Preserve bDatas(3)
 					iResult = BitConverter.ToInt32(bDatas, 0)
 
-					If (1 < bDatas.Length) Then
+					If (1 < iLen) Then
 						iDefaultSize = bDatas(1)
 					End If
 				End If
