@@ -740,7 +740,7 @@ Partial Friend Class UM800L
 
                     ' With headers, reply byte 2 gives the PC length indicator and the data length
                     ' byte moves to index 3; without headers, the length byte is at index 0.
-                    If bDataType = TagDataTypeConstants.DataWithHeader Then
+                    If (bDataType And &H7F) = TagDataTypeConstants.DataWithHeader Then
                         iUHFPCLen = iResultBuff2(2)
                         iIndex = 3
                     End If
@@ -756,7 +756,7 @@ Partial Friend Class UM800L
                         oError = UM800LErrorCode.SUCCESS
                     End If
 
-                    If bDataType = TagDataTypeConstants.DataWithHeader Then
+                    If (bDataType And &H7F) = TagDataTypeConstants.DataWithHeader Then
                         ' When the indicator is &H30, the PC block is 3 bytes plus one byte per
                         ' started 8 units of the value two bytes in; e.g. a value of 16 adds
                         ' (16+7)>>3 = 2, giving 5 bytes. A block that would run past the reply end
