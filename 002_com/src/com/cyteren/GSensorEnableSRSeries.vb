@@ -28,7 +28,7 @@ Friend Class GSensorEnableSRSeries
         If eepromByte IsNot Nothing AndAlso eepromByte.Length = 2 Then
             ' The two bytes form a big-endian value, and any nonzero value, such as 0x0100, counts
             ' as enabled.
-            Dim value As Integer = eepromByte(0) << 8 Or eepromByte(1)
+            Dim value As Integer = (CInt(eepromByte(0)) << 8) Or eepromByte(1)
             If value = 0 Then
                 result = False
             Else
