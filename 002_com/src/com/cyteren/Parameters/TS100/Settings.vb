@@ -457,6 +457,7 @@ Public Class Settings
             ' Clearing first means a shorter value is followed by zeros. A 3-byte value yields
             ' those 3 bytes and then 13 zeros, a 20-byte value keeps only its first 16, and
             ' Nothing leaves all 16 bytes zero.
+            If value Is _Prefix Then Exit Property
             Array.Clear(_Prefix, 0, KeyboardPrefixMaxByteLength)
             If (value IsNot Nothing) Then
                 Array.Copy(value, _Prefix, Math.Min(value.Length, KeyboardPrefixMaxByteLength)) ' 超過したらその長さまでコピー(端数切捨て)
@@ -487,6 +488,7 @@ Public Class Settings
             Return _Suffix
         End Get
         Set(ByVal value As Byte())
+            If value Is _Suffix Then Exit Property
             Array.Clear(_Suffix, 0, KeyboardSuffixMaxByteLength)
             If (value IsNot Nothing) Then
                 Array.Copy(value, _Suffix, Math.Min(value.Length, KeyboardSuffixMaxByteLength)) ' 超過したらその長さまでコピー(端数切捨て)
@@ -574,6 +576,7 @@ Public Class Settings
             Return _TagProtectionAccessPassword
         End Get
         Set(ByVal value As Byte())
+            If value Is _TagProtectionAccessPassword Then Exit Property
             Array.Clear(_TagProtectionAccessPassword, 0, 4)
             If (value IsNot Nothing) Then
                 Array.Copy(value, _TagProtectionAccessPassword, Math.Min(value.Length, 4)) ' 超過したらその長さまでコピー(端数切捨て)
@@ -600,6 +603,7 @@ Public Class Settings
             Return _DeactivateEpcPrefix
         End Get
         Set(ByVal value As Byte())
+            If value Is _DeactivateEpcPrefix Then Exit Property
             Array.Clear(_DeactivateEpcPrefix, 0, DeactivePrefixByteLength)
             If (value IsNot Nothing) Then
                 Array.Copy(value, _DeactivateEpcPrefix, Math.Min(value.Length, DeactivePrefixByteLength)) ' 超過したらその長さまでコピー(端数切捨て)
@@ -626,6 +630,7 @@ Public Class Settings
             Return _ReactivateEpcPrefix
         End Get
         Set(ByVal value As Byte())
+            If value Is _ReactivateEpcPrefix Then Exit Property
             Array.Clear(_ReactivateEpcPrefix, 0, ReactivePrefixByteLength)
             If (value IsNot Nothing) Then
                 Array.Copy(value, _ReactivateEpcPrefix, Math.Min(value.Length, ReactivePrefixByteLength)) ' 超過したらその長さまでコピー(端数切捨て)
@@ -669,6 +674,7 @@ Public Class Settings
             Return _TransformEpcPrefix
         End Get
         Set(ByVal value As Byte())
+            If value Is _TransformEpcPrefix Then Exit Property
             Array.Clear(_TransformEpcPrefix, 0, TransformEpcPrefixByteLength)
             If (value IsNot Nothing) Then
                 Array.Copy(value, _TransformEpcPrefix, Math.Min(value.Length, TransformEpcPrefixByteLength)) ' 超過したらその長さまでコピー(端数切捨て)
