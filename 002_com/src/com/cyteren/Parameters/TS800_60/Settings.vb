@@ -506,6 +506,7 @@ Namespace com.cyteren.Parameters.TS800_60
                 ' zero. A value longer than sixteen bytes is cut to its first sixteen. Array.Clear
                 ' needs an allocated buffer, which is why the constructor creates _Prefix before
                 ' this setter can run.
+                If value Is _Prefix Then Exit Property
                 System.Array.Clear(_Prefix, 0, KeyboardPrefixMaxByteLength)
                 If value Is Nothing = False Then
                     System.Array.Copy(value, _Prefix, System.Math.Min(value.Length, KeyboardPrefixMaxByteLength))
@@ -541,6 +542,7 @@ Namespace com.cyteren.Parameters.TS800_60
             Set(value As Byte())
                 ' Clears, then copies up to sixteen bytes. For example, a twenty-byte suffix keeps
                 ' bytes 0 to 15 and drops the other four.
+                If value Is _Suffix Then Exit Property
                 Array.Clear(_Suffix, 0, KeyboardSuffixMaxByteLength)
                 If value Is Nothing = False Then
                     Array.Copy(value, _Suffix, Math.Min(value.Length, KeyboardSuffixMaxByteLength))
@@ -636,6 +638,7 @@ Namespace com.cyteren.Parameters.TS800_60
             Set(value As Byte())
                 ' Clears, then copies up to four bytes. Two bytes become those two followed by two
                 ' zeros, and a longer value keeps only its first four.
+                If value Is _TagProtectionAccessPassword Then Exit Property
                 Array.Clear(_TagProtectionAccessPassword, 0, 4)
                 If value Is Nothing = False Then
                     Array.Copy(value, _TagProtectionAccessPassword, Math.Min(value.Length, 4))
@@ -663,6 +666,7 @@ Namespace com.cyteren.Parameters.TS800_60
             End Get
             Set(value As Byte())
                 ' Follows the same clear-then-copy rule as the other buffers, capped at two bytes.
+                If value Is _DeactivateEpcPrefix Then Exit Property
                 Array.Clear(_DeactivateEpcPrefix, 0, DeactivePrefixByteLength)
                 If value Is Nothing = False Then
                     Array.Copy(value, _DeactivateEpcPrefix, Math.Min(value.Length, DeactivePrefixByteLength))
@@ -688,6 +692,7 @@ Namespace com.cyteren.Parameters.TS800_60
                 Return _ReactivateEpcPrefix
             End Get
             Set(value As Byte())
+                If value Is _ReactivateEpcPrefix Then Exit Property
                 Array.Clear(_ReactivateEpcPrefix, 0, ReactivePrefixByteLength)
                 If value Is Nothing = False Then
                     Array.Copy(value, _ReactivateEpcPrefix, Math.Min(value.Length, ReactivePrefixByteLength))
@@ -730,6 +735,7 @@ Namespace com.cyteren.Parameters.TS800_60
                 Return _TransformEpcPrefix
             End Get
             Set(value As Byte())
+                If value Is _TransformEpcPrefix Then Exit Property
                 Array.Clear(_TransformEpcPrefix, 0, TransformEpcPrefixByteLength)
                 If value Is Nothing = False Then
                     Array.Copy(value, _TransformEpcPrefix, Math.Min(value.Length, TransformEpcPrefixByteLength))
