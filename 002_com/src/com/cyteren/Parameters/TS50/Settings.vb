@@ -338,6 +338,7 @@ Public Class Settings : Inherits SettingsBase
             Return _Prefix
         End Get
         Set(ByVal value As Byte())
+            If value Is _Prefix Then Exit Property
             Array.Clear(_Prefix, 0, KeyboardPrefixMaxByteLength)
             If value IsNot Nothing Then
                 Array.Copy(value, _Prefix, Min(value.Length, KeyboardPrefixMaxByteLength))
@@ -369,6 +370,7 @@ Public Class Settings : Inherits SettingsBase
             Return _Suffix
         End Get
         Set(ByVal value As Byte())
+            If value Is _Suffix Then Exit Property
             Array.Clear(_Suffix, 0, KeyboardSuffixMaxByteLength)
             If value IsNot Nothing Then
                 Array.Copy(value, _Suffix, Min(value.Length, KeyboardSuffixMaxByteLength))
@@ -446,6 +448,7 @@ Public Class Settings : Inherits SettingsBase
             Return _TagProtectionAccessPassword
         End Get
         Set(ByVal value As Byte())
+            If value Is _TagProtectionAccessPassword Then Exit Property
             Array.Clear(_TagProtectionAccessPassword, 0, 4)
             If value IsNot Nothing Then
                 Array.Copy(value, _TagProtectionAccessPassword, Min(value.Length, 4))
