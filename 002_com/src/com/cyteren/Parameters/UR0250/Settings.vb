@@ -397,6 +397,7 @@ Public Class Settings
             ' The buffer is cleared first, so a shorter new prefix leaves no bytes from the old
             ' one. Nothing gives an all-zero prefix. Input longer than 16 bytes is cut off: a
             ' 20-byte value keeps its first 16, and a 3-byte value is followed by 13 zero bytes.
+            If value Is _Prefix Then Exit Property
             Array.Clear(_Prefix, 0, KeyboardPrefixMaxByteLength)
             If value Is Nothing Then Exit Property
             Array.Copy(value, _Prefix, Math.Min(value.Length, KeyboardPrefixMaxByteLength))
@@ -421,6 +422,7 @@ Public Class Settings
         Set(ByVal value As Byte())
             ' Works like the Prefix setter: clear all 16 bytes, then copy at most 16, so Nothing
             ' gives all zeros and longer input is truncated.
+            If value Is _Suffix Then Exit Property
             Array.Clear(_Suffix, 0, KeyboardSuffixMaxByteLength)
             If value Is Nothing Then Exit Property
             Array.Copy(value, _Suffix, Math.Min(value.Length, KeyboardSuffixMaxByteLength))
