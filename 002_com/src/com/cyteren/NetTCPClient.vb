@@ -108,7 +108,7 @@ Friend Class NetTCPClient
     ''' Communication LOCK
     ''' </summary>
     ''' <remarks></remarks>
-    Private ReadOnly COMM_LOCK As String = "Comm"
+    Private ReadOnly COMM_LOCK As String = New String("Comm".ToCharArray())
 
     ''' <summary>
     ''' Connect client
