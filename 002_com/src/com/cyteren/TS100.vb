@@ -1192,9 +1192,8 @@ Namespace com.cyteren
                     ' here, the same pair CheckSettingsValid rejects. The device is not written.
                     RaiseOnError(New ErrorEventArgs(Parameters.ErrorCode.ERR_PARAM, ""))
                 Else
-                    ' The write always passes False to SetAllSettings. The temporary argument only
-                    ' decides which settings were loaded above and which cache is updated below.
-                    result = SetAllSettings(False, currentSettings)
+                    ' The write goes to the same store, temporary or not, that was loaded above.
+                    result = SetAllSettings(temporary, currentSettings)
                 End If
             Else
                 RaiseOnError(New ErrorEventArgs(Parameters.ErrorCode.ERR_PARAM, ""))
@@ -1775,8 +1774,7 @@ Namespace com.cyteren
             If Not IsConnected Then
                 RaiseOnError(New ErrorEventArgs(Parameters.ErrorCode.ERR_GNETPLUS_PORTCLOSE, ""))
             Else
-                ' The temporary argument decides which settings are loaded. The final write always
-                ' passes False.
+                ' The temporary argument decides which settings are loaded and written.
                 Dim currentSetting As Parameters.TS100.Settings = GetAllSettings(temporary)
                 If currentSetting IsNot Nothing Then
                     ' The event type is rebuilt from the two data flags, replacing whatever event
@@ -1799,7 +1797,7 @@ Namespace com.cyteren
                     End If
                     currentSetting.TagMemorySelection = banks
                     ' Any field not changed above is written back with the value that was loaded.
-                    result = SetAllSettings(False, currentSetting)
+                    result = SetAllSettings(temporary, currentSetting)
                 End If
             End If
             Return result
@@ -1867,8 +1865,8 @@ Namespace com.cyteren
                         End If
                         currentSetting.TagMemorySelection = banks
                     End If
-                    ' As in the raw overload, the write passes False whatever temporary was.
-                    result = SetAllSettings(False, currentSetting)
+                    ' As in the raw overload, the write goes to the store temporary chooses.
+                    result = SetAllSettings(temporary, currentSetting)
                 End If
             End If
             Return result
@@ -1943,7 +1941,7 @@ Namespace com.cyteren
                     ' GTINFormat goes into OutputFormat, which OutputFormatValid checks when the
                     ' set is validated.
                     currentSetting.OutputFormat = keyboardFormat.GTINFormat
-                    result = SetAllSettings(False, currentSetting)
+                    result = SetAllSettings(temporary, currentSetting)
                 End If
             End If
             Return result
