@@ -766,8 +766,8 @@ Namespace com.cyteren
         ''' Needs an open connection; otherwise it raises ERR_GNETPLUS_PORTCLOSE and returns False.
         ''' It starts from the current settings, with temporary choosing the cache and no forced
         ''' read. It then sets the plain tag-presented event, limits the filter to RAW_DATA and
-        ''' outputs PC and EPC, plus TID when OutputTID is set. The whole block is written with
-        ''' temporary = False.
+        ''' outputs PC and EPC, plus TID when OutputTID is set. The whole block is written to the
+        ''' store temporary chooses.
         ''' </summary>
         Public Function SetOutputTagData(temporary As Boolean, data As Parameters.TS800_60.TagRawData) As Boolean
 
@@ -799,7 +799,7 @@ Namespace com.cyteren
 
                 ' When the settings cannot be read, ret stays False and no extra error is raised
                 ' here.
-                ret = SetAllSettings(False, settings)
+                ret = SetAllSettings(temporary, settings)
             End If
 
             Return ret
@@ -808,7 +808,7 @@ Namespace com.cyteren
         ''' <summary>
         ''' Same connection check and settings read as the raw overload. One filter type is added
         ''' per enabled priority (UDC, EAN_UPC_EAS, EAN_UPC, RAW_DATA), the extended event type is
-        ''' set, and the block is written with temporary = False. With no priority enabled, the
+        ''' set, and the block is written as in the raw overload. With no priority enabled, the
         ''' filter becomes an empty set, which FilterValid then judges.
         ''' </summary>
         Public Function SetOutputTagData(temporary As Boolean, data As Parameters.TS800_60.TagDecodedData) As Boolean
@@ -868,7 +868,7 @@ Namespace com.cyteren
                     settings.TagMemorySelection = tags
                 End If
 
-                ret = SetAllSettings(False, settings)
+                ret = SetAllSettings(temporary, settings)
             End If
 
             Return ret
@@ -877,7 +877,7 @@ Namespace com.cyteren
         ''' <summary>
         ''' Same connection check and settings read as above. The keyboard format is copied into the
         ''' prefix, suffix, delimiter, separator and output-format fields, and the block is written
-        ''' with temporary = False.
+        ''' to the store temporary chooses.
         ''' </summary>
         Public Function SetKeyboardFormat(temporary As Boolean, keyboardFormat As Parameters.TS800_60.KeyboardFormat) As Boolean
 
@@ -937,7 +937,7 @@ Namespace com.cyteren
                 ' later.
                 settings.OutputFormat = keyboardFormat.GTINFormat
 
-                ret = SetAllSettings(False, settings)
+                ret = SetAllSettings(temporary, settings)
             End If
 
             Return ret
