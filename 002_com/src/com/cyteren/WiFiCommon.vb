@@ -58,6 +58,7 @@ Namespace com.cyteren
                         ' above are written back after the reply is parsed.
                         _um800l.Timeout = 5000
                         _um800l.WaitMultipleReplyTimeout = 5000
+                        Try
                         extraSuccess = _um800l.ExtraCommand(UM800L.ExtraIdConstants.None, CommandToGetMacAddress)
                         If extraSuccess Then
                             Dim tmp As String
@@ -95,8 +96,10 @@ Namespace com.cyteren
                             _wifiMacAddress = GetWiFiMacAddress
                         End If
 
+                        Finally
                         _um800l.Timeout = oldTimeout
                         _um800l.WaitMultipleReplyTimeout = oldWaitMultipleTimeout
+                        End Try
                     End If
                 Else
                     GetWiFiMacAddress = _wifiMacAddress
@@ -122,6 +125,7 @@ Namespace com.cyteren
                     ' The clear is given 1000 and the join 10000; the timeout held before the call
                     ' is written back at the end.
                     .Timeout = 1000
+                    Try
                     SetAp = .ExtraCommand(UM800L.ExtraIdConstants.None, CommandToResetWiFiList)
                     If (SetAp) Then
                         .Timeout = 10000
@@ -131,7 +135,9 @@ Namespace com.cyteren
                         SetAp = .ExtraCommand(_um800l.GNetPlus.CurrentAddress, UM800L.ExtraIdConstants.None, UM800L.ExtraCommandType.Request, byteData, _um800l.GNetPlus.WaitMultipleReplyTimeout)
                     End If
 
+                    Finally
                     .Timeout = oldTimeout
+                    End Try
                 End With
             Catch ex As Exception
                 SetAp = False
@@ -314,6 +320,7 @@ Namespace com.cyteren
                     ' values are written back once the list is built.
                     .Timeout = 6000
                     .WaitMultipleReplyTimeout = 5000
+                    Try
                     extraSuccess = .ExtraCommand(UM800L.ExtraIdConstants.None, CommandToGetAPList)
                     If extraSuccess Then
                         Dim replyValues As String()
@@ -358,8 +365,10 @@ Namespace com.cyteren
                         GetWiFiApList = Nothing
                     End If
 
+                    Finally
                     .Timeout = oldTimeout
                     .WaitMultipleReplyTimeout = oldWaitMultipleTimeout
+                    End Try
                 End With
             Catch ex As Exception
 
@@ -382,6 +391,7 @@ Namespace com.cyteren
                     oldWaitMultipleTimeout = .WaitMultipleReplyTimeout
                     .Timeout = 6000
                     .WaitMultipleReplyTimeout = 5000
+                    Try
                     extraSuccess = .ExtraCommand(UM800L.ExtraIdConstants.None, CommandToGetAPList)
                     If extraSuccess Then
                         Dim replyValues As String()
@@ -428,8 +438,10 @@ Namespace com.cyteren
                         GetWiFiApDetailList = Nothing
                     End If
 
+                    Finally
                     .Timeout = oldTimeout
                     .WaitMultipleReplyTimeout = oldWaitMultipleTimeout
+                    End Try
                 End With
             Catch ex As Exception
 
@@ -453,6 +465,7 @@ Namespace com.cyteren
                     Dim oldWaitMultipleTimeout As Integer = _um800l.GNetPlus.WaitMultipleReplyTimeout
                     _um800l.Timeout = 5000
                     _um800l.WaitMultipleReplyTimeout = 5000
+                    Try
                     extraSuccess = _um800l.ExtraCommand(UM800L.ExtraIdConstants.None, CommandToGetIpAddress)
                     If (extraSuccess) Then
                         Dim tmp As String
@@ -474,8 +487,10 @@ Namespace com.cyteren
                         End With
                     End If
 
+                    Finally
                     _um800l.Timeout = oldTimeout
                     _um800l.WaitMultipleReplyTimeout = oldWaitMultipleTimeout
+                    End Try
                 End If
             Catch ex As Exception
 
