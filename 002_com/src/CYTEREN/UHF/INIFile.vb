@@ -590,6 +590,7 @@ Namespace CYTEREN.UHF
                 m_oTextFile.CloseFile()
                 If bValueDeleted Then
                     bValueDeleted = oTempFile.Rename(m_oTextFile.FullPath, True)
+                    m_bIsFileChanged = True
                 Else
                     Try
                         System.IO.File.Delete(oTempFile.FullPath)
@@ -681,6 +682,7 @@ Namespace CYTEREN.UHF
                 m_oTextFile.CloseFile()
                 If bSectionDeleted Then
                     bSectionDeleted = oTempFile.Rename(m_oTextFile.FullPath, True)
+                    m_bIsFileChanged = True
                 Else
                     Try
                         System.IO.File.Delete(oTempFile.FullPath)
