@@ -514,7 +514,7 @@ namespace FenbeLor
 					SendData();
 					ReceiveData();
 
-					if (_receiveData.Count == 0)
+					if (_receiveData.Count < 11)
 					{
 						_com.Close();
 						_com = null;
@@ -648,7 +648,7 @@ namespace FenbeLor
 					{
 						ReceiveData();
 
-						if (_receiveData.Count < 5)
+						if (_receiveData.Count < 6)
 						{
 							if (strTaglist.Length > 0)
 								return strTaglist.ToString();
