@@ -116,6 +116,7 @@ namespace SynoLin.Tests.Dotr
 			Assert.False(_util.WriteTag(access, "BEEFXX10", true, enMaskFlag.None, 500));
 			Assert.False(_util.WriteTag(access, "BEEF00", true, enMaskFlag.None, 500));
 			Assert.False(_util.WriteTag(access, "BEEF", true, enMaskFlag.None, 500));
+			Assert.False(_util.WriteTag(access, "BEEF00101", true, enMaskFlag.None, 500)); // odd length
 			Assert.Equal(sent, _device.Commands().Length);
 		}
 
@@ -125,11 +126,13 @@ namespace SynoLin.Tests.Dotr
 			Connect();
 			_util.UploadTagData += (p, data) => _events.Add(data);
 			_device.Answer = cmd =>
-				cmd == "Br.upl" ? "ok\r\n1:3000E2001A2B,c=3,f=20240101120000,l=20240101120500\r\n" :
+				cmd == "Br.upl" ? "ok\r\n1:3000E2001A2B,c=1\r\n" +                     // no ",f=": dropped
+					"2:3000E2001A2B,c=3,f=20240101120000,l=20240101120500\r\n" :
 				cmd == "Br.clrlist" ? "ok\r\n" : null;
 			Assert.True(_util.UploadMemoryTag());
-			Assert.True(Wait.Until(() => _events.Items().Length == 1));
-			Assert.Equal("3000E200,COUNT=3", _events.Items()[0]);
+			Assert.True(Wait.Until(() => _events.Items().Length >= 1));
+			Thread.Sleep(300);
+			Assert.Equal(new[] { "3000E200,COUNT=3" }, _events.Items());
 			Assert.True(_util.ClearMemoryTag());
 		}
 

@@ -8,7 +8,7 @@ using static SynoLin.Tests.FenbeLor.FakeDorlatix;
 
 namespace SynoLin.Tests.FenbeLor
 {
-	/// <summary>Part 004's jobs against a fake Dorlatix handheld on COM12 to COM14.</summary>
+	/// <summary>Part 004's jobs against a fake Dorlatix handheld on COM12 to COM15.</summary>
 	public class DorlatixHandyTests : IDisposable
 	{
 		// The ID bytes of one tag: a PC word, then an EPC holding DLE and "DLE EOM".
@@ -95,6 +95,13 @@ namespace SynoLin.Tests.FenbeLor
 			Assert.Equal(new[] { "find 3000 E200 1234 5678 9ABC DEF0 1002", "find 3000 1122" },
 				_events.Items().Where(e => e.StartsWith("find")));
 			Assert.Empty(_device.Errors);
+		}
+
+		[Fact]
+		public void ConnectFailsOnAVersionReplyWithoutTheVersion()
+		{
+			StartDevice(15, (sid, p) => p[0] == 0x00 ? new[] { Reply(sid, 0x00, 0) } : null);
+			Assert.False(DorlatixHandy.Connect(15, 5));
 		}
 
 		[Fact]

@@ -36,5 +36,19 @@ namespace SynoLin.Tests.FixedReaders
 			_reader.Stop();
 			Assert.Equal("disconnected", _events.All().Last());
 		}
+
+		[Fact]
+		public void ACardIdReplyShorterThanItsLengthIsSkippedAndPollingGoesOn()
+		{
+			var answer = _device.Answer;
+			int idReplies = 0;
+			_device.Answer = m => m[1] == 0x01 && m[2] == 0x01 && idReplies++ == 0
+				? new byte[] { 0x0C, 1, 1, 12, 0, 0x11, 0x22, 0x33, 0x44 }   // length 12, 4 ID bytes
+				: answer(m);
+			_card = true;
+			_reader.Start(40, true, false);
+			Assert.True(_events.WaitFor("tag 44332211"));
+			Assert.Equal(new[] { "tag 44332211" }, _events.Tags());
+		}
 	}
 }

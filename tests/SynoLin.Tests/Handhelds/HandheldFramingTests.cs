@@ -71,6 +71,14 @@ namespace SynoLin.Tests.Handhelds
 		}
 
 		[Fact]
+		public void StopWithoutStartDoesNotThrow()
+		{
+			new Atid2(true).Stop();
+			new DHT126S().Stop();
+			new BHT1281().Stop();
+		}
+
+		[Fact]
 		public void PanasonicHandy2StripsLeadingJunkAndSendsIndexAndText()
 		{
 			var events = Run(new PanasonicHandy2(), 33);
