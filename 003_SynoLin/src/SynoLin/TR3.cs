@@ -187,7 +187,7 @@ namespace SynoLin
 
         private void _com_PinChanged(object sender, SerialPinChangedEventArgs e)
         {
-            if (e.EventType == SerialPinChange.DsrChanged)
+            if (e.EventType == SerialPinChange.CDChanged)
             {
                 if (_com.CDHolding)
                 {
