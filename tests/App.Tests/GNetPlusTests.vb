@@ -59,6 +59,21 @@ Public Class GNetPlusTests
         Next
     End Sub
 
+    ''' <summary>The odd last byte, which fills no word, must not keep the packing loop going for ever.</summary>
+    <Fact>
+    Public Sub AMultiWriteOfAnOddNumberOfBytesEnds()
+        Using fake As New FakeReader(39), reader As UM800L = Connected(fake)
+            Dim odd As New Gen2.MemBankData(Of Gen2.MemBank)(Gen2.MemBank.User, 0, 2, New Byte() {1, 2, 3}, False, False)
+            Dim work As New Thread(Sub() reader.MultiWriteTag(odd)) With {.IsBackground = True}
+            work.Start()
+            Dim ended As Boolean = work.Join(10000)
+            If Not ended Then work.Abort()
+
+            Assert.True(ended, "the write never ended")
+            Assert.Equal(New Byte() {1, 2}, FakeReader.Slice(fake.UserMemory, 0, 2))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ANakEndsTheQueryWithItsErrorCode()
         Using fake As New FakeReader(28), reader As UM800L = Connected(fake)

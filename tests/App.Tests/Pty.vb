@@ -6,7 +6,7 @@ Imports System.Threading
 ''' A fake serial line for tests: two pseudo-terminals joined by socat, with the symlink COM(n) in
 ''' the working directory (which Mono's SerialPort opens for the name "COM(n)") and DEV(n) for the
 ''' fake device, whose end is open here as Device. Needs socat, and LD_PRELOAD set to stubs/serial's
-''' shim (run-tests.sh sets it). These tests use COM20-COM29.
+''' shim (run-tests.sh sets it). These tests use COM20-COM29 and COM37-COM39.
 ''' </summary>
 Public NotInheritable Class Pty
     Implements IDisposable

@@ -88,6 +88,33 @@ Public Class UhfTests
     End Sub
 
     <Fact>
+    Public Sub InventoryIsNotStartedWhenTheReaderRefusesAutoMode()
+        Using fake As New FakeReader(37), host As New UhfHost()
+            Assert.True(host.Reader.Connect("COM37", "115200"))
+            fake.NakFunction = &H12
+            fake.NakCode = &HFB
+
+            Dim started As Boolean = host.Reader.StartInventory(UHF.RFScanTriggerSource.UHF, UHF.TagPresentedType.PCEPCUSER)
+            ' Disconnect leaves auto mode first: let the reader take that, or the port stays open.
+            fake.NakFunction = -1
+
+            Assert.False(started)
+            Assert.False(fake.Received(&HDC).Exists(Function(d) d.Length = 4 AndAlso d(0) = 1 AndAlso d(1) = 2 AndAlso d(3) = 1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AFailedPowerReadReportsAnError()
+        Using fake As New FakeReader(38), host As New UhfHost()
+            Assert.True(host.Reader.Connect("COM38", "115200"))
+            fake.NakFunction = &H24
+            fake.NakCode = &HFB
+
+            Assert.Equal(-1, host.Reader.GetRfPower())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TagMemoryIsWrittenAndReadBack()
         Using fake As New FakeReader(25), host As New UhfHost()
             Dim reader As UHF = host.Reader
