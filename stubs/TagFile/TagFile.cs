@@ -32,7 +32,13 @@ namespace StubTags
             }
             try
             {
-                foreach (string line in File.ReadAllLines(PathOf(sdk)))
+                // Shared for writing, so that whoever places the tags can rewrite the file while it is read.
+                string text;
+                using (StreamReader reader = new StreamReader(new FileStream(PathOf(sdk), FileMode.Open, FileAccess.Read, FileShare.ReadWrite | FileShare.Delete)))
+                {
+                    text = reader.ReadToEnd();
+                }
+                foreach (string line in text.Split('\n'))
                 {
                     if (line.Trim().Length > 0)
                     {
