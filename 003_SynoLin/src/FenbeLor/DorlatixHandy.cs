@@ -314,7 +314,14 @@ namespace FenbeLor
 			{
 				if (_com == null || _com.IsOpen == false)
 				{
-					Connect(_comPort, _rfPower);
+					try
+					{
+						Connect(_comPort, _rfPower);
+					}
+					catch
+					{
+
+					}
 				}
 
 				if (_com != null && _com.IsOpen == true)
@@ -446,7 +453,10 @@ namespace FenbeLor
 
 			public void clearRequest()
 			{
-				requestQueue.Clear();
+				lock (lockObject)
+				{
+					requestQueue.Clear();
+				}
 			}
 		}
 
@@ -504,7 +514,7 @@ namespace FenbeLor
 					SendData();
 					ReceiveData();
 
-					if (_receiveData.Count == 0)
+					if (_receiveData.Count < 11)
 					{
 						_com.Close();
 						_com = null;
@@ -638,7 +648,7 @@ namespace FenbeLor
 					{
 						ReceiveData();
 
-						if (_receiveData.Count < 5)
+						if (_receiveData.Count < 6)
 						{
 							if (strTaglist.Length > 0)
 								return strTaglist.ToString();

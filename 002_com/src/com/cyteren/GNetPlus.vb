@@ -705,7 +705,11 @@ Partial Friend Class GNetPlus
 			End If
 
 			If Me.InputMode = IMSComm.InputModeConstants.comInputModeText Then
-				_oInput = Encoding.Default.GetString(bInput)
+				If bInput Is Nothing Then
+					_oInput = ""
+				Else
+					_oInput = Encoding.Default.GetString(bInput)
+				End If
 			Else
 				_oInput = bInput
 			End If
@@ -783,7 +787,8 @@ Partial Friend Class GNetPlus
 					iWriteCount = m_oMSComm.Write(bOutput, 0, iLength)
 					If iWriteCount > 0 Then
 						If (CommMonitorType And CommMonitorTypeConstants.comMonitorRAW) <> 0 Then
-							RaiseEvent OnMonitor(Me, CommMonitorTypeConstants.comMonitorRAW, CommMonitorEventConstants.comEvOutput, bBuffer)
+							If iWriteCount < iLength Then ReDim Preserve bOutput(iWriteCount - 1)
+							RaiseEvent OnMonitor(Me, CommMonitorTypeConstants.comMonitorRAW, CommMonitorEventConstants.comEvOutput, bOutput)
 						End If
 					End If
 				Catch ex As Exception
@@ -1144,6 +1149,7 @@ Partial Friend Class GNetPlus
 		SyncLock Me.m_oMSCommList
 			If Not m_bIsSendCMD Then
 				m_bIsSendCMD = True
+				m_iGNetCMDMode = m_iGNetCMDMode Or GNetCMDModeConstants.GNetCMD_GNet
 				m_bIsCancel = False
 
 				Try
@@ -1264,6 +1270,7 @@ Partial Friend Class GNetPlus
 					Me.WaitReceiveEmpty(MyClass.HalfDuplexTimeout)
 				End If
 
+				m_iGNetCMDMode = m_iGNetCMDMode And GNetCMDModeConstants.GNetCMD_GNet_Mask
 				m_bIsSendCMD = False
 			End If
 		End SyncLock
@@ -1861,6 +1868,8 @@ Partial Friend Class GNetPlus
 				Exit Do
 			End Try
 		Loop
+
+		m_oAppExitToSetWaitHandle.Remove(oReceiveThreadWait)
 
 		With oReceiveThreadWait.SafeWaitHandle
 			If Not .IsClosed AndAlso Not .IsInvalid Then
@@ -2515,8 +2524,8 @@ Partial Friend Class GNetPlus
 	''' <summary>
 	''' Sends function 0 to the given address. It returns -1 on failure, 0 for a reply without data,
 	''' or the first reply bytes read as a little-endian Int32. Reply byte 1 becomes the packet data
-	''' size. For example 05 80 gives 32773 and size 128. A one-byte reply pads to a size of 0,
-	''' which GetRegister and SetRegister replace with 128.
+	''' size. For example 05 80 gives 32773 and size 128. A one-byte reply keeps the default
+	''' size of 128.
 	''' </summary>
 	Public Function Polling(ByVal bAddress As Byte) As Integer
 		Dim iResult As Integer = -1
@@ -2528,10 +2537,11 @@ Partial Friend Class GNetPlus
 
 			If (GetReplyValue(bDatas)) Then
 				If Not bDatas Is Nothing AndAlso 0 < bDatas.Length Then
+					Dim iLen As Integer = bDatas.Length
 					If (bDatas.Length < 4) Then ReDim Preserve bDatas(3)
 					iResult = BitConverter.ToInt32(bDatas, 0)
 
-					If (1 < bDatas.Length) Then
+					If (1 < iLen) Then
 						iDefaultSize = bDatas(1)
 					End If
 				End If
@@ -3174,6 +3184,7 @@ Partial Friend Class GNetPlus
 
 				Case GNET_NAK
 					.GNetCopyTo(iErrorCode)
+					iErrorCode = iErrorCode And m_iErrorCodeMask
 					m_iGNetErrorCode = CType(iErrorCode, GNetErrorConstants)
 
 				Case Else
@@ -3454,7 +3465,7 @@ Partial Friend Class GNetPlus
 
 	<System.Diagnostics.DebuggerNonUserCode()> _
 	Private Sub fireOnCommEvent(ByVal iCommEvent As IMSComm.CommEventConstants)
-		' A receive event reaches OnComm only while the driver's own InBufferCount is at least
+		' A receive event reaches OnComm only while the buffered InBufferCount is at least
 		' RThreshold at dispatch time. CommEvent shows the event only during the handler call.
 		If IMSComm.CommEventConstants.comEvReceive = iCommEvent Then
 
@@ -3462,7 +3473,7 @@ Partial Friend Class GNetPlus
 				Dim iInBufferCount As Integer
 
 				Try
-					iInBufferCount = m_oMSComm.InBufferCount
+					iInBufferCount = Me.InBufferCount
 				Catch ex As Exception
 					iInBufferCount = 0
 				End Try

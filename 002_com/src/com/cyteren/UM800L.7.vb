@@ -740,7 +740,7 @@ Partial Friend Class UM800L
 
                     ' With headers, reply byte 2 gives the PC length indicator and the data length
                     ' byte moves to index 3; without headers, the length byte is at index 0.
-                    If bDataType = TagDataTypeConstants.DataWithHeader Then
+                    If (bDataType And &H7F) = TagDataTypeConstants.DataWithHeader Then
                         iUHFPCLen = iResultBuff2(2)
                         iIndex = 3
                     End If
@@ -749,28 +749,28 @@ Partial Friend Class UM800L
                     ' The data block is a length byte followed by that many bytes; only when it
                     ' passes these bounds checks is it copied and the result marked SUCCESS,
                     ' otherwise it stays UNKNOWN.
-                    If iDataLen > iIndex AndAlso (iDataLen + iIndex + 1 <= iResultBuff2.Length) Then
+                    If iDataLen > 0 AndAlso (iDataLen + iIndex + 1 <= iResultBuff2.Length) Then
                         ReDim iDatas(0 To iDataLen - 1)
                         Array.Copy(iResultBuff2, iIndex + 1, iDatas, 0, iDataLen)
                         iIndex += iDataLen + 1
                         oError = UM800LErrorCode.SUCCESS
                     End If
 
-                    If bDataType = TagDataTypeConstants.DataWithHeader Then
+                    If (bDataType And &H7F) = TagDataTypeConstants.DataWithHeader Then
                         ' When the indicator is &H30, the PC block is 3 bytes plus one byte per
                         ' started 8 units of the value two bytes in; e.g. a value of 16 adds
                         ' (16+7)>>3 = 2, giving 5 bytes. A block that would run past the reply end
                         ' turns the result into UNKNOWN.
                         If iUHFPCLen = &H30 Then
                             iTotal = 3
-                            If iIndex + iTotal < iResultBuff2.Length Then
+                            If iIndex + iTotal <= iResultBuff2.Length Then
                                 Dim iPCWordLen As Integer = iResultBuff2(iIndex + 2)
                                 If iPCWordLen > 0 Then
                                     iTotal = iTotal + ((iPCWordLen + 7) >> 3)
                                 End If
                             End If
 
-                            If iIndex + iTotal < iResultBuff2.Length Then
+                            If iIndex + iTotal <= iResultBuff2.Length Then
                                 ReDim bUHFPC(0 To iTotal - 1)
                                 Array.Copy(iResultBuff2, iIndex, bUHFPC, 0, iTotal)
                                 iIndex += iTotal

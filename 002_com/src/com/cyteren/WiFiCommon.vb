@@ -31,6 +31,15 @@ Namespace com.cyteren
         End Sub
 
         ''' <summary>
+        ''' Puts a backslash before each backslash, quote and comma so the value can sit between
+        ''' quotes in a command.
+        ''' </summary>
+        Private Shared Function EscapeCommandValue(ByVal value As String) As String
+            If value Is Nothing Then Return Nothing
+            Return value.Replace("\", "\\").Replace("""", "\""").Replace(",", "\,")
+        End Function
+
+        ''' <summary>
         ''' Returns the address in upper case, or Nothing when there is no reader, the command fails
         ''' or no reply value holds a quoted string. A successful command stores the result even
         ''' when it is Nothing, which leaves the cache empty so that a later call retries.
@@ -49,6 +58,7 @@ Namespace com.cyteren
                         ' above are written back after the reply is parsed.
                         _um800l.Timeout = 5000
                         _um800l.WaitMultipleReplyTimeout = 5000
+                        Try
                         extraSuccess = _um800l.ExtraCommand(UM800L.ExtraIdConstants.None, CommandToGetMacAddress)
                         If extraSuccess Then
                             Dim tmp As String
@@ -86,8 +96,10 @@ Namespace com.cyteren
                             _wifiMacAddress = GetWiFiMacAddress
                         End If
 
+                        Finally
                         _um800l.Timeout = oldTimeout
                         _um800l.WaitMultipleReplyTimeout = oldWaitMultipleTimeout
+                        End Try
                     End If
                 Else
                     GetWiFiMacAddress = _wifiMacAddress
@@ -105,7 +117,7 @@ Namespace com.cyteren
         Friend Function SetAp(ByVal ssid As String, ByVal password As String) As Boolean
             SetAp = True
             Const CommandToResetWiFiList As String = "+CWQAP"
-            Dim concateCommand As String = "+CWJAP_DEF=""" + ssid + """,""" + password + """"
+            Dim concateCommand As String = "+CWJAP_DEF=""" + EscapeCommandValue(ssid) + """,""" + EscapeCommandValue(password) + """"
 
             Try
                 With _um800l
@@ -113,6 +125,7 @@ Namespace com.cyteren
                     ' The clear is given 1000 and the join 10000; the timeout held before the call
                     ' is written back at the end.
                     .Timeout = 1000
+                    Try
                     SetAp = .ExtraCommand(UM800L.ExtraIdConstants.None, CommandToResetWiFiList)
                     If (SetAp) Then
                         .Timeout = 10000
@@ -122,9 +135,12 @@ Namespace com.cyteren
                         SetAp = .ExtraCommand(_um800l.GNetPlus.CurrentAddress, UM800L.ExtraIdConstants.None, UM800L.ExtraCommandType.Request, byteData, _um800l.GNetPlus.WaitMultipleReplyTimeout)
                     End If
 
+                    Finally
                     .Timeout = oldTimeout
+                    End Try
                 End With
             Catch ex As Exception
+                SetAp = False
 
             End Try
         End Function
@@ -173,6 +189,7 @@ Namespace com.cyteren
                     Dim oldWaitMultipleTimeout As Integer = _um800l.GNetPlus.WaitMultipleReplyTimeout
                     _um800l.Timeout = 5000
                     _um800l.WaitMultipleReplyTimeout = 5000
+                    Try
                     extraSuccess = _um800l.ExtraCommand(UM800L.ExtraIdConstants.None, CommandToGetDHCPSettings)
                     If (extraSuccess) Then
                         Dim tmp As String
@@ -234,8 +251,10 @@ Namespace com.cyteren
                         End With
                     End If
 
+                    Finally
                     _um800l.Timeout = oldTimeout
                     _um800l.WaitMultipleReplyTimeout = oldWaitMultipleTimeout
+                    End Try
                 End If
             Catch ex As Exception
                 extraSuccess = False
@@ -278,6 +297,7 @@ Namespace com.cyteren
                     End If
                 End With
             Catch ex As Exception
+                SetWiFiSettings = False
 
             End Try
         End Function
@@ -300,6 +320,7 @@ Namespace com.cyteren
                     ' values are written back once the list is built.
                     .Timeout = 6000
                     .WaitMultipleReplyTimeout = 5000
+                    Try
                     extraSuccess = .ExtraCommand(UM800L.ExtraIdConstants.None, CommandToGetAPList)
                     If extraSuccess Then
                         Dim replyValues As String()
@@ -344,8 +365,10 @@ Namespace com.cyteren
                         GetWiFiApList = Nothing
                     End If
 
+                    Finally
                     .Timeout = oldTimeout
                     .WaitMultipleReplyTimeout = oldWaitMultipleTimeout
+                    End Try
                 End With
             Catch ex As Exception
 
@@ -368,6 +391,7 @@ Namespace com.cyteren
                     oldWaitMultipleTimeout = .WaitMultipleReplyTimeout
                     .Timeout = 6000
                     .WaitMultipleReplyTimeout = 5000
+                    Try
                     extraSuccess = .ExtraCommand(UM800L.ExtraIdConstants.None, CommandToGetAPList)
                     If extraSuccess Then
                         Dim replyValues As String()
@@ -414,8 +438,10 @@ Namespace com.cyteren
                         GetWiFiApDetailList = Nothing
                     End If
 
+                    Finally
                     .Timeout = oldTimeout
                     .WaitMultipleReplyTimeout = oldWaitMultipleTimeout
+                    End Try
                 End With
             Catch ex As Exception
 
@@ -439,6 +465,7 @@ Namespace com.cyteren
                     Dim oldWaitMultipleTimeout As Integer = _um800l.GNetPlus.WaitMultipleReplyTimeout
                     _um800l.Timeout = 5000
                     _um800l.WaitMultipleReplyTimeout = 5000
+                    Try
                     extraSuccess = _um800l.ExtraCommand(UM800L.ExtraIdConstants.None, CommandToGetIpAddress)
                     If (extraSuccess) Then
                         Dim tmp As String
@@ -460,8 +487,10 @@ Namespace com.cyteren
                         End With
                     End If
 
+                    Finally
                     _um800l.Timeout = oldTimeout
                     _um800l.WaitMultipleReplyTimeout = oldWaitMultipleTimeout
+                    End Try
                 End If
             Catch ex As Exception
 
