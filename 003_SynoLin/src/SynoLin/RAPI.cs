@@ -430,7 +430,7 @@ namespace SynoLin
             while (_rapiThreadStop == false)
             {
                 //Activesyncの状態を確認
-                if (ActiveSyncCheck() == 0)
+                if (ActiveSyncCheck() == RAPIW_GENERAL_OK)
                 {
                     // Connected and Disconnected are raised only when the state changes, not on
                     // every poll. They run on the monitor thread, so handlers that touch forms
@@ -527,7 +527,7 @@ namespace SynoLin
         {
             try
             {
-                int RetCode = 0;
+                int RetCode = RAPIW_GENERAL_OK;
                 RAPIINIT rapiInit = new RAPIINIT();
                 // Marshal.SizeOf gives 12 here, from three 4-byte ints. RAPI uses cbsize to check
                 // the structure version.
@@ -572,7 +572,7 @@ namespace SynoLin
                 }
                 // Rapi の解放処理
                 CeRapiUninit();
-                return 0;
+                return RAPIW_GENERAL_OK;
             }
             catch
             {
@@ -592,7 +592,7 @@ namespace SynoLin
         {
             try
             {
-                int RetCode = 0;
+                int RetCode = RAPIW_GENERAL_OK;
                 RAPIINIT rapiInit = new RAPIINIT();
                 rapiInit.cbsize = Marshal.SizeOf(rapiInit);
                 rapiInit.heRapiInit = 0;
@@ -789,7 +789,7 @@ namespace SynoLin
         {
             try
             {
-                int RetCode = 0;
+                int RetCode = RAPIW_GENERAL_OK;
                 RAPIINIT rapiInit = new RAPIINIT();
                 rapiInit.cbsize = Marshal.SizeOf(rapiInit);
                 rapiInit.heRapiInit = 0;
@@ -853,7 +853,7 @@ namespace SynoLin
         {
             try
             {
-                int RetCode = 0;
+                int RetCode = RAPIW_GENERAL_OK;
                 RAPIINIT rapiInit = new RAPIINIT();
                 rapiInit.cbsize = Marshal.SizeOf(rapiInit);
                 rapiInit.heRapiInit = 0;
@@ -863,7 +863,7 @@ namespace SynoLin
 
                 // PDA側のファイルサイズを取得
                 RetCode = FileSize_PdaFile(pdaFileName, ref fileSizeLow, ref fileSizeHigh);
-                if (RetCode != 0)
+                if (RetCode != RAPIW_GENERAL_OK)
                 {
                     return RetCode;
                 }
@@ -909,7 +909,7 @@ namespace SynoLin
         {
             try
             {
-                int RetCode = 0;
+                int RetCode = RAPIW_GENERAL_OK;
                 RAPIINIT rapiInit = new RAPIINIT();
                 rapiInit.cbsize = Marshal.SizeOf(rapiInit);
                 rapiInit.heRapiInit = 0;

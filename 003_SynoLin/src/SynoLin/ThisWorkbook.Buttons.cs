@@ -161,7 +161,7 @@ namespace SynoLin
                     MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                 return;
             }
-            if (RAPI.ActiveSyncCheck() != 0)
+            if (RAPI.ActiveSyncCheck() != RAPI.RAPIW_GENERAL_OK)
             {
                 //PDA側の同期サービスが動いていない = ハンディが接続されていない
                 MessageBox.Show("ハンディが接続されていません。", "同期",
@@ -215,7 +215,7 @@ namespace SynoLin
                     {
                         //ハンディの My Documents にコピー
                         int r = RAPI.FileCopy_PcToPda(fname, Path.Combine(@"\My Documents", Path.GetFileName(fname)));
-                        if (r != 0 && r != -205/*ファイルが存在しない*/) { 
+                        if (r != RAPI.RAPIW_GENERAL_OK && r != RAPI.RAPIW_FILE_ILLEGAL_SIZE/*空のファイル（サイズ 0）*/) { 
                             ret = 9; 
                         }
                         count++;
@@ -228,7 +228,7 @@ namespace SynoLin
                     //専用フォルダにダミーファイルを作成して、
                     new StreamWriter(Path.Combine(outputDir, "LoadMasterFlag.dat"), false).Close();
                     int r = RAPI.FileCopy_PcToPda(Path.Combine(outputDir, "LoadMasterFlag.dat"), Path.Combine(@"\My Documents", "LoadMasterFlag.dat"));
-                    if (r != 0 && r != -205) { ret = 9; }
+                    if (r != RAPI.RAPIW_GENERAL_OK && r != RAPI.RAPIW_FILE_ILLEGAL_SIZE) { ret = 9; }
                     p.StepTo(45);
                     if (p.IsAborting) { ret = -1; }
                 }
@@ -239,7 +239,7 @@ namespace SynoLin
                     //取り込み後に「manicaet.dat」を作成、出力する
                     //これをドライブの親フォルダにコピー
                     int r = RAPI.FileCopy_PdaToPc(Path.Combine(@"\My Documents", "manicaet.dat"), Path.Combine(outputDir, "manicaet.dat"));
-                    if (r != 0 && r != -201)
+                    if (r != RAPI.RAPIW_GENERAL_OK && r != RAPI.RAPIW_FILE_CANNOT_OPEN)
                     {
                         ret = 9;
                     }
