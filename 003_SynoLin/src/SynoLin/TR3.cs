@@ -235,7 +235,7 @@ namespace SynoLin
                     // Bytes before STX are discarded.
                     if (_receiveData.Count == 0)
                     {
-                        if (buf[0] != 0x02)
+                        if (buf[0] != STX)
                         {
                             continue;
                         }
@@ -248,7 +248,7 @@ namespace SynoLin
                     {
                         if (_receiveData.Count > 4)
                         {
-                            if (_receiveData[_receiveData.Count - 3] == 0x03)
+                            if (_receiveData[_receiveData.Count - 3] == ETX)
                             {
                                 // Connect reply, 7 bytes: STX, byte 1, '0', 0x00, ETX, checksum,
                                 // CR.
