@@ -280,12 +280,12 @@ namespace SynoLin
                     // restarts the search.
                     if (_receiveData.Count == 0)
                     {
-                        if (buffer[0] != 0x7f)
+                        if (buffer[0] != STX1)
                         {
                             continue;
                         }
                     }
-                    if (_receiveData.Count == 1 && buffer[0] != 0x80)
+                    if (_receiveData.Count == 1 && buffer[0] != STX2)
                     {
                         _receiveData.Clear();
                         continue;
@@ -421,10 +421,10 @@ namespace SynoLin
             lock (_lock)
             {
                 _sendData.Clear();
-                _sendData.Add(0x7f);    // ST1
-                _sendData.Add(0x80);    // ST2
-                _sendData.Add(0x00);
-                _sendData.Add(0x70);    // ACKコマンド;
+                _sendData.Add(STX1);    // ST1
+                _sendData.Add(STX2);    // ST2
+                _sendData.Add(TYP_ACK1);
+                _sendData.Add(TYP_ACK2);    // ACKコマンド;
                 _sendData.Add(_receiveData[4]);
                 _sendData.Add(_receiveData[5]);
                 _sendData.Add(0x00);    // パケットサイズ 
@@ -456,16 +456,16 @@ namespace SynoLin
             _sendData.Insert(0, (byte)(_packetNo % 256));	// パケット番号
             if (system)
             {
-                _sendData.Insert(0, 0x42);	                // システムシーケンス番号 
-                _sendData.Insert(0, 0x00);	                // システムシーケンス番号 
+                _sendData.Insert(0, TYP_SMN2);	                // システムシーケンス番号 
+                _sendData.Insert(0, TYP_SMN1);	                // システムシーケンス番号 
             }
             else
             {
-                _sendData.Insert(0, 0x40);	                // システムシーケンス番号 
-                _sendData.Insert(0, 0x00);	                // システムシーケンス番号 
+                _sendData.Insert(0, TYP_PMN2);	                // システムシーケンス番号 
+                _sendData.Insert(0, TYP_PMN1);	                // システムシーケンス番号 
             }
-            _sendData.Insert(0, 0x80);	                    // ST2
-            _sendData.Insert(0, 0x7f);	                    // ST1
+            _sendData.Insert(0, STX2);	                    // ST2
+            _sendData.Insert(0, STX1);	                    // ST1
             MakeSum();
 
             byte[] sendBuf = _sendData.ToArray();
