@@ -848,11 +848,11 @@ namespace FenbeLor
         {
             // A DLE (0x10) is added in front of each data DLE, and the search goes on past the
             // pair so the added byte is not doubled again.
-            for (int i = 0; i < _sendData.Count; i = _sendData.IndexOf(0x10, i, _sendData.Count - i) + 2)
+            for (int i = 0; i < _sendData.Count; i = _sendData.IndexOf(DLE, i, _sendData.Count - i) + 2)
             {
-                if (_sendData.IndexOf(0x10, i, _sendData.Count - i) < 0)
+                if (_sendData.IndexOf(DLE, i, _sendData.Count - i) < 0)
                     break;
-                _sendData.Insert(_sendData.IndexOf(0x10, i, _sendData.Count - i), 0x10);
+                _sendData.Insert(_sendData.IndexOf(DLE, i, _sendData.Count - i), DLE);
             }
         }
 
