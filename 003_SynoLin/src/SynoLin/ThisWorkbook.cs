@@ -6,6 +6,7 @@ using SynoLin;
 using SynoLin.Properties;
 using FenbeLor;
 using Microsoft.Win32;
+using SynoLin.Common;
 
 namespace SynoLin
 {
@@ -408,33 +409,33 @@ namespace SynoLin
             // its icon slot.
             switch (readerNo)
             {
-                case 0:
+                case (int)ConnectDeviceNo.ALIEN:
                     return _clientUtil.GetBoolValue("Alien", Settings.Default.Alien);
-                case 1:
+                case (int)ConnectDeviceNo.UNIFHF:
                     return _clientUtil.GetBoolValue("Dorlatix", Settings.Default.Dorlatix);
                 case 2:
                     return _clientUtil.GetBoolValue("Panasonic", Settings.Default.Panasonic);
-                case 3:
+                case (int)ConnectDeviceNo.AT870:
                     return _clientUtil.GetBoolValue("AT870", Settings.Default.AT870);
                 case 4:
                     return _clientUtil.GetBoolValue("DOTR", Settings.Default.DOTR);
                 case 5:
                     return _clientUtil.GetBoolValue("DHT126S", Settings.Default.DHT126S);
-                case 6:
+                case (int)ConnectDeviceNo.KDC200lib:
                     return _clientUtil.GetBoolValue("KDC200", Settings.Default.KDC200);
-                case 7:
+                case (int)ConnectDeviceNo.MRFID:
                     return _clientUtil.GetBoolValue("MRFID", Settings.Default.MRFID);
-                case 8:
+                case (int)ConnectDeviceNo.ACR122:
                     return _clientUtil.GetBoolValue("ACS", Settings.Default.ACS);
                 case 9:
                     return _clientUtil.GetBoolValue("Brother", Settings.Default.Brother);
-                case 10:
+                case (int)ConnectDeviceNo.FGREAD:
                     return _clientUtil.GetBoolValue("FeliCa", Settings.Default.FeliCa);
                 case 11:
                     return _clientUtil.GetBoolValue("DAG", Settings.Default.DAG);
-                case 12:
+                case (int)ConnectDeviceNo.ASI4300:
                     return _clientUtil.GetBoolValue("ASI4300", Settings.Default.ASI4300);
-                case 13:
+                case (int)ConnectDeviceNo.IMPINJ:
                     return _clientUtil.GetBoolValue("Impinj", Settings.Default.Impinj);
                 case 14:
                     return _clientUtil.GetBoolValue("Magellan", Settings.Default.Magellan);
@@ -442,37 +443,37 @@ namespace SynoLin
                     return _clientUtil.GetBoolValue("CIDS", Settings.Default.CIDS);
                 case 16:
                     return _clientUtil.GetBoolValue("IU9061", Settings.Default.IU9061);
-                case 17:
+                case (int)ConnectDeviceNo.DENSO:
                     return _clientUtil.GetBoolValue("DENSO", Settings.Default.DENSO);
                 case 18:
                     return _clientUtil.GetBoolValue("Welcat", Settings.Default.Welcat);
-                case 19:
+                case (int)ConnectDeviceNo.MORPHIC:
                     return _clientUtil.GetBoolValue("Morphic", Settings.Default.Morphic);
-                case 20:
+                case (int)ConnectDeviceNo.TOKIN:
                     return _clientUtil.GetBoolValue("TOKIN", Settings.Default.TOKIN);
                 case 21:
                     return _clientUtil.GetBoolValue("DTX8", Settings.Default.DTX8);
                 case 22:
                     return _clientUtil.GetBoolValue("HFPB", Settings.Default.HFPB);
-                case 23:
+                case (int)ConnectDeviceNo.BALTECH:
                     return _clientUtil.GetBoolValue("BALTECH", Settings.Default.BALTECH);
                 case 24:
                     return _clientUtil.GetBoolValue("Atid2", Settings.Default.Atid2);
-                case 25:
+                case (int)ConnectDeviceNo.MURATA:
                     return _clientUtil.GetBoolValue("MurataUHF", Settings.Default.MurataUHF);
-                case 26:
+                case (int)ConnectDeviceNo.BLASTER:
                     return _clientUtil.GetBoolValue("Blaster", Settings.Default.Blaster);
-                case 27:
+                case (int)ConnectDeviceNo.AT388:
                     return _clientUtil.GetBoolValue("AT388", Settings.Default.AT388);
-                case 28:
+                case (int)ConnectDeviceNo.STIXlib:
                     return _clientUtil.GetBoolValue("Stix", Settings.Default.Stix);
-                case 29:
+                case (int)ConnectDeviceNo.UR30lib:
                     return _clientUtil.GetBoolValue("UR30", Settings.Default.UR30);
-                case 30:
+                case (int)ConnectDeviceNo.ATD100:
                     return _clientUtil.GetBoolValue("ATD100", Settings.Default.ATD100);
-                case 31:
+                case (int)ConnectDeviceNo.MASPRO:
                     return _clientUtil.GetBoolValue("MASPRO", Settings.Default.MASPRO);
-                case 32:
+                case (int)ConnectDeviceNo.ANDROID:
                     return _clientUtil.GetBoolValue("Android", Settings.Default.Android);
                 case 33:
                     return _clientUtil.GetBoolValue("ATS100", Settings.Default.ATS100);
@@ -484,27 +485,27 @@ namespace SynoLin
                     return _clientUtil.GetBoolValue("RFD8500", Settings.Default.RFD8500);
                 case 37:
                     return _clientUtil.GetBoolValue("a811", Settings.Default.a811);
-                case 38:
+                case (int)ConnectDeviceNo.NURAPI:
                     return _clientUtil.GetBoolValue("NR800", Settings.Default.NR800);
                 case 39:
                     return _clientUtil.GetBoolValue("RFR900", Settings.Default.RFR900);
-                case 40:
+                case (int)ConnectDeviceNo.ATM2000:
                     return _clientUtil.GetBoolValue("ATM2000", Settings.Default.ATM2000);
                 case 41:
                     return _clientUtil.GetBoolValue("MC3330R", Settings.Default.MC3330R);
                 case 42:
                     return _clientUtil.GetBoolValue("KDC470", Settings.Default.KDC470);
-                case 43:
+                case (int)ConnectDeviceNo.A312:
                     return _clientUtil.GetBoolValue("A312", Settings.Default.A312);
-                case 44:
+                case (int)ConnectDeviceNo.UTRSUN:
                     return _clientUtil.GetBoolValue("UTRSUN", Settings.Default.UTRSUN);
-                case 45:
+                case (int)ConnectDeviceNo.UTRSHR:
                     return _clientUtil.GetBoolValue("UTRSHR", Settings.Default.UTRSHR);
-                case 46:
+                case (int)ConnectDeviceNo.UART:
                     return _clientUtil.GetBoolValue("TR3", Settings.Default.TR3);
-                case 47:
+                case (int)ConnectDeviceNo.MR11:
                     return _clientUtil.GetBoolValue("MR11", Settings.Default.MR11);
-                case 48:
+                case (int)ConnectDeviceNo.V780:
                     return _clientUtil.GetBoolValue("V780", Settings.Default.V780);
                 default:
                     return false;
