@@ -120,8 +120,8 @@ namespace SynoLin
 			if (_com != null && _com.IsOpen)
 			{
                 // This command is written just before the port closes.
-                byte[] conf_req_match_mode = { 0xBB, 0x00, 0x37, 0x00, 0x00, 0x7E, 0xF3, 0x91 };
-                _com.Write(conf_req_match_mode, 0, conf_req_match_mode.Length);
+                byte[] stopAutoRead = { 0xBB, 0x00, 0x37, 0x00, 0x00, 0x7E, 0xF3, 0x91 };
+                _com.Write(stopAutoRead, 0, stopAutoRead.Length);
 				_com.Close();
 			}
 			if (_com != null)
@@ -175,8 +175,8 @@ namespace SynoLin
 								_com.Write(setPower, 0, setPower.Length);
 								_com.Write(new byte[] { (byte)(crc >> 8), (byte)crc }, 0, 2);
 							}
-                            byte[] host_0 = { 0xBB, 0x00, 0x36, 0x00, 0x05, 0x02, 0x00, 0x00, 0x00, 0x00, 0x7E, 0x22, 0x0D };
-                            _com.Write(host_0, 0, host_0.Length);
+                            byte[] startAutoRead = { 0xBB, 0x00, 0x36, 0x00, 0x05, 0x02, 0x00, 0x00, 0x00, 0x00, 0x7E, 0x22, 0x0D };
+                            _com.Write(startAutoRead, 0, startAutoRead.Length);
 						}
 					}
 
