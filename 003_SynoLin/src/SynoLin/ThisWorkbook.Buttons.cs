@@ -94,12 +94,12 @@ namespace SynoLin
         {
             if (startButton.Caption.Equals(Properties.Resources.startButtonCaption))
             {
-                StartReaders2();
+                StartGateReaders();
                 startButton.Caption = Properties.Resources.startButtonCaptionStop;
             }
             else
             {
-                StopReaders2();
+                StopGateReaders();
 
                 startButton.Caption = Properties.Resources.startButtonCaption;
             }

@@ -219,9 +219,9 @@ namespace SynoLin
 		}
 
 		/// <summary>
-		/// 読取り開始2
+		/// ゲートリーダーの読取り開始
 		/// </summary>
-		private void StartReaders2()
+		private void StartGateReaders()
 		{
 			// Alien
 			if (_clientUtil.GetBoolValue("Alien", Settings.Default.Alien))
@@ -421,14 +421,14 @@ namespace SynoLin
 		}
 
 		/// <summary>
-		/// 読取り停止2
+		/// ゲートリーダーの読取り停止
 		/// </summary>
-		private void StopReaders2()
+		private void StopGateReaders()
 		{
 			// Alien
 			if (_clientUtil.GetBoolValue("Alien", Settings.Default.Alien))
 			{
-				// This group pairs with StartReaders2. V780 and UR30 polling are stopped here,
+				// This group pairs with StartGateReaders. V780 and UR30 polling are stopped here,
 				// while their readers themselves are stopped in StopReaders.
 				_alien.Stop();
 			}

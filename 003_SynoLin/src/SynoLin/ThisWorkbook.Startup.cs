@@ -108,7 +108,7 @@ namespace SynoLin
 			StopReaders();
 			// Every reader is stopped after the power-mode handler is removed, so no sleep or
 			// resume event can act on a reader that is being released.
-			StopReaders2();
+			StopGateReaders();
 		}
 
 		/// <summary>

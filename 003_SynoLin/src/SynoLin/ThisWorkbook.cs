@@ -370,13 +370,13 @@ namespace SynoLin
                     // The Stop caption on the start button is the only record here that the second
                     // reader group was running before sleep. The second group is restarted after
                     // resume only in that case.
-                    if (startButton.Caption.Equals(SynoLin.Properties.Resources.startButtonCaptionStop)) StartReaders2();
+                    if (startButton.Caption.Equals(SynoLin.Properties.Resources.startButtonCaptionStop)) StartGateReaders();
                     break;
                 // サスペンドモードへ移行時
                 case PowerModes.Suspend:
                     // Both groups are stopped on suspend whether or not they were running.
                     StopReaders();
-                    StopReaders2();
+                    StopGateReaders();
                     break;
             }
         }
