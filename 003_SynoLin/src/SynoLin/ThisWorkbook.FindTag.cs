@@ -45,7 +45,7 @@ namespace SynoLin
 
             // Application.Run takes the macro name plus 30 optional arguments, so unused positions
             // are filled with Type.Missing and the argument lists below always add up to 30.
-            object missTag = Type.Missing;
+            object missing = Type.Missing;
 
             try
             {
@@ -107,7 +107,7 @@ namespace SynoLin
             if (sender is SecurityLocker && e.TagID.Length > 3 && e.TagID.Substring(0, 3).Equals("DAC") && _clientUtil.GetStrValue("CIDSMacro", Properties.Settings.Default.CIDSMacro).Length > 0)
             {
                 //マクロ呼び出し
-                object objRes = Application.Run(_clientUtil.GetStrValue("CIDSMacro", Properties.Settings.Default.CIDSMacro), e.TagID, nowDT, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag);
+                object objRes = Application.Run(_clientUtil.GetStrValue("CIDSMacro", Properties.Settings.Default.CIDSMacro), e.TagID, nowDT, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing);
                 // The macro's return value is sent back to the locker only when it is a non-empty
                 // string. A null return sends nothing.
                 if (objRes is string && (objRes as string).Length > 0)
@@ -130,7 +130,7 @@ namespace SynoLin
                     string strDate = Encoding.GetEncoding(932).GetString(temp, 0, temp.Length);
 
                     //マクロ呼び出し
-                    Application.Run("DataUpload", strDate, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag);
+                    Application.Run("DataUpload", strDate, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing);
                     }
                     catch (Exception ex)
                     {
@@ -161,7 +161,7 @@ namespace SynoLin
                                 while (objRes != null)
                                 {
                                     //マクロ呼び出し
-                                    objRes = Application.Run("DataDownload", missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag);
+                                    objRes = Application.Run("DataDownload", missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing);
                                     if (objRes != null && (objRes as string).Length == 0)
                                     {
                                         break;
@@ -192,7 +192,7 @@ namespace SynoLin
                             if (sender is AT870Handy || sender is BHT1281)
                             {
                                 //マクロ呼び出し
-                                Application.Run("DataDownloadEnd", missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag);
+                                Application.Run("DataDownloadEnd", missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing);
                             }
                             break;
 
@@ -285,7 +285,7 @@ namespace SynoLin
                                     if (_clientUtil.GetStrValue("PanaMacroF6", Properties.Settings.Default.PanaMacroF6).Length > 0)
                                     {
                                         //マクロ呼び出し
-                                        Application.Run(_clientUtil.GetStrValue("PanaMacroF6", Properties.Settings.Default.PanaMacroF6), missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag);
+                                        Application.Run(_clientUtil.GetStrValue("PanaMacroF6", Properties.Settings.Default.PanaMacroF6), missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing);
                                     }
                                     break;
 
@@ -293,7 +293,7 @@ namespace SynoLin
                                     if (_clientUtil.GetStrValue("PanaMacroF7", Properties.Settings.Default.PanaMacroF7).Length > 0)
                                     {
                                         //マクロ呼び出し
-                                        Application.Run(_clientUtil.GetStrValue("PanaMacroF7", Properties.Settings.Default.PanaMacroF7), missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag);
+                                        Application.Run(_clientUtil.GetStrValue("PanaMacroF7", Properties.Settings.Default.PanaMacroF7), missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing);
                                     }
                                     break;
 
@@ -384,7 +384,7 @@ namespace SynoLin
                         {
                             // The whole sheet is searched for an exact whole-cell value match,
                             // starting after A1.
-                            Excel.Range checkRange = nowSheet.Cells.Find(e.TagID, nowSheet.Cells[1, 1], Excel.XlFindLookIn.xlValues, Excel.XlLookAt.xlWhole, missTag, Excel.XlSearchDirection.xlNext, false, missTag, missTag);
+                            Excel.Range checkRange = nowSheet.Cells.Find(e.TagID, nowSheet.Cells[1, 1], Excel.XlFindLookIn.xlValues, Excel.XlLookAt.xlWhole, missing, Excel.XlSearchDirection.xlNext, false, missing, missing);
                             if (checkRange != null)
                             {
                                 // "Duplicate" only warns and then still records the ID.
@@ -477,7 +477,7 @@ namespace SynoLin
                         if (_clientUtil.GetBoolValue("ExecMacro1", Properties.Settings.Default.ExecMacro1) && _clientUtil.GetStrValue("ExecMacro1Name", Properties.Settings.Default.ExecMacro1Name).Length > 0)
                         {
                             //マクロ呼び出し
-                            Application.Run(_clientUtil.GetStrValue("ExecMacro1Name", Properties.Settings.Default.ExecMacro1Name), e.TagID, nowDT, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag);
+                            Application.Run(_clientUtil.GetStrValue("ExecMacro1Name", Properties.Settings.Default.ExecMacro1Name), e.TagID, nowDT, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing);
                         }
 
                         break;
@@ -493,7 +493,7 @@ namespace SynoLin
 
                         // Only the first exact match is found here. Further matches are handled by
                         // the FindNext loop below.
-                        Excel.Range findRange = nowSheet.Cells.Find(e.TagID, nowSheet.Cells[1, 1], Excel.XlFindLookIn.xlValues, Excel.XlLookAt.xlWhole, missTag, Excel.XlSearchDirection.xlNext, false, missTag, missTag);
+                        Excel.Range findRange = nowSheet.Cells.Find(e.TagID, nowSheet.Cells[1, 1], Excel.XlFindLookIn.xlValues, Excel.XlLookAt.xlWhole, missing, Excel.XlSearchDirection.xlNext, false, missing, missing);
                         if (findRange == null)
                         {
                             PlaySound(1);
@@ -501,7 +501,7 @@ namespace SynoLin
                             if (_clientUtil.GetBoolValue("ExecMacro5", Properties.Settings.Default.ExecMacro5) && _clientUtil.GetStrValue("ExecMacro5Name", Properties.Settings.Default.ExecMacro5Name).Length > 0)
                             {
                                 //マクロ呼び出し
-                                object objRes = Application.Run(_clientUtil.GetStrValue("ExecMacro5Name", Properties.Settings.Default.ExecMacro5Name), e.TagID, nowDT, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag);
+                                object objRes = Application.Run(_clientUtil.GetStrValue("ExecMacro5Name", Properties.Settings.Default.ExecMacro5Name), e.TagID, nowDT, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing);
                                 // Only HandyClass devices get the macro's non-empty string result
                                 // back.
                                 if (objRes != null && sender is HandyClass && (objRes as string).Length > 0)
@@ -515,7 +515,7 @@ namespace SynoLin
                         {
                             // FindNext wraps around the sheet, so the first match's absolute
                             // address is the stop marker for the loop.
-                            string firstAddress = findRange.get_Address(true, true, Excel.XlReferenceStyle.xlA1, missTag, missTag);
+                            string firstAddress = findRange.get_Address(true, true, Excel.XlReferenceStyle.xlA1, missing, missing);
 
                             findRange.Select();
 
@@ -585,7 +585,7 @@ namespace SynoLin
                             if (_clientUtil.GetBoolValue("ExecMacro3", Properties.Settings.Default.ExecMacro3) && _clientUtil.GetStrValue("ExecMacro3Name", Properties.Settings.Default.ExecMacro3Name).Length > 0)
                             {
                                 //マクロ呼び出し
-                                object objRes = Application.Run(_clientUtil.GetStrValue("ExecMacro3Name", Properties.Settings.Default.ExecMacro3Name), e.TagID, nowDT, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag);
+                                object objRes = Application.Run(_clientUtil.GetStrValue("ExecMacro3Name", Properties.Settings.Default.ExecMacro3Name), e.TagID, nowDT, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing);
                                 if (objRes != null && sender is HandyClass && (objRes as string).Length > 0)
                                 {
                                     ((HandyClass)sender).SendData(objRes as string);
@@ -607,7 +607,7 @@ namespace SynoLin
 
                             //同じIDを次行から検索する
                             Excel.Range searchRange = nowSheet.Cells.FindNext(findRange);
-                            string newAddress = searchRange.get_Address(true, true, Excel.XlReferenceStyle.xlA1, missTag, missTag);
+                            string newAddress = searchRange.get_Address(true, true, Excel.XlReferenceStyle.xlA1, missing, missing);
 
                             // Every other cell holding the same ID gets the same marking, time
                             // stamp, display and macro as the first match.
@@ -673,7 +673,7 @@ namespace SynoLin
                                 if (_clientUtil.GetBoolValue("ExecMacro3", Properties.Settings.Default.ExecMacro3) && _clientUtil.GetStrValue("ExecMacro3Name", Properties.Settings.Default.ExecMacro3Name).Length > 0)
                                 {
                                     //マクロ呼び出し
-                                    object objRes = Application.Run(_clientUtil.GetStrValue("ExecMacro3Name", Properties.Settings.Default.ExecMacro3Name), e.TagID, nowDT, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag);
+                                    object objRes = Application.Run(_clientUtil.GetStrValue("ExecMacro3Name", Properties.Settings.Default.ExecMacro3Name), e.TagID, nowDT, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing);
                                     if (objRes != null && sender is HandyClass && (objRes as string).Length > 0)
                                     {
                                         ((HandyClass)sender).SendData(objRes as string);
@@ -682,7 +682,7 @@ namespace SynoLin
 
 
                                 searchRange = nowSheet.Cells.FindNext(searchRange);
-                                newAddress = searchRange.get_Address(true, true, Excel.XlReferenceStyle.xlA1, missTag, missTag);
+                                newAddress = searchRange.get_Address(true, true, Excel.XlReferenceStyle.xlA1, missing, missing);
                             }
 
 
@@ -698,7 +698,7 @@ namespace SynoLin
                     case 3:
                         // Search mode only signals found or not found. It never colours or
                         // time-stamps the cell.
-                        findRange = nowSheet.Cells.Find(e.TagID, nowSheet.Cells[1, 1], Excel.XlFindLookIn.xlValues, Excel.XlLookAt.xlWhole, missTag, Excel.XlSearchDirection.xlNext, false, missTag, missTag);
+                        findRange = nowSheet.Cells.Find(e.TagID, nowSheet.Cells[1, 1], Excel.XlFindLookIn.xlValues, Excel.XlLookAt.xlWhole, missing, Excel.XlSearchDirection.xlNext, false, missing, missing);
                         if (findRange == null)
                         {
                             PlaySound(1);
@@ -706,7 +706,7 @@ namespace SynoLin
                             if (_clientUtil.GetBoolValue("ExecMacro4", Properties.Settings.Default.ExecMacro4) && _clientUtil.GetStrValue("ExecMacro4Name", Properties.Settings.Default.ExecMacro4Name).Length > 0)
                             {
                                 //マクロ呼び出し
-                                Application.Run(_clientUtil.GetStrValue("ExecMacro4Name", Properties.Settings.Default.ExecMacro4Name), e.TagID, nowDT, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag);
+                                Application.Run(_clientUtil.GetStrValue("ExecMacro4Name", Properties.Settings.Default.ExecMacro4Name), e.TagID, nowDT, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing);
                             }
                         }
                         else
@@ -722,7 +722,7 @@ namespace SynoLin
                             if (_clientUtil.GetBoolValue("ExecMacro2", Properties.Settings.Default.ExecMacro2) && _clientUtil.GetStrValue("ExecMacro2Name", Properties.Settings.Default.ExecMacro2Name).Length > 0)
                             {
                                 //マクロ呼び出し
-                                Application.Run(_clientUtil.GetStrValue("ExecMacro2Name", Properties.Settings.Default.ExecMacro2Name), e.TagID, nowDT, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag, missTag);
+                                Application.Run(_clientUtil.GetStrValue("ExecMacro2Name", Properties.Settings.Default.ExecMacro2Name), e.TagID, nowDT, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing);
                             }
                         }
                         break;
