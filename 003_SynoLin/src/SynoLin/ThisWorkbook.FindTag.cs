@@ -126,11 +126,11 @@ namespace SynoLin
                     // are read as code page 932 before being passed to the DataUpload macro.
                     try
                     {
-                    byte[] temp = Convert.FromBase64String(e.TagID.Substring(3));
-                    string strDate = Encoding.GetEncoding(932).GetString(temp, 0, temp.Length);
+                    byte[] uploadBytes = Convert.FromBase64String(e.TagID.Substring(3));
+                    string uploadText = Encoding.GetEncoding(932).GetString(uploadBytes, 0, uploadBytes.Length);
 
                     //マクロ呼び出し
-                    Application.Run("DataUpload", strDate, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing);
+                    Application.Run("DataUpload", uploadText, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing, missing);
                     }
                     catch (Exception ex)
                     {
