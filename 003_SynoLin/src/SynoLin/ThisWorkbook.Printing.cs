@@ -53,10 +53,10 @@ namespace SynoLin
 
             // Column numbers are 1-based worksheet columns; 0 means the column is not configured
             // and its checks and writes are skipped.
-            int writeData = 0;
-            int readEpc = 0;
-            int encData = 0;
-            int encKey = 0;
+            int writeColumn = 0;
+            int readEpcColumn = 0;
+            int encDataColumn = 0;
+            int encKeyColumn = 0;
             Boolean isEncode = false;
             Boolean isASCII = false;
 
@@ -73,8 +73,8 @@ namespace SynoLin
                     return;
                 }
                 //exist data encode column
-                writeData = _clientUtil.GetIntValue("ZebraPrinterWrite", Settings.Default.ZebraPrinterWrite);
-                readEpc = _clientUtil.GetIntValue("ZebraPrinterRead", Settings.Default.ZebraPrinterRead);
+                writeColumn = _clientUtil.GetIntValue("ZebraPrinterWrite", Settings.Default.ZebraPrinterWrite);
+                readEpcColumn = _clientUtil.GetIntValue("ZebraPrinterRead", Settings.Default.ZebraPrinterRead);
                 isEncode = _clientUtil.GetBoolValue("ZebraPrinterEncode", Settings.Default.ZebraPrinterEncode);
                 isASCII = _clientUtil.GetBoolValue("ZebraPrinterASCII", Settings.Default.ZebraPrinterASCII);
 
@@ -92,18 +92,18 @@ namespace SynoLin
                     return;
                 }
                 //exist data encode column
-                writeData = _clientUtil.GetIntValue("TELRIVIAPrinterWrite", Settings.Default.TELRIVIAPrinterWrite);
-                readEpc = _clientUtil.GetIntValue("TELRIVIAPrinterRead", Settings.Default.TELRIVIAPrinterRead);
-                encData = _clientUtil.GetIntValue("SATOEM4423", Settings.Default.SATOEM4423);
-                encKey = _clientUtil.GetIntValue("TELRIVIACryptoKey", Settings.Default.TELRIVIACryptoKey);
+                writeColumn = _clientUtil.GetIntValue("TELRIVIAPrinterWrite", Settings.Default.TELRIVIAPrinterWrite);
+                readEpcColumn = _clientUtil.GetIntValue("TELRIVIAPrinterRead", Settings.Default.TELRIVIAPrinterRead);
+                encDataColumn = _clientUtil.GetIntValue("SATOEM4423", Settings.Default.SATOEM4423);
+                encKeyColumn = _clientUtil.GetIntValue("TELRIVIACryptoKey", Settings.Default.TELRIVIACryptoKey);
                 isEncode = _clientUtil.GetBoolValue("TELRIVIAPrinterEncode", Settings.Default.TELRIVIAPrinterEncode);
                 isASCII = _clientUtil.GetBoolValue("TELRIVIAPrinterASCII", Settings.Default.TELRIVIAPrinterASCII);
 
             }
             else if (_clientUtil.GetBoolValue("D81RPrinter", Settings.Default.D81RPrinter))
             {
-                writeData = _clientUtil.GetIntValue("D81RPrinterWrite", Settings.Default.D81RPrinterWrite);
-                readEpc = _clientUtil.GetIntValue("D81RPrinterRead", Settings.Default.D81RPrinterRead);
+                writeColumn = _clientUtil.GetIntValue("D81RPrinterWrite", Settings.Default.D81RPrinterWrite);
+                readEpcColumn = _clientUtil.GetIntValue("D81RPrinterRead", Settings.Default.D81RPrinterRead);
                 isEncode = _clientUtil.GetBoolValue("D81RPrinterEncode", Settings.Default.D81RPrinterEncode);
                 isASCII = _clientUtil.GetBoolValue("D81RPrinterASCII", Settings.Default.D81RPrinterASCII);
             }
@@ -127,14 +127,14 @@ namespace SynoLin
                     return;
                 }
                 //exist data encode column
-                writeData = _clientUtil.GetIntValue("BrotherPrinterWrite", Settings.Default.BrotherPrinterWrite);
-                readEpc = _clientUtil.GetIntValue("BrotherPrinterRead", Settings.Default.BrotherPrinterRead);
+                writeColumn = _clientUtil.GetIntValue("BrotherPrinterWrite", Settings.Default.BrotherPrinterWrite);
+                readEpcColumn = _clientUtil.GetIntValue("BrotherPrinterRead", Settings.Default.BrotherPrinterRead);
                 isEncode = _clientUtil.GetBoolValue("BrotherPrinterEncode", Settings.Default.BrotherPrinterEncode);
                 isASCII = _clientUtil.GetBoolValue("BrotherPrinterASCII", Settings.Default.BrotherPrinterASCII);
 
                 // Only the Brother path rejects encoding and reading together; Zebra and TELRIVIA
                 // allow both in one label.
-                if (isEncode && readEpc > 0)
+                if (isEncode && readEpcColumn > 0)
                 {
                     MessageBox.Show("エンコードと読取は同時に実行できません。", "FBPL", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                     return;
@@ -152,17 +152,17 @@ namespace SynoLin
                 {
                     printCount++;
                     string writeValue = "";
-                    if (writeData > 0)
+                    if (writeColumn > 0)
                     {
-                        writeValue = printSheet.Cells[ridx, writeData].Text.ToString();
+                        writeValue = printSheet.Cells[ridx, writeColumn].Text.ToString();
                     }
 
                     //check read column
-                    if (readEpc > 0)
+                    if (readEpcColumn > 0)
                     {
                         // The read-back column must be empty on every row, so earlier tag codes
                         // are not overwritten by this run.
-                        if (printSheet.Cells[ridx, readEpc].Text.ToString().Trim().Length > 0)
+                        if (printSheet.Cells[ridx, readEpcColumn].Text.ToString().Trim().Length > 0)
                         {
                             //"読取EPC入力が指定されていますが、データが空でないセルがあります。"
                             MessageBox.Show("読取EPC入力が指定されていますが、データが空でないセルがあります。", "読取り", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
@@ -174,21 +174,21 @@ namespace SynoLin
                     if (isEncode)
                     {
                         // TELRIVIA can encode from the NDEF column alone; the other printers leave
-                        // encData at 0, so they need a write column.
-                        if (writeData == 0 && encData == 0)
+                        // encDataColumn at 0, so they need a write column.
+                        if (writeColumn == 0 && encDataColumn == 0)
                         {
                             //"エンコードが指定されていますが、エンコードデータ列の設定がありません。"
                             MessageBox.Show("エンコードが指定されていますが、エンコードデータ列の設定がありません。", "エンコード", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                             return;
                         }
-                        if (writeData > 0 && writeValue.Trim().Length == 0)
+                        if (writeColumn > 0 && writeValue.Trim().Length == 0)
                         {
                             // エンコードが指定されていますが、データが空のセルがあります。
                             MessageBox.Show("エンコードが指定されていますが、データが空のセルがあります。", "エンコード", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                             return;
                         }
 
-                        if (encData > 0 && printSheet.Cells[ridx, encData].Text.ToString().Trim().Length == 0)
+                        if (encDataColumn > 0 && printSheet.Cells[ridx, encDataColumn].Text.ToString().Trim().Length == 0)
                         {
                             // EM4425 NDEF が指定されていますが、データが空のセルがあります。
                             MessageBox.Show("EM4425 NDEF が指定されていますが、データが空のセルがあります。", "エンコード", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
@@ -196,13 +196,13 @@ namespace SynoLin
                         }
                         // A key cell may be empty. Otherwise it must hold 32 characters, which is
                         // 16 bytes written as hex pairs.
-                        if (encKey > 0 && printSheet.Cells[ridx, encKey].Text.ToString().Trim().Length != 0 && printSheet.Cells[ridx, encKey].Text.ToString().Trim().Length != 32)
+                        if (encKeyColumn > 0 && printSheet.Cells[ridx, encKeyColumn].Text.ToString().Trim().Length != 0 && printSheet.Cells[ridx, encKeyColumn].Text.ToString().Trim().Length != 32)
                         {
                             // 暗号化キー が指定されていますが、１６バイトでないセルがあります。
                             MessageBox.Show("暗号化キー が指定されていますが、１６バイトでないセルがあります。", "エンコード", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                             return;
                         }
-                        if (writeData > 0)
+                        if (writeColumn > 0)
                         {
                             //check data
                             if (isASCII) //ascii
@@ -285,7 +285,7 @@ namespace SynoLin
                             string writeValue = "";
                             if (_clientUtil.GetBoolValue("ZebraPrinterEncode", Settings.Default.ZebraPrinterEncode))
                             {
-                                String rid = printSheet.Cells[ridx, writeData].Text.ToString();
+                                String rid = printSheet.Cells[ridx, writeColumn].Text.ToString();
                                 if (isASCII)
                                 {
                                     // The write command is placed before the closing marker of the
@@ -299,7 +299,7 @@ namespace SynoLin
                             }
 
                             //read epc
-                            if (readEpc > 0)
+                            if (readEpcColumn > 0)
                             {
                                 // Reads the tag into field 9 and returns it over the connection,
                                 // which is read after sending.
@@ -341,12 +341,12 @@ namespace SynoLin
                             zebraConn.Send(Encoding.ASCII.GetBytes(writeValue));
 
                             //read
-                            if (readEpc > 0)
+                            if (readEpcColumn > 0)
                             {
                                 byte[] epc = new byte[0x400];
                                 int count = zebraConn.Read(out epc);
 
-                                printSheet.Cells[ridx, readEpc] = Encoding.ASCII.GetString(epc, 0, count);
+                                printSheet.Cells[ridx, readEpcColumn] = Encoding.ASCII.GetString(epc, 0, count);
                             }
 
 
@@ -386,17 +386,17 @@ namespace SynoLin
                                 string encDataValue = "";
                                 if (isEncode)
                                 {
-                                    if (writeData > 0)
+                                    if (writeColumn > 0)
                                     {
-                                        writeValue = printSheet.Cells[ridx, writeData].Text.ToString();
+                                        writeValue = printSheet.Cells[ridx, writeColumn].Text.ToString();
                                     }
-                                    if (encKey > 0)
+                                    if (encKeyColumn > 0)
                                     {
-                                        encKeyValue = printSheet.Cells[ridx, encKey].Text.ToString();
+                                        encKeyValue = printSheet.Cells[ridx, encKeyColumn].Text.ToString();
                                     }
-                                    if (encData > 0)
+                                    if (encDataColumn > 0)
                                     {
-                                        encDataValue = printSheet.Cells[ridx, encData].Text.ToString();
+                                        encDataValue = printSheet.Cells[ridx, encDataColumn].Text.ToString();
                                     }
                                 }
 
@@ -430,9 +430,9 @@ namespace SynoLin
                                 {
                                     MessageBox.Show("発行に失敗しました。", "ラベル発行", MessageBoxButtons.OK);
                                 }
-                                else if (readEpc > 0)
+                                else if (readEpcColumn > 0)
                                 {
-                                    printSheet.Cells[ridx, readEpc] = result.EPC;
+                                    printSheet.Cells[ridx, readEpcColumn] = result.EPC;
                                 }
                             }
                         }
@@ -472,12 +472,12 @@ namespace SynoLin
                         {
                             string status = Printing.D81RPrinter.CheckStatus(d81rConn);
                             if (status.Length > 0) throw new Exception(status);
-                            if (isEncode && !Printing.D81RPrinter.WriteEPC(d81rConn, isASCII, printSheet.Cells[ridx, writeData].Text.ToString()))
+                            if (isEncode && !Printing.D81RPrinter.WriteEPC(d81rConn, isASCII, printSheet.Cells[ridx, writeColumn].Text.ToString()))
                             {
                                 MessageBox.Show("発行に失敗しました。", "ラベル発行", MessageBoxButtons.OK);
                                 continue;
                             }
-                            if (readEpc > 0) printSheet.Cells[ridx, readEpc] = isEncode ? Printing.D81RPrinter.EPC : Printing.D81RPrinter.ReadEPC(d81rConn);
+                            if (readEpcColumn > 0) printSheet.Cells[ridx, readEpcColumn] = isEncode ? Printing.D81RPrinter.EPC : Printing.D81RPrinter.ReadEPC(d81rConn);
                             string label = _clientUtil.GetStrValue("D81RPrinterZPL", Settings.Default.D81RPrinterZPL).Replace(@"\n", "").Replace("\r\n", "").Replace("\n", "");
                             for (int cidx = 1; cidx <= 26; cidx++)
                             {
@@ -554,7 +554,7 @@ namespace SynoLin
                                     if (isEncode)
                                     {
                                         //read value
-                                        writeValue = printSheet.Cells[ridx, writeData].Text.ToString();
+                                        writeValue = printSheet.Cells[ridx, writeColumn].Text.ToString();
 
                                         if (isASCII)
                                         {
@@ -570,7 +570,7 @@ namespace SynoLin
                                     }
 
                                     //epc output
-                                    if (readEpc > 0)
+                                    if (readEpcColumn > 0)
                                     {
                                         // Reads 24 hex digits of EPC and asks the printer to
                                         // report it with the prefix "EPC".
@@ -597,7 +597,7 @@ namespace SynoLin
                                     }
 
 
-                                    if (readEpc > 0)
+                                    if (readEpcColumn > 0)
                                     {
                                         // Waits up to 150 × 100 ms, which is 15 seconds, for the
                                         // first reply byte.
@@ -617,7 +617,7 @@ namespace SynoLin
                                         // including an empty one, is written into the cell as
                                         // received.
                                         if (reply.StartsWith("EPC")) reply = reply.Substring(3).Replace("\r\n", "");
-                                        printSheet.Cells[ridx, readEpc] = reply;
+                                        printSheet.Cells[ridx, readEpcColumn] = reply;
                                     }
                                 }
                             }
