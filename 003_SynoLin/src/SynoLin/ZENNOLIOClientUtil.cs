@@ -241,8 +241,8 @@ namespace SynoLin
             IDictionaryEnumerator ide = _settingTable.GetEnumerator();
             // Config의 내용에 값이 새로 추가 되었을경우 따로 저장한다.
             // 이러한 case는 Setting 값이 추가 되었을 경우이다.
-            Hashtable plusTable = new Hashtable();
-            bool plusFlag;
+            Hashtable newEntries = new Hashtable();
+            bool found;
             XmlDocument xml;
             XmlElement ele;
             string appConfigPath = GetConfigFilePath();
@@ -258,7 +258,7 @@ namespace SynoLin
                 xml.Load(appConfigPath);
                 while (ide.MoveNext())
                 {
-                    plusFlag = false;
+                    found = false;
                     foreach (XmlNode node in xml["Configuration"][_section])
                     {
                         if (node.Name == "add")
@@ -266,19 +266,19 @@ namespace SynoLin
                             if (node.Attributes.GetNamedItem("key").Value.ToString().Equals(ide.Key.ToString()))
                             {
                                 node.Attributes.GetNamedItem("value").Value = ide.Value.ToString();
-                                plusFlag = true;
+                                found = true;
                                 break;
                             }
                         }
                     }
-                    if (!plusFlag)
+                    if (!found)
                     {
-                        plusTable.Add(ide.Key.ToString(), ide.Value.ToString());
+                        newEntries.Add(ide.Key.ToString(), ide.Value.ToString());
                     }
                 }
 
                 //플러스 테이블 적용하기
-                ide = plusTable.GetEnumerator();
+                ide = newEntries.GetEnumerator();
                 while (ide.MoveNext())
                 {
                     ele = xml.CreateElement("add");
