@@ -705,9 +705,9 @@ Partial Public Class UM800L
         Dim uRSel As Integer
 
         bResult = False
-        Const MASK_MAIN_R As Integer = &H3FF
+        Const MASK_MAIN_R As Integer = &H7
         Const MASK_MAIN_M As Integer = &H3FF
-        Const MASK_MAIN_N As Integer = &H7
+        Const MASK_MAIN_N As Integer = &H3FF
         bMainRegister = Nothing
         Try
             With m_oGNetPlus
@@ -719,13 +719,12 @@ Partial Public Class UM800L
                             If bMainRegister.Length < 4 Then ReDim Preserve bMainRegister(3)
                             ' The reply is padded to four bytes so BitConverter can read it. Only
                             ' 23 bits are used: bits 0-9 are m, bits 10-19 are n, and bits 20-22
-                            ' index m_iUHFMainRTable. Both 10-bit masks are equal, so their names
-                            ' do not change the result.
+                            ' index m_iUHFMainRTable.
                             uR = BitConverter.ToInt32(bMainRegister, 0)
                             uR = uR And &H7FFFFF
-                            m = uR And MASK_MAIN_R
-                            n = (uR >> 10) And MASK_MAIN_M
-                            uRSel = (uR >> 20) And MASK_MAIN_N
+                            m = uR And MASK_MAIN_M
+                            n = (uR >> 10) And MASK_MAIN_N
+                            uRSel = (uR >> 20) And MASK_MAIN_R
                             uRSel = m_iUHFMainRTable(uRSel)
                             iDividerKHz = uRSel
                             ' For example, n 10 and m 2 give the table value times 386 (32*10 +
