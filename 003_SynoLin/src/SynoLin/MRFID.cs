@@ -50,7 +50,7 @@ namespace SynoLin
         private object _receiveLock = new object();
 
         //! ポーリング応答フラグ
-        private bool _poolingOK;
+        private bool _pollingOK;
 
         //! 読み取りしたコード一覧
         private Hashtable _tagList = new Hashtable();
@@ -142,8 +142,8 @@ namespace SynoLin
                     if (_com == null)
                     {
                         // A new port starts with no poll pending; polling begins only after the
-                        // connection reply sets _poolingOK.
-                        _poolingOK = false;
+                        // connection reply sets _pollingOK.
+                        _pollingOK = false;
                         _com = new SerialPort("COM" + _port);
                         _com.BaudRate = 57600;
                         _com.ReadTimeout = 500;
@@ -179,11 +179,11 @@ namespace SynoLin
                     }
 
                     // プール処理
-                    if (_poolingOK)
+                    if (_pollingOK)
                     {
                         // The flag is cleared before the request goes out, so at most one getid
                         // request is outstanding; the reply handler sets it again.
-                        _poolingOK = false;
+                        _pollingOK = false;
                         _sendData.Clear();
                         _sendData.AddRange(System.Text.Encoding.ASCII.GetBytes("RFI getid mode=S"));
                         SendData(false);
@@ -375,7 +375,7 @@ namespace SynoLin
                             // Any 00 C0 frame, with or without a tag, re-arms polling for the next
                             // pass.
                             _receiveData.Clear();
-                            _poolingOK = true;
+                            _pollingOK = true;
                         }
                         else if (_receiveData[2] == 0)
                         {
@@ -394,7 +394,7 @@ namespace SynoLin
                                             {
                                                 // 受信ACKを返す
                                                 SendACK();
-                                                _poolingOK = true;
+                                                _pollingOK = true;
                                                 OnConnected();
 
                                                 _receiveData.Clear();
