@@ -76,7 +76,7 @@ namespace FenbeLor
 
         static string _readerVersion = "";
         //常数
-        const byte DLE = (byte)0x10;
+        const byte DLE = 0x10;
         const byte SOM = 0x01;
         const byte EOM = 0x02;
         const string BUSY = "Not Ready";
@@ -903,7 +903,7 @@ namespace FenbeLor
             {
                 for (er = 0x0080; er > 0; er = (ushort)(er >> 1))
                 {
-                    crc = (uint)(crc << 1);
+                    crc = crc << 1;
                     if ((_sendData[_sendData.Count - i] & er) > 0)
                     { crc |= 1; }
                     else
@@ -919,7 +919,7 @@ namespace FenbeLor
 
             for (int i = 16; i > 0; i--)
             {
-                crc = (uint)(crc << 1);
+                crc = crc << 1;
                 if ((crc & 0x10000) > 0)
                 {
                     crc = crc ^ CRCPOLY;

@@ -360,7 +360,7 @@ namespace SynoLin
         {
             // Adds STX and control byte 00 in front, then ETX, a checksum over all bytes from STX
             // to ETX, then CR. For example, payload 78 01 F0 becomes 02 00 78 01 F0 03 6E 0D.
-            _sendData.Insert(0, (byte)0x00);    // コントロールバイト
+            _sendData.Insert(0, 0x00);    // コントロールバイト
             _sendData.Insert(0, STX);
             _sendData.Add(ETX);
             MakeSum();
@@ -381,13 +381,13 @@ namespace SynoLin
         /// </summary>
         private void MakeSum()
         {
-            byte sum = (byte)0;
+            byte sum = 0;
             foreach (byte b in _sendData)
             {
                 // Byte addition wraps modulo 256.
                 sum += b;
             }
-            _sendData.Add((byte)sum);
+            _sendData.Add(sum);
         }
     }
 }

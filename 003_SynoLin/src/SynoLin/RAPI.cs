@@ -619,7 +619,7 @@ namespace SynoLin
                         fileName,
                         (uint)DesiredAccess.GENERIC_READ,  // 読み込み
                         (int)ShareMode.FILE_SHARE_READ,
-                        (int)(System.IntPtr)0,
+                        0,
                         (int)CreationDisposition.OPEN_EXISTING,  // 既にファイルが存在している場合だけオープンする設定
                         (int)FlagsAndAttributes.FILE_ATTRIBUTE_NORMAL,
                         0);
@@ -713,7 +713,7 @@ namespace SynoLin
                         pdaFileName,
                         (uint)DesiredAccess.GENERIC_READ,
                         (int)ShareMode.FILE_SHARE_READ,
-                        (int)(System.IntPtr)0,
+                        0,
                         (int)CreationDisposition.OPEN_EXISTING,  // 既にファイルが存在している場合だけオープンする設定
                         (int)FlagsAndAttributes.FILE_ATTRIBUTE_NORMAL,
                         0);
@@ -809,7 +809,7 @@ namespace SynoLin
                         fileName,
                         (uint)DesiredAccess.GENERIC_READ,
                         (int)ShareMode.FILE_SHARE_READ,
-                        (int)(System.IntPtr)0,
+                        0,
                         (int)CreationDisposition.OPEN_EXISTING,  // 既にファイルが存在している場合だけオープンする設定
                         (int)FlagsAndAttributes.FILE_ATTRIBUTE_NORMAL,
                         0);
@@ -965,7 +965,7 @@ namespace SynoLin
                         pdaFileName,
                         (uint)DesiredAccess.GENERIC_WRITE,
                         (int)ShareMode.FILE_SHARE_WRITE,
-                        (int)(System.IntPtr)0,
+                        0,
                         (int)CreationDisposition.CREATE_ALWAYS,  // 常にオープンして中身を作りなおす
                         (int)FlagsAndAttributes.FILE_ATTRIBUTE_NORMAL,
                         0);
@@ -1092,7 +1092,7 @@ namespace SynoLin
                             pdaDir + @"\" + rapiData.sFileName,
                             (uint)DesiredAccess.GENERIC_READ,  // 読み込み
                             (int)ShareMode.FILE_SHARE_READ,
-                            (int)(System.IntPtr)0,
+                            0,
                             (int)CreationDisposition.OPEN_EXISTING,  // 既にファイルが存在している場合だけオープンする設定
                             (int)FlagsAndAttributes.FILE_ATTRIBUTE_NORMAL,
                             0);

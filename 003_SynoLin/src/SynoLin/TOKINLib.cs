@@ -75,7 +75,7 @@ namespace SynoLin
                     {
                         // The ID length comes from byte 3 and the ID starts at byte 4; if byte 3
                         // holds 8, this yields 16 hex characters.
-                        return BitConverter.ToString(lpbReceiveData, 4, (int)lpbReceiveData[3]).ToUpper().Replace("-", "");
+                        return BitConverter.ToString(lpbReceiveData, 4, lpbReceiveData[3]).ToUpper().Replace("-", "");
                     }
                     break;
                 case 1:

@@ -62,7 +62,7 @@ namespace SynoLin
                     {
                         b_val = sheet.Cells[row, _clientUtil.GetIntValue("H300Disp2", Properties.Settings.Default.H300Disp2)].Text.ToString();
                     }
-                    ((AT870Handy)_pana).SendDataEx(tagid.Trim(), a_val, b_val);
+                    _pana.SendDataEx(tagid.Trim(), a_val, b_val);
                 }
                 else if (sender.Equals(_iu9061))
                 {

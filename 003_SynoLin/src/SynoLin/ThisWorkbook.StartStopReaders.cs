@@ -122,7 +122,7 @@ namespace SynoLin
 			// BALTECH
 			if (_clientUtil.GetBoolValue("BALTECH", Settings.Default.BALTECH))
 			{
-				((BALTECH)_baltech).Start(
+				_baltech.Start(
 					_clientUtil.GetIntValue("BALTECHPort", Settings.Default.BALTECHPort),
 					_clientUtil.GetBoolValue("BALTECH15693", Settings.Default.BALTECH15693),
 					_clientUtil.GetBoolValue("BALTECH14443", Settings.Default.BALTECH14443)
@@ -138,7 +138,7 @@ namespace SynoLin
 			// BLASTER
 			if (_clientUtil.GetBoolValue("Blaster", Settings.Default.Blaster))
 			{
-				((Atid2)_blaster).Start(
+				_blaster.Start(
 					_clientUtil.GetIntValue("BlasterPort", Settings.Default.BlasterPort),
 					_clientUtil.GetIntValue("BlasterPow", Settings.Default.BlasterPow)
 				);
@@ -146,7 +146,7 @@ namespace SynoLin
 			// AT388
 			if (_clientUtil.GetBoolValue("AT388", Settings.Default.AT388))
 			{
-				((Atid2)_at388).Start(
+				_at388.Start(
 					_clientUtil.GetIntValue("AT388Port", Settings.Default.AT388Port),
 					_clientUtil.GetIntValue("AT388Pow", Settings.Default.AT388Pow)
 				);
@@ -154,7 +154,7 @@ namespace SynoLin
 			// ATD100
 			if (_clientUtil.GetBoolValue("ATD100", Settings.Default.ATD100))
 			{
-				((Atid2)_atd100).Start(
+				_atd100.Start(
 					_clientUtil.GetIntValue("ATD100Port", Settings.Default.ATD100Port),
 					_clientUtil.GetIntValue("ATD100Pow", Settings.Default.ATD100Pow),
 					_clientUtil.GetBoolValue("ATD100Buzzer", Settings.Default.ATD100Buzzer)
@@ -170,7 +170,7 @@ namespace SynoLin
 			// UR30
 			if (_clientUtil.GetBoolValue("UR30", Settings.Default.UR30))
 			{
-				((UR30)_ur30).Start(
+				_ur30.Start(
 					_clientUtil.GetIntValue("UR30Port", Settings.Default.UR30Port),
 					_clientUtil.GetIntValue("UR30Pow", Settings.Default.UR30Pow),
 					_clientUtil.GetBoolValue("UR30Trigger", Settings.Default.UR30Trigger)
@@ -188,7 +188,7 @@ namespace SynoLin
 			// NR800
 			if (_clientUtil.GetBoolValue("NR800", Settings.Default.NR800))
 			{
-				((NR800)_nr800).Start(
+				_nr800.Start(
 					_clientUtil.GetIntValue("NR800Port", Settings.Default.NR800Port),
 					_clientUtil.GetIntValue("NR800Pow", Settings.Default.NR800Pow)
 				);
@@ -196,7 +196,7 @@ namespace SynoLin
 			// UTRSHR
 			if (_clientUtil.GetBoolValue("UTRSHR", Settings.Default.UTRSHR))
 			{
-				((TAKAYA)_utrshr).Start(
+				_utrshr.Start(
 					_clientUtil.GetIntValue("UTRSHRPort", Settings.Default.UTRSHRPort),
 					_clientUtil.GetIntValue("UTRSHRPow", Settings.Default.UTRSHRPow)
 				);
@@ -211,7 +211,7 @@ namespace SynoLin
 			// V780
 			if (_clientUtil.GetBoolValue("V780", Settings.Default.V780))
 			{
-				((V780)_v780).Start(
+				_v780.Start(
 					_clientUtil.GetStrValue("V780IP", Settings.Default.V780IP),
 					_clientUtil.GetIntValue("V780Pow", Settings.Default.V780Pow)
 				);
@@ -250,7 +250,7 @@ namespace SynoLin
 			// UR30
 			if (_clientUtil.GetBoolValue("UR30", Settings.Default.UR30) && !_clientUtil.GetBoolValue("UR30Trigger", Settings.Default.UR30Trigger))
 			{
-				((UR30)_ur30).StartPolling();
+				_ur30.StartPolling();
 			}
 			// MASPRO
 			if (_clientUtil.GetBoolValue("MASPRO", Settings.Default.MASPRO))
@@ -294,7 +294,7 @@ namespace SynoLin
 			// V780
 			if (_clientUtil.GetBoolValue("V780", Settings.Default.V780))
 			{
-				((V780)_v780).PollingStart();
+				_v780.PollingStart();
 			}
 		}
 
@@ -435,7 +435,7 @@ namespace SynoLin
 			// V780
 			if (_clientUtil.GetBoolValue("V780", Settings.Default.V780))
 			{
-				((V780)_v780).PollingStop();
+				_v780.PollingStop();
 			}
 			// Impinj
 			if (_clientUtil.GetBoolValue("Impinj", Settings.Default.Impinj))
@@ -445,7 +445,7 @@ namespace SynoLin
 			// UR30
 			if (_clientUtil.GetBoolValue("UR30", Settings.Default.UR30) && !_clientUtil.GetBoolValue("UR30Trigger", Settings.Default.UR30Trigger))
 			{
-				((UR30)_ur30).StopPolling();
+				_ur30.StopPolling();
 			}
 			// MASPRO
 			if (_clientUtil.GetBoolValue("MASPRO", Settings.Default.MASPRO))
