@@ -257,14 +257,13 @@ namespace SynoLin
 			comboBoxUTRSHRPort.Items.Clear();
 			comboBoxTR3Port.Items.Clear();
             comboBoxMR11Port.Items.Clear();
-            bool flag = false;
             foreach (string portName in System.IO.Ports.SerialPort.GetPortNames())
             {
                 string tmp = portName;
                 // A name whose part after "COM" is not a number loses its last character, e.g.
                 // "COM4a" becomes "COM4". Only one character is removed, so "COM4ab" becomes
                 // "COM4a" and is then dropped by the next check.
-                if (flag || (tmp.Length > 1 && (!int.TryParse(tmp.Replace("COM", ""), out int num) || tmp.Length > 5)))
+                if (tmp.Length > 1 && (!int.TryParse(tmp.Replace("COM", ""), out int num) || tmp.Length > 5))
                 {
                     tmp = tmp.Substring(0, tmp.Length - 1);
                 }

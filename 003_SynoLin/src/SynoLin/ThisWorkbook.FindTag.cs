@@ -369,8 +369,6 @@ namespace SynoLin
                     return;
                 }
 
-                string searchid = e.TagID;
-
                 // Mode 1 records the ID, mode 2 matches it against the list, and mode 3 only
                 // reports whether it exists.
                 switch (combo1.ListIndex)
