@@ -10,7 +10,7 @@ namespace SynoLin.Tests
 	/// COM&lt;n&gt; in the working directory (which Mono's SerialPort opens for the name "COM&lt;n&gt;")
 	/// and DEV&lt;n&gt; for the fake device, whose end is open here as <see cref="Device"/>.
 	/// Needs socat, and LD_PRELOAD set to stubs/serial's shim (run-tests.sh sets it) so that
-	/// SerialPort.Open works on a pseudo-terminal. Tests pick their own numbers (issue 2: 10-19).
+	/// SerialPort.Open works on a pseudo-terminal. Each test class picks port numbers no other test uses.
 	/// Usage: using (var pty = new Pty(10)) { /* code opens "COM10"; device talks on pty.Device */ }
 	/// </summary>
 	public sealed class Pty : IDisposable

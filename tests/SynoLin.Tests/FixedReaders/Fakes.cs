@@ -6,7 +6,7 @@ namespace SynoLin.Tests.FixedReaders
 {
 	/// <summary>
 	/// The fake fixed readers on COM&lt;n&gt;, each answering its class's protocol as the class
-	/// writes it (shared/notes/survey-readers.md §4.2), and the tags they present.
+	/// writes it, and the tags they present.
 	/// </summary>
 	static class Fakes
 	{
