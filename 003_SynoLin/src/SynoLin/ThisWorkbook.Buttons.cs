@@ -493,7 +493,7 @@ namespace SynoLin
         private void broadcastThread()
         {
             UdpClient rcvUdpClient = null;
-            byte[] sakeData = System.Text.Encoding.UTF8.GetBytes("ZENNOLIO");
+            byte[] queryData = System.Text.Encoding.UTF8.GetBytes("ZENNOLIO");
             
             while (!_broadcastThreadClose)
             {
@@ -524,14 +524,14 @@ namespace SynoLin
                     }
 
                     // 送信用ポートはあえて毎回作る
-                    UdpClient bioUdpClient = new UdpClient(UDP_BROADCAST_PORT) { EnableBroadcast = true };
+                    UdpClient sendUdpClient = new UdpClient(UDP_BROADCAST_PORT) { EnableBroadcast = true };
                     // 送信用ポートにブロードキャストを受けるポートを連結させる
                     // ※ 送信先、受信先のポートは一緒でもOK
-                    bioUdpClient.Connect(new IPEndPoint(IPAddress.Broadcast, UDP_BROADCAST_PORT));
+                    sendUdpClient.Connect(new IPEndPoint(IPAddress.Broadcast, UDP_BROADCAST_PORT));
                     // 送信（問い合わせ）電文を送る
-                    bioUdpClient.Send(sakeData, sakeData.Length);
+                    sendUdpClient.Send(queryData, queryData.Length);
                     // 送信用ポートを閉じる（毎回送信用ポートを生成して、ここで破棄しないと、受信したらエラーで落ちてしまうため）
-                    bioUdpClient.Close();
+                    sendUdpClient.Close();
                 }
                 else
                 {
@@ -573,10 +573,10 @@ namespace SynoLin
             }
             if (rcvBytes != null)
             {
-                string revText = System.Text.Encoding.UTF8.GetString(rcvBytes);
+                string rcvText = System.Text.Encoding.UTF8.GetString(rcvBytes);
                 foreach (HandyClass item in _wifiHandyList)
                 {
-                    if (item != null && item.DeviceName.Equals(revText) && item.IsStart && !item.IsConnected)
+                    if (item != null && item.DeviceName.Equals(rcvText) && item.IsStart && !item.IsConnected)
                     {
                         // 対象端末にのみユニキャストで通知する
                         item.BroadcastReply(targetEP.Address.ToString());
