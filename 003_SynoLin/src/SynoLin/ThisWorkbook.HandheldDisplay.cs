@@ -18,8 +18,8 @@ namespace SynoLin
         {
             // Both values start empty, so a display column that is switched off still sends an
             // empty string rather than skipping the send.
-            string a_val = "";
-            string b_val = "";
+            string disp1 = "";
+            string disp2 = "";
             // A tag id that is empty or all whitespace sends nothing to any reader. Trim is also
             // applied to the id that is sent, so the handheld gets it without padding.
             if (tagid.Trim().Length > 0)
@@ -38,17 +38,17 @@ namespace SynoLin
                         // 12 with AT870Disp1 set to 3 reads the cell at C12. The lookup runs a
                         // second time here instead of reusing the value from the check, so both
                         // calls must give the same result.
-                        a_val = sheet.Cells[row, _clientUtil.GetIntValue("AT870Disp1", Properties.Settings.Default.AT870Disp1)].Text.ToString();
+                        disp1 = sheet.Cells[row, _clientUtil.GetIntValue("AT870Disp1", Properties.Settings.Default.AT870Disp1)].Text.ToString();
                     }
                     if (_clientUtil.GetIntValue("AT870Disp2", Properties.Settings.Default.AT870Disp2) > 0)
                     {
                         // The second display value follows the same rule on its own. Either value,
                         // both or neither can be turned off, and the send still goes ahead.
-                        b_val = sheet.Cells[row, _clientUtil.GetIntValue("AT870Disp2", Properties.Settings.Default.AT870Disp2)].Text.ToString();
+                        disp2 = sheet.Cells[row, _clientUtil.GetIntValue("AT870Disp2", Properties.Settings.Default.AT870Disp2)].Text.ToString();
                     }
                     // The send always carries three strings, the trimmed tag id first, then the
                     // two display values in column order.
-                    _at870.SendDataEx(tagid.Trim(), a_val, b_val);
+                    _at870.SendDataEx(tagid.Trim(), disp1, disp2);
                 }
                 else if (sender.Equals(_pana))
                 {
@@ -56,25 +56,25 @@ namespace SynoLin
                     // setting named after the field.
                     if (_clientUtil.GetIntValue("H300Disp1", Properties.Settings.Default.H300Disp1) > 0)
                     {
-                        a_val = sheet.Cells[row, _clientUtil.GetIntValue("H300Disp1", Properties.Settings.Default.H300Disp1 )].Text.ToString();
+                        disp1 = sheet.Cells[row, _clientUtil.GetIntValue("H300Disp1", Properties.Settings.Default.H300Disp1 )].Text.ToString();
                     }
                     if (_clientUtil.GetIntValue("H300Disp2", Properties.Settings.Default.H300Disp2) > 0)
                     {
-                        b_val = sheet.Cells[row, _clientUtil.GetIntValue("H300Disp2", Properties.Settings.Default.H300Disp2)].Text.ToString();
+                        disp2 = sheet.Cells[row, _clientUtil.GetIntValue("H300Disp2", Properties.Settings.Default.H300Disp2)].Text.ToString();
                     }
-                    _pana.SendDataEx(tagid.Trim(), a_val, b_val);
+                    _pana.SendDataEx(tagid.Trim(), disp1, disp2);
                 }
                 else if (sender.Equals(_iu9061))
                 {
                     if (_clientUtil.GetIntValue("IU9061Disp1", Properties.Settings.Default.IU9061Disp1) > 0)
                     {
-                        a_val = sheet.Cells[row, _clientUtil.GetIntValue("IU9061Disp1", Properties.Settings.Default.IU9061Disp1)].Text.ToString();
+                        disp1 = sheet.Cells[row, _clientUtil.GetIntValue("IU9061Disp1", Properties.Settings.Default.IU9061Disp1)].Text.ToString();
                     }
                     if (_clientUtil.GetIntValue("IU9061Disp2", Properties.Settings.Default.IU9061Disp2) > 0)
                     {
-                        b_val = sheet.Cells[row, _clientUtil.GetIntValue("IU9061Disp2", Properties.Settings.Default.IU9061Disp2)].Text.ToString();
+                        disp2 = sheet.Cells[row, _clientUtil.GetIntValue("IU9061Disp2", Properties.Settings.Default.IU9061Disp2)].Text.ToString();
                     }
-                    _iu9061.SendDataEx(tagid.Trim(), a_val, b_val);
+                    _iu9061.SendDataEx(tagid.Trim(), disp1, disp2);
                 }
                 else if (sender.Equals(_morphic))
                 {
@@ -83,97 +83,97 @@ namespace SynoLin
                     // another's.
                     if (_clientUtil.GetIntValue("MorphicDisp1", Properties.Settings.Default.MorphicDisp1) > 0)
                     {
-                        a_val = sheet.Cells[row, _clientUtil.GetIntValue("MorphicDisp1", Properties.Settings.Default.MorphicDisp1)].Text.ToString();
+                        disp1 = sheet.Cells[row, _clientUtil.GetIntValue("MorphicDisp1", Properties.Settings.Default.MorphicDisp1)].Text.ToString();
                     }
                     if (_clientUtil.GetIntValue("MorphicDisp2", Properties.Settings.Default.MorphicDisp2) > 0)
                     {
-                        b_val = sheet.Cells[row, _clientUtil.GetIntValue("MorphicDisp2", Properties.Settings.Default.MorphicDisp2)].Text.ToString();
+                        disp2 = sheet.Cells[row, _clientUtil.GetIntValue("MorphicDisp2", Properties.Settings.Default.MorphicDisp2)].Text.ToString();
                     }
-                    _morphic.SendDataEx(tagid.Trim(), a_val, b_val);
+                    _morphic.SendDataEx(tagid.Trim(), disp1, disp2);
                 }
                 else if (sender.Equals(_dtx8))
                 {
                     if (_clientUtil.GetIntValue("DTX8Disp1", Properties.Settings.Default.DTX8Disp1 ) > 0)
                     {
-                        a_val = sheet.Cells[row, _clientUtil.GetIntValue("DTX8Disp1", Properties.Settings.Default.DTX8Disp1 )].Text.ToString();
+                        disp1 = sheet.Cells[row, _clientUtil.GetIntValue("DTX8Disp1", Properties.Settings.Default.DTX8Disp1 )].Text.ToString();
                     }
                     if (_clientUtil.GetIntValue("DTX8Disp2", Properties.Settings.Default.DTX8Disp2) > 0)
                     {
-                        b_val = sheet.Cells[row, _clientUtil.GetIntValue("DTX8Disp2", Properties.Settings.Default.DTX8Disp2 )].Text.ToString();
+                        disp2 = sheet.Cells[row, _clientUtil.GetIntValue("DTX8Disp2", Properties.Settings.Default.DTX8Disp2 )].Text.ToString();
                     }
-                    _dtx8.SendDataEx(tagid.Trim(), a_val, b_val);
+                    _dtx8.SendDataEx(tagid.Trim(), disp1, disp2);
                 }
                 else if (sender.Equals(_denso))
                 {
                     if (_clientUtil.GetIntValue("DENSODisp1", Properties.Settings.Default.DENSODisp1) > 0)
                     {
-                        a_val = sheet.Cells[row, _clientUtil.GetIntValue("DENSODisp1", Properties.Settings.Default.DENSODisp1)].Text.ToString();
+                        disp1 = sheet.Cells[row, _clientUtil.GetIntValue("DENSODisp1", Properties.Settings.Default.DENSODisp1)].Text.ToString();
                     }
                     if (_clientUtil.GetIntValue("DENSODisp2", Properties.Settings.Default.DENSODisp2) > 0)
                     {
-                        b_val = sheet.Cells[row, _clientUtil.GetIntValue("DENSODisp2", Properties.Settings.Default.DENSODisp2)].Text.ToString();
+                        disp2 = sheet.Cells[row, _clientUtil.GetIntValue("DENSODisp2", Properties.Settings.Default.DENSODisp2)].Text.ToString();
                     }
-                    _denso.SendDataEx(tagid.Trim(), a_val, b_val);
+                    _denso.SendDataEx(tagid.Trim(), disp1, disp2);
                 }
                 else if (sender.Equals(_android))
                 {
                     if (_clientUtil.GetIntValue("AndroidDisp1", Properties.Settings.Default.AndroidDisp1) > 0)
                     {
-                        a_val = sheet.Cells[row, _clientUtil.GetIntValue("AndroidDisp1", Properties.Settings.Default.AndroidDisp1 )].Text.ToString();
+                        disp1 = sheet.Cells[row, _clientUtil.GetIntValue("AndroidDisp1", Properties.Settings.Default.AndroidDisp1 )].Text.ToString();
                     }
                     if (_clientUtil.GetIntValue("AndroidDisp2", Properties.Settings.Default.AndroidDisp2) > 0)
                     {
-                        b_val = sheet.Cells[row, _clientUtil.GetIntValue("AndroidDisp2", Properties.Settings.Default.AndroidDisp2 )].Text.ToString();
+                        disp2 = sheet.Cells[row, _clientUtil.GetIntValue("AndroidDisp2", Properties.Settings.Default.AndroidDisp2 )].Text.ToString();
                     }
-                    _android.SendDataEx(tagid.Trim(), a_val, b_val);
+                    _android.SendDataEx(tagid.Trim(), disp1, disp2);
                 }
                 else if (sender.Equals(_ats100))
                 {
                     if (_clientUtil.GetIntValue("ATS100Disp1", Properties.Settings.Default.ATS100Disp1) > 0)
                     {
-                        a_val = sheet.Cells[row, _clientUtil.GetIntValue("ATS100Disp1", Properties.Settings.Default.ATS100Disp1)].Text.ToString();
+                        disp1 = sheet.Cells[row, _clientUtil.GetIntValue("ATS100Disp1", Properties.Settings.Default.ATS100Disp1)].Text.ToString();
                     }
                     if (_clientUtil.GetIntValue("ATS100Disp2", Properties.Settings.Default.ATS100Disp2) > 0)
                     {
-                        b_val = sheet.Cells[row, _clientUtil.GetIntValue("ATS100Disp2", Properties.Settings.Default.ATS100Disp2)].Text.ToString();
+                        disp2 = sheet.Cells[row, _clientUtil.GetIntValue("ATS100Disp2", Properties.Settings.Default.ATS100Disp2)].Text.ToString();
                     }
-                    _ats100.SendDataEx(tagid.Trim(), a_val, b_val);
+                    _ats100.SendDataEx(tagid.Trim(), disp1, disp2);
                 }
                 else if (sender.Equals(_sp1))
                 {
                     if (_clientUtil.GetIntValue("SP1Disp1", Properties.Settings.Default.SP1Disp1) > 0)
                     {
-                        a_val = sheet.Cells[row, _clientUtil.GetIntValue("SP1Disp1", Properties.Settings.Default.SP1Disp1)].Text.ToString();
+                        disp1 = sheet.Cells[row, _clientUtil.GetIntValue("SP1Disp1", Properties.Settings.Default.SP1Disp1)].Text.ToString();
                     }
                     if (_clientUtil.GetIntValue("SP1Disp2", Properties.Settings.Default.SP1Disp2) > 0)
                     {
-                        b_val = sheet.Cells[row, _clientUtil.GetIntValue("SP1Disp2", Properties.Settings.Default.SP1Disp2)].Text.ToString();
+                        disp2 = sheet.Cells[row, _clientUtil.GetIntValue("SP1Disp2", Properties.Settings.Default.SP1Disp2)].Text.ToString();
                     }
-                    _sp1.SendDataEx(tagid.Trim(), a_val, b_val);
+                    _sp1.SendDataEx(tagid.Trim(), disp1, disp2);
                 }
                 else if (sender.Equals(_rfd2000))
                 {
                     if (_clientUtil.GetIntValue("RFD2000Disp1", Properties.Settings.Default.RFD2000Disp1) > 0)
                     {
-                        a_val = sheet.Cells[row, _clientUtil.GetIntValue("RFD2000Disp1", Properties.Settings.Default.RFD2000Disp1)].Text.ToString();
+                        disp1 = sheet.Cells[row, _clientUtil.GetIntValue("RFD2000Disp1", Properties.Settings.Default.RFD2000Disp1)].Text.ToString();
                     }
                     if (_clientUtil.GetIntValue("RFD2000Disp2", Properties.Settings.Default.RFD2000Disp2) > 0)
                     {
-                        b_val = sheet.Cells[row, _clientUtil.GetIntValue("RFD2000Disp2", Properties.Settings.Default.RFD2000Disp2)].Text.ToString();
+                        disp2 = sheet.Cells[row, _clientUtil.GetIntValue("RFD2000Disp2", Properties.Settings.Default.RFD2000Disp2)].Text.ToString();
                     }
-                    _rfd2000.SendDataEx(tagid.Trim(), a_val, b_val);
+                    _rfd2000.SendDataEx(tagid.Trim(), disp1, disp2);
                 }
                 else if (sender.Equals(_rfd8500))
                 {
                     if (_clientUtil.GetIntValue("RFD8500Disp1", Properties.Settings.Default.RFD8500Disp1) > 0)
                     {
-                        a_val = sheet.Cells[row, _clientUtil.GetIntValue("RFD8500Disp1", Properties.Settings.Default.RFD8500Disp1)].Text.ToString();
+                        disp1 = sheet.Cells[row, _clientUtil.GetIntValue("RFD8500Disp1", Properties.Settings.Default.RFD8500Disp1)].Text.ToString();
                     }
                     if (_clientUtil.GetIntValue("RFD8500Disp2", Properties.Settings.Default.RFD8500Disp2) > 0)
                     {
-                        b_val = sheet.Cells[row, _clientUtil.GetIntValue("RFD8500Disp2", Properties.Settings.Default.RFD8500Disp2)].Text.ToString();
+                        disp2 = sheet.Cells[row, _clientUtil.GetIntValue("RFD8500Disp2", Properties.Settings.Default.RFD8500Disp2)].Text.ToString();
                     }
-                    _rfd8500.SendDataEx(tagid.Trim(), a_val, b_val);
+                    _rfd8500.SendDataEx(tagid.Trim(), disp1, disp2);
                 }
                 else if (sender.Equals(_a811))
                 {
@@ -181,49 +181,49 @@ namespace SynoLin
                     // string has to match the stored setting name exactly.
                     if (_clientUtil.GetIntValue("a811Disp1", Properties.Settings.Default.a811Disp1) > 0)
                     {
-                        a_val = sheet.Cells[row, _clientUtil.GetIntValue("a811Disp1", Properties.Settings.Default.a811Disp1)].Text.ToString();
+                        disp1 = sheet.Cells[row, _clientUtil.GetIntValue("a811Disp1", Properties.Settings.Default.a811Disp1)].Text.ToString();
                     }
                     if (_clientUtil.GetIntValue("a811Disp2", Properties.Settings.Default.a811Disp2) > 0)
                     {
-                        b_val = sheet.Cells[row, _clientUtil.GetIntValue("a811Disp2", Properties.Settings.Default.a811Disp2)].Text.ToString();
+                        disp2 = sheet.Cells[row, _clientUtil.GetIntValue("a811Disp2", Properties.Settings.Default.a811Disp2)].Text.ToString();
                     }
-                    _a811.SendDataEx(tagid.Trim(), a_val, b_val);
+                    _a811.SendDataEx(tagid.Trim(), disp1, disp2);
                 }
                 else if (sender.Equals(_rfr900))
                 {
                     if (_clientUtil.GetIntValue("RFR900Disp1", Properties.Settings.Default.RFR900Disp1) > 0)
                     {
-                        a_val = sheet.Cells[row, _clientUtil.GetIntValue("RFR900Disp1", Properties.Settings.Default.RFR900Disp1)].Text.ToString();
+                        disp1 = sheet.Cells[row, _clientUtil.GetIntValue("RFR900Disp1", Properties.Settings.Default.RFR900Disp1)].Text.ToString();
                     }
                     if (_clientUtil.GetIntValue("RFR900Disp2", Properties.Settings.Default.RFR900Disp2) > 0)
                     {
-                        b_val = sheet.Cells[row, _clientUtil.GetIntValue("RFR900Disp2", Properties.Settings.Default.RFR900Disp2)].Text.ToString();
+                        disp2 = sheet.Cells[row, _clientUtil.GetIntValue("RFR900Disp2", Properties.Settings.Default.RFR900Disp2)].Text.ToString();
                     }
-                    _rfr900.SendDataEx(tagid.Trim(), a_val, b_val);
+                    _rfr900.SendDataEx(tagid.Trim(), disp1, disp2);
                 }
                 else if (sender.Equals(_mc3330r))
                 {
                     if (_clientUtil.GetIntValue("MC3330RDisp1", Properties.Settings.Default.MC3330RDisp1) > 0)
                     {
-                        a_val = sheet.Cells[row, _clientUtil.GetIntValue("MC3330RDisp1", Properties.Settings.Default.MC3330RDisp1)].Text.ToString();
+                        disp1 = sheet.Cells[row, _clientUtil.GetIntValue("MC3330RDisp1", Properties.Settings.Default.MC3330RDisp1)].Text.ToString();
                     }
                     if (_clientUtil.GetIntValue("MC3330RDisp2", Properties.Settings.Default.MC3330RDisp2) > 0)
                     {
-                        b_val = sheet.Cells[row, _clientUtil.GetIntValue("MC3330RDisp2", Properties.Settings.Default.MC3330RDisp2)].Text.ToString();
+                        disp2 = sheet.Cells[row, _clientUtil.GetIntValue("MC3330RDisp2", Properties.Settings.Default.MC3330RDisp2)].Text.ToString();
                     }
-                    _mc3330r.SendDataEx(tagid.Trim(), a_val, b_val);
+                    _mc3330r.SendDataEx(tagid.Trim(), disp1, disp2);
                 }
                 else if (sender.Equals(_kdc470))
                 {
                     if (_clientUtil.GetIntValue("KDC470Disp1", Properties.Settings.Default.KDC470Disp1) > 0)
                     {
-                        a_val = sheet.Cells[row, _clientUtil.GetIntValue("KDC470Disp1", Properties.Settings.Default.KDC470Disp1)].Text.ToString();
+                        disp1 = sheet.Cells[row, _clientUtil.GetIntValue("KDC470Disp1", Properties.Settings.Default.KDC470Disp1)].Text.ToString();
                     }
                     if (_clientUtil.GetIntValue("KDC470Disp2", Properties.Settings.Default.KDC470Disp2) > 0)
                     {
-                        b_val = sheet.Cells[row, _clientUtil.GetIntValue("KDC470Disp2", Properties.Settings.Default.KDC470Disp2)].Text.ToString();
+                        disp2 = sheet.Cells[row, _clientUtil.GetIntValue("KDC470Disp2", Properties.Settings.Default.KDC470Disp2)].Text.ToString();
                     }
-                    _kdc470.SendDataEx(tagid.Trim(), a_val, b_val);
+                    _kdc470.SendDataEx(tagid.Trim(), disp1, disp2);
                 }
             }
         }
