@@ -111,16 +111,16 @@ namespace SynoLin
             {
                 //FBPLチェック
                 string[] fbpls = _clientUtil.GetStrValue("BrotherFBPL", Settings.Default.BrotherFBPL).Split(@"\n".ToCharArray());
-                int pflg = 0;
+                int fbplFlags = 0;
                 foreach (string fbpl in fbpls)
                 {
-                    if (fbpl.StartsWith("SIZE")) pflg |= 0x01;
-                    if (fbpl.StartsWith("GAP")) pflg |= 0x02;
-                    if (fbpl.StartsWith("CLS")) pflg |= 0x04;
+                    if (fbpl.StartsWith("SIZE")) fbplFlags |= 0x01;
+                    if (fbpl.StartsWith("GAP")) fbplFlags |= 0x02;
+                    if (fbpl.StartsWith("CLS")) fbplFlags |= 0x04;
                 }
                 // Each of the three commands sets one bit, so all three must be present for the
                 // flags to reach 0x07.
-                if (pflg < 0x07)
+                if (fbplFlags < 0x07)
                 {
                     //FBPLには SIZE と GAP と CLS を入れてください。
                     MessageBox.Show("FBPLには SIZE と GAP と CLS を入れてください。", "FBPL", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
@@ -285,16 +285,16 @@ namespace SynoLin
                             string writeValue = "";
                             if (_clientUtil.GetBoolValue("ZebraPrinterEncode", Settings.Default.ZebraPrinterEncode))
                             {
-                                String rid = printSheet.Cells[ridx, writeColumn].Text.ToString();
+                                String writeText = printSheet.Cells[ridx, writeColumn].Text.ToString();
                                 if (isASCII)
                                 {
                                     // The write command is placed before the closing marker of the
                                     // template, so it is sent inside the same label format.
-                                    writeValue = "^RFW,A,0,1,A^FD" + rid + "^FS";
+                                    writeValue = "^RFW,A,0,1,A^FD" + writeText + "^FS";
                                 }
                                 else
                                 {
-                                    writeValue = "^RFW,H,0,1,A^FD" + rid + "^FS";
+                                    writeValue = "^RFW,H,0,1,A^FD" + writeText + "^FS";
                                 }
                             }
 
@@ -515,7 +515,7 @@ namespace SynoLin
                                 return;
                             }
 
-                            string writed = _clientUtil.GetStrValue("BrotherFBPL", Settings.Default.BrotherFBPL);
+                            string writeFBPL = _clientUtil.GetStrValue("BrotherFBPL", Settings.Default.BrotherFBPL);
                             for (int aidx = 1; aidx <= printRange.Areas.Count; aidx++)
                             {
                                 for (int ridx = printRange.Areas[aidx].Row; ridx < printRange.Areas[aidx].Row + printRange.Areas[aidx].Rows.Count; ridx++)
@@ -523,27 +523,27 @@ namespace SynoLin
                                     string writeValue = "";
                                     // The template is reloaded for each row because placeholders
                                     // and RFID commands are substituted into this copy.
-                                    writed = _clientUtil.GetStrValue("BrotherFBPL", Settings.Default.BrotherFBPL);
+                                    writeFBPL = _clientUtil.GetStrValue("BrotherFBPL", Settings.Default.BrotherFBPL);
 
                                     //exists?
-                                    int enable = 32;
+                                    int printerStatus = 32;
                                     // The status byte 32 is treated as busy; the loop polls until
                                     // another value comes back. Since ReadTimeout applies, a
                                     // silent printer ends the loop with an exception.
-                                    while (enable == 32)
+                                    while (printerStatus == 32)
                                     {
                                         sendBytes = Encoding.ASCII.GetBytes("\x1b!?");
                                         stream.Write(sendBytes, 0, sendBytes.Length);
-                                        enable = stream.ReadByte();
+                                        printerStatus = stream.ReadByte();
                                     }
 
                                     // Each [[letter]] gets the text of that column on the current
                                     // row.
-                                    for (int cidx = 1; writed.IndexOf("[[") > 0 && cidx <= 26; cidx++)
+                                    for (int cidx = 1; writeFBPL.IndexOf("[[") > 0 && cidx <= 26; cidx++)
                                     {
-                                        if (writed.IndexOf("[[" + (char)(64 + cidx) + "]]") > 0)
+                                        if (writeFBPL.IndexOf("[[" + (char)(64 + cidx) + "]]") > 0)
                                         {
-                                            writed = writed.Replace(
+                                            writeFBPL = writeFBPL.Replace(
                                                             "[[" + (char)(64 + cidx) + "]]",
                                                             printSheet.Cells[ridx, cidx].Text.ToString()
                                             );
@@ -561,11 +561,11 @@ namespace SynoLin
                                             // The RFID command is inserted before every "PRINT "
                                             // occurrence, and its length field is the character
                                             // count of the cell value.
-                                            writed = writed.Replace("PRINT ", "RFID WRITE,0,A,0," + writeValue.Length + ",EPC,\"" + writeValue + "\"\r\nPRINT ");
+                                            writeFBPL = writeFBPL.Replace("PRINT ", "RFID WRITE,0,A,0," + writeValue.Length + ",EPC,\"" + writeValue + "\"\r\nPRINT ");
                                         }
                                         else
                                         {
-                                            writed = writed.Replace("PRINT ", "RFID WRITE,0,H,0," + writeValue.Length + ",EPC,\"" + writeValue + "\"\r\nPRINT ");
+                                            writeFBPL = writeFBPL.Replace("PRINT ", "RFID WRITE,0,H,0," + writeValue.Length + ",EPC,\"" + writeValue + "\"\r\nPRINT ");
                                         }
                                     }
 
@@ -574,23 +574,23 @@ namespace SynoLin
                                     {
                                         // Reads 24 hex digits of EPC and asks the printer to
                                         // report it with the prefix "EPC".
-                                        writed = writed.Replace("PRINT ", "RFID READ,0,H,0,24,EPC,\"EPC\"\r\nPRINT ");
+                                        writeFBPL = writeFBPL.Replace("PRINT ", "RFID READ,0,H,0,24,EPC,\"EPC\"\r\nPRINT ");
                                     }
 
 
                                     //exists?
-                                    enable = 32;
-                                    while (enable == 32)
+                                    printerStatus = 32;
+                                    while (printerStatus == 32)
                                     {
                                         sendBytes = Encoding.ASCII.GetBytes("\x1b!?");
                                         stream.Write(sendBytes, 0, sendBytes.Length);
-                                        enable = stream.ReadByte();
+                                        printerStatus = stream.ReadByte();
                                     }
 
 
                                     // The template separates commands with literal "\n" text; each
                                     // piece is sent as its own CRLF-terminated line.
-                                    foreach (string fbpl in writed.Split(new string[] { @"\n" }, StringSplitOptions.None))
+                                    foreach (string fbpl in writeFBPL.Split(new string[] { @"\n" }, StringSplitOptions.None))
                                     {
                                         sendBytes = Encoding.ASCII.GetBytes(fbpl + "\r\n");
                                         stream.Write(sendBytes, 0, sendBytes.Length);
