@@ -753,9 +753,9 @@ namespace FenbeLor
             _sendData.Add( DLE);
             _sendData.Add( EOM);
 
-            byte[] turedata = _sendData.ToArray();
+            byte[] sendFrame = _sendData.ToArray();
             try{
-                _com.Write(turedata, 0, turedata.Length);
+                _com.Write(sendFrame, 0, sendFrame.Length);
             }catch{}
         }
 
