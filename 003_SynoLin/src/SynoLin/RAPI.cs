@@ -799,7 +799,8 @@ namespace SynoLin
                 uint sizeHigh = 0;
 
                 // Rapi 通信準備
-                if (CeRapiInitEx(ref rapiInit) != HRESULT.S_OK)
+                if (CeRapiInitEx(ref rapiInit) != HRESULT.S_OK
+                    || WaitForSingleObjectEx((IntPtr)rapiInit.heRapiInit, 5000, true) != WAIT_OBJECT_0)
                 {
                     // Rapi の解放処理
                     CeRapiUninit();
@@ -876,7 +877,8 @@ namespace SynoLin
 
                 // FileSize_PdaFile has already closed its own session, so a new one is opened for
                 // the delete.
-                if (CeRapiInitEx(ref rapiInit) != HRESULT.S_OK)
+                if (CeRapiInitEx(ref rapiInit) != HRESULT.S_OK
+                    || WaitForSingleObjectEx((IntPtr)rapiInit.heRapiInit, 5000, true) != WAIT_OBJECT_0)
                 {
                     // Rapi の解放処理
                     CeRapiUninit();
@@ -1054,7 +1056,8 @@ namespace SynoLin
                 uint fileSizeHigh = 0;
 
                 // Rapi 通信準備
-                if (CeRapiInitEx(ref rapiInit) != HRESULT.S_OK)
+                if (CeRapiInitEx(ref rapiInit) != HRESULT.S_OK
+                    || WaitForSingleObjectEx((IntPtr)rapiInit.heRapiInit, 5000, true) != WAIT_OBJECT_0)
                 {
                     // Rapi の解放処理
                     CeRapiUninit();
