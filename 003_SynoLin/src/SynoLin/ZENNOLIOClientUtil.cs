@@ -256,6 +256,10 @@ namespace SynoLin
                 //플러스 테이블 만들기
                 xml = new XmlDocument();
                 xml.Load(appConfigPath);
+                if (xml["Configuration"][_section] == null)
+                {
+                    xml["Configuration"].AppendChild(xml.CreateElement(_section));
+                }
                 while (ide.MoveNext())
                 {
                     found = false;
