@@ -278,6 +278,8 @@ namespace SynoLin
                         zebraConn = new SharpZebra.Printing.NetworkPrinterController(_clientUtil.GetStrValue("ZebraPrinterName", Settings.Default.ZebraPrinterName));
                     }
                     zebraConn.SetConnected(true);
+                    try
+                    {
                     for (int aidx = 1; aidx <= printRange.Areas.Count; aidx++)
                     {
                         for (int ridx = printRange.Areas[aidx].Row; ridx < printRange.Areas[aidx].Row + printRange.Areas[aidx].Rows.Count; ridx++)
@@ -352,9 +354,13 @@ namespace SynoLin
 
                         }
                     }
-                    // An exception skips this call and goes straight to the message, so labels
-                    // sent before the failure stay printed.
-                    zebraConn.SetConnected(false);
+                    }
+                    finally
+                    {
+                        // Reached after all rows, or when an exception ends the loop; labels sent
+                        // before a failure stay printed.
+                        zebraConn.SetConnected(false);
+                    }
                 }
                 catch (Exception ex)
                 {
@@ -466,6 +472,8 @@ namespace SynoLin
                     try { d81rConn = new SharpZebra.Printing.UsbPrinterConnector(d81rName); }
                     catch { d81rConn = new SharpZebra.Printing.NetworkPrinterController(d81rName); }
                     d81rConn.SetConnected(true);
+                    try
+                    {
                     for (int aidx = 1; aidx <= printRange.Areas.Count; aidx++)
                     {
                         for (int ridx = printRange.Areas[aidx].Row; ridx < printRange.Areas[aidx].Row + printRange.Areas[aidx].Rows.Count; ridx++)
@@ -488,7 +496,11 @@ namespace SynoLin
                             d81rConn.Send(Encoding.ASCII.GetBytes(label));
                         }
                     }
-                    d81rConn.SetConnected(false);
+                    }
+                    finally
+                    {
+                        d81rConn.SetConnected(false);
+                    }
                 }
                 catch (Exception ex)
                 {
