@@ -89,6 +89,8 @@ namespace SynoLin
 
                     /* 写真は一旦ファイルに保存してから貼り付け */
 
+                    try
+                    {
                     Bitmap bitmap = new Bitmap(new MemoryStream(Convert.FromBase64String(e.TagID.Substring(4))));
                     StringBuilder sb = new StringBuilder(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData));
                     sb.Append("\\MyImage.jpg");
@@ -99,6 +101,11 @@ namespace SynoLin
                     // the temporary file can be deleted right after.
                     nowSheet.Shapes.AddPicture(sb.ToString(), Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue, (float)Convert.ToDouble(((Excel.Range)nowSelect).Left), (float)Convert.ToDouble(((Excel.Range)nowSelect).Top), (float)Convert.ToDouble(((Excel.Range)nowSelect).Width), (float)Convert.ToDouble(((Excel.Range)nowSelect).Height));
                     File.Delete(sb.ToString());
+                    }
+                    catch (Exception ex)
+                    {
+                        MessageBox.Show(ex.Message, string.Empty, MessageBoxButtons.OK, MessageBoxIcon.Warning);
+                    }
                     return;
                 }
             }
