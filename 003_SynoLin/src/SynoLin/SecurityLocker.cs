@@ -274,8 +274,11 @@ namespace SynoLin
             {
                 // A zero-length read means the peer closed the connection.
                 stateObject.Socket.Close();
-                _connected = false;
-                OnDisconnected();
+                if (_connected)
+                {
+                    _connected = false;
+                    OnDisconnected();
+                }
             }
         }
     }
