@@ -25,6 +25,8 @@ namespace SynoLin
 
         object _lock = new object();
 
+        ZENNOLIOClientUtil _clientUtil = new ZENNOLIOClientUtil("ClientSetting");
+
         public ALRReader() : base()
         {
             _alienServer = new nsAlienRFID2.CAlienServer();
@@ -86,7 +88,7 @@ namespace SynoLin
             // A fresh session is opened only to reset auto mode before the listener stops.
             nsAlienRFID2.clsReader reader = new nsAlienRFID2.clsReader(_ipaddress, 23);
             reader.Connect();
-            if (reader.IsConnected && reader.Login("alien", "password"))
+            if (reader.IsConnected && reader.Login(_clientUtil.GetStrValue("AlienUser", Properties.Settings.Default.AlienUser), _clientUtil.GetStrValue("AlienPassword", Properties.Settings.Default.AlienPassword)))
             {
                 reader.AutoModeReset();
             }
@@ -107,7 +109,7 @@ namespace SynoLin
                     {
                         nsAlienRFID2.clsReader reader = new nsAlienRFID2.clsReader(_ipaddress, 23);
                         reader.Connect();
-                        if (reader.IsConnected && reader.Login("alien", "password"))
+                        if (reader.IsConnected && reader.Login(_clientUtil.GetStrValue("AlienUser", Properties.Settings.Default.AlienUser), _clientUtil.GetStrValue("AlienPassword", Properties.Settings.Default.AlienPassword)))
                         {
                             // Listening has to start before NotificationHost is read and handed to
                             // the reader as its notify address.

@@ -78,6 +78,14 @@ namespace SynoLin.Properties {
         public int AlienPow { get { return ((int)(this["AlienPow"])); } }
         
         [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("alien")]
+        public string AlienUser { get { return ((string)(this["AlienUser"])); } }
+        
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("password")]
+        public string AlienPassword { get { return ((string)(this["AlienPassword"])); } }
+        
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
         [global::System.Configuration.DefaultSettingValueAttribute("False")]
         public bool Android { get { return ((bool)(this["Android"])); } }
         
