@@ -111,6 +111,7 @@ Public Class UhfTests
             fake.NakCode = &HFB
 
             Assert.Equal(-1, host.Reader.GetRfPower())
+            Assert.Equal(CType(-1, UHF.BuzzerOperationMode), host.Reader.GetBuzzerOperationMode())
         End Using
     End Sub
 

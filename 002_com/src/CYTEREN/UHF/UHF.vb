@@ -89,7 +89,7 @@ Public Class UHF
         PCEPCUSER = UM800L.TagEventTypeConstants.GNetPlusWithTagData
     End Enum
 
-    Public Enum BuzzerOperationMode As Byte
+    Public Enum BuzzerOperationMode
         OFF = 0
         ONCE = &H7F
         REPEAT = &HFF
@@ -855,7 +855,8 @@ Public Class UHF
     End Function
 
     Public Function GetBuzzerOperationMode() As BuzzerOperationMode
-        Dim buzzerOperationMode As BuzzerOperationMode = CType(CByte(GetUM800LRegister(10)), BuzzerOperationMode)
+        ' A failed read gives REGISTER_ERROR_VALUE (-1), as GetDecodedType gives it.
+        Dim buzzerOperationMode As BuzzerOperationMode = CType(GetUM800LRegister(10), BuzzerOperationMode)
 
         Return buzzerOperationMode
     End Function
