@@ -24,6 +24,10 @@ Public Class GNetPlusTests
             Dim reply As String = Nothing
             Assert.True(reader.GetReplyValue(reply))
             Assert.Equal(FakeReader.Firmware, reply)
+            ' A length and an offset copy that much of the reply to that place.
+            Dim part(3) As Byte
+            Assert.True(reader.GetReplyValues(0, part, 2, 1))
+            Assert.Equal(New Byte() {0, AscW(reply(0)), AscW(reply(1)), 0}, part)
         End Using
     End Sub
 

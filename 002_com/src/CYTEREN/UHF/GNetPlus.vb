@@ -3415,7 +3415,7 @@ Public Class GNetPlus
 
         Dim oReply As GNetBuffer = m_oGNetPlusReplys.Item(iIndex)
         If oReply IsNot Nothing Then
-            bResult = m_bCheckLostByte(oReply, oReply.GNetCopyTo(Value) <> 0)
+            bResult = m_bCheckLostByte(oReply, oReply.GNetCopyTo(Value, iOffset, iLength) <> 0)
             bReplyCode = oReply.Buffer(GNETPACKAGE_FUNCTION)
         End If
 
@@ -3426,7 +3426,7 @@ Public Class GNetPlus
         Dim bResult As Boolean = False
 
         Dim oReply As GNetBuffer = m_oGNetPlusReplys.Item(iIndex)
-        If oReply IsNot Nothing Then bResult = m_bCheckLostByte(oReply, oReply.GNetCopyTo(Value) <> 0)
+        If oReply IsNot Nothing Then bResult = m_bCheckLostByte(oReply, oReply.GNetCopyTo(Value, iOffset, iLength) <> 0)
 
         Return bResult
     End Function

@@ -3273,7 +3273,7 @@ Partial Friend Class GNetPlus
 
 		Dim oGNetBuffer As GNetBuffer = m_oGNetPlusReplys.Item(iIndex)
 		If Not oGNetBuffer Is Nothing Then
-			bChecked = m_bCheckLostByte(oGNetBuffer, (oGNetBuffer.GNetCopyTo(Value) <> 0))
+			bChecked = m_bCheckLostByte(oGNetBuffer, (oGNetBuffer.GNetCopyTo(Value, iOffset, iLength) <> 0))
 			bReplyCode = oGNetBuffer.Buffer(GNETPACKAGE_FUNCTION)
 		End If
 
@@ -3285,7 +3285,7 @@ Partial Friend Class GNetPlus
 
 		Dim oGNetBuffer As GNetBuffer = m_oGNetPlusReplys.Item(iIndex)
 		If Not oGNetBuffer Is Nothing Then
-			bChecked = m_bCheckLostByte(oGNetBuffer, (oGNetBuffer.GNetCopyTo(Value) <> 0))
+			bChecked = m_bCheckLostByte(oGNetBuffer, (oGNetBuffer.GNetCopyTo(Value, iOffset, iLength) <> 0))
 		End If
 
 		Return bChecked
