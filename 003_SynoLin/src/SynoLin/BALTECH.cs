@@ -42,6 +42,9 @@ namespace SynoLin
         //! 読み取りタイプ
         private byte _type;
 
+        //! Passes since the last request or reply
+        private int _check;
+
         //! 読み取りしたコード一覧
         private Hashtable _tagList = new Hashtable();
 
@@ -127,7 +130,6 @@ namespace SynoLin
             // The reader is driven through _status 0..5. This thread sends the status 0 and 4
             // requests when _sendOK is set, and _com_DataReceived advances the state and sends the
             // others. Each pass runs under _lock, as does the reply handling.
-            int check = 0;
             while (!_liveThreadStop)
             {
                 lock (_lock)
@@ -181,7 +183,6 @@ namespace SynoLin
                             switch (_status)
                             {
                                 case 0:
-                                    check = 0;
                                     _sendData.Add(0x0c);
                                     _sendData.Add(0x00);
                                     _sendData.Add(0x00);			// LLH
@@ -201,16 +202,23 @@ namespace SynoLin
                                     _sendData.Add(0x00);			// チェック
                                     break;
                             }
+                            _check = 0;
                             _sendOK = false;
                             SendData();
                         }
-                        else if (_status == 0)
+                        else
                         {
-                            // With no reply in status 0, the request is repeated once check passes
-                            // 3, i.e. on the fourth 1 s pass after sending.
-                            check++;
-                            if (check > 3)
+                            // With no reply, a request is repeated once _check passes 3, i.e. on
+                            // the fourth pass after the last request or reply. A lost handshake
+                            // reply starts over at status 0, and a lost status-5 reply goes back to
+                            // the status-4 request.
+                            _check++;
+                            if (_check > 3)
                             {
+                                if (_status != 4)
+                                {
+                                    _status = _status == 5 ? 4 : 0;
+                                }
                                 _sendOK = true;
                             }
                         }
@@ -297,6 +305,7 @@ namespace SynoLin
             // 処理
             lock (_lock)
             {
+            _check = 0;
             switch (_status)
             {
                 case 0:

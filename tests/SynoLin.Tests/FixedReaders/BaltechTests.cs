@@ -50,5 +50,16 @@ namespace SynoLin.Tests.FixedReaders
 			Assert.True(_events.WaitFor("tag 44332211"));
 			Assert.Equal(new[] { "tag 44332211" }, _events.Tags());
 		}
+
+		[Fact]
+		public void ACardSearchLeftUnansweredIsSentAgain()
+		{
+			var answer = _device.Answer;
+			int searches = 0;
+			_device.Answer = m => m[1] == 0x01 && m[2] == 0x00 && searches++ == 0 ? null : answer(m);
+			_card = true;
+			_reader.Start(40, true, false);
+			Assert.True(_events.WaitFor("tag 44332211"));
+		}
 	}
 }
