@@ -52,6 +52,9 @@ namespace SynoLin
         //! ポーリング応答フラグ
         private bool _pollingOK;
 
+        //! Passes since the last getid request, or -1 before the connection reply
+        private int _pollingWait = -1;
+
         //! 読み取りしたコード一覧
         private Hashtable _tagList = new Hashtable();
 
@@ -144,6 +147,7 @@ namespace SynoLin
                         // A new port starts with no poll pending; polling begins only after the
                         // connection reply sets _pollingOK.
                         _pollingOK = false;
+                        _pollingWait = -1;
                         _com = new SerialPort("COM" + _port);
                         _com.BaudRate = 57600;
                         _com.ReadTimeout = 500;
@@ -179,11 +183,18 @@ namespace SynoLin
                     }
 
                     // プール処理
+                    // A getid request left unanswered for four passes (lost, or its write failed)
+                    // is sent again.
+                    if (_pollingWait >= 0 && ++_pollingWait > 3)
+                    {
+                        _pollingOK = true;
+                    }
                     if (_pollingOK)
                     {
                         // The flag is cleared before the request goes out, so at most one getid
                         // request is outstanding; the reply handler sets it again.
                         _pollingOK = false;
+                        _pollingWait = 0;
                         _sendData.Clear();
                         _sendData.AddRange(System.Text.Encoding.ASCII.GetBytes("RFI getid mode=S"));
                         SendData(false);

@@ -104,6 +104,10 @@ namespace SynoLin.Tests.Handhelds
 			_device.Send(Bytes("7F 80 00 C0 06 00 1E 00").Concat(body).Concat(new byte[2]).ToArray());
 			Assert.True(events.WaitFor("tag ABCD1234"));
 			Assert.True(_device.WaitBytes(Bytes("7F 80 00 70 06 00 00 00")));
+			_device.Clear();
+			Assert.True(_device.WaitText("RFI getid mode=S"));    // the next poll, left unanswered,
+			_device.Clear();
+			Assert.True(_device.WaitText("RFI getid mode=S"));    // is sent again
 		}
 
 		[Fact]
