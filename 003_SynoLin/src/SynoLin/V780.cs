@@ -161,13 +161,13 @@ namespace SynoLin
             {
                 lock (_lock)
                 {
-                    // Until a 0x10 reply sets _connected, every pass opens a new socket and pings
-                    // again.
+                    // Until a 0x10 reply sets _connected, every pass pings again, on the socket
+                    // that is still connected or on a new one.
                     if (!_connected)
                     {
                         try
                         {
-                            if (Open(IPAddress.Parse(_ipaddress), 502))
+                            if ((_socket != null && _socket.Connected) || Open(IPAddress.Parse(_ipaddress), 502))
                             {
                                 // PortLinker에 ping(0x03d0) 전송
                                 SendData(new byte[] { 0x03, 0xd0, 0x00, 0x00, 0x10 });
@@ -416,6 +416,14 @@ namespace SynoLin
             }
             catch (Exception)
             {
+                // A failed send or a throwing tag handler ends the receive loop, so the link is
+                // dropped as above and the live check connects again.
+                _pollingStart = _polling;
+                PollingStop();
+                ((AsyncStateObject)iAsync_result.AsyncState).Socket.Close();
+
+                _connected = false;
+                OnDisconnected();
             }
         }
         #endregion

@@ -22,6 +22,9 @@ namespace SynoLin.Tests.FixedReaders
 		readonly List<string> _commands = new List<string>();
 		volatile Socket _client;
 		public volatile byte[][] Tags = new byte[0][];
+		/// <summary>While set, nothing is answered. Accepted counts the connections taken.</summary>
+		public volatile bool Silent;
+		public int Accepted;
 
 		public FakeV780()
 		{
@@ -77,6 +80,7 @@ namespace SynoLin.Tests.FixedReaders
 				{
 					Socket client = _listener.AcceptSocket();
 					_client = client;
+					Interlocked.Increment(ref Accepted);
 					new Thread(() => Serve(client)) { IsBackground = true }.Start();
 				}
 			}
@@ -97,7 +101,7 @@ namespace SynoLin.Tests.FixedReaders
 							break;
 						lock (_commands)
 							_commands.Add(BitConverter.ToString(payload).Replace('-', ' '));
-						if (client != _client)
+						if (client != _client || Silent)
 							continue;
 						if (payload[0] == 0x03 && payload[1] == 0xD0)
 							Send(0x03, 0x00);

@@ -64,6 +64,29 @@ namespace SynoLin.Tests.FixedReaders
 		}
 
 		[Fact]
+		public void AReaderThatDoesNotAnswerIsPingedAgainOnTheSameConnection()
+		{
+			_device.Silent = true;
+			_device.Drop();
+			Assert.True(_events.WaitFor("disconnected"));
+			Thread.Sleep(3500);
+			Assert.Equal(2, _device.Accepted);
+			_device.Silent = false;
+			Assert.True(_events.WaitFor("connected", 2));
+		}
+
+		[Fact]
+		public void ATagHandlerThatThrowsDropsTheLinkWhichComesBackAndReportsTheTagAgain()
+		{
+			int thrown = 0;
+			_reader.FindTag += (sender, e) => { if (thrown++ == 0) throw new InvalidOperationException(); };
+			_device.Tags = new[] { Epc };
+			Assert.True(_events.WaitFor("disconnected"));
+			Assert.True(_events.WaitFor("connected", 2));
+			Assert.True(_events.WaitFor("tag E200001722110123456789AB", 2));
+		}
+
+		[Fact]
 		public void PollingStopClearsTheTagListUnderTheLockTheMonitorExpiresTagsUnder()
 		{
 			var tagList = typeof(V780).GetField("_tagList", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(_reader);
