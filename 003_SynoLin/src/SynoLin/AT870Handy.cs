@@ -243,8 +243,9 @@ namespace SynoLin
                         sendBytes = System.Text.Encoding.GetEncoding(932).GetBytes("DD:" + btext + icrc.ToString("X08") + "\r\n");
                         string indata = "";
                         _ddActive = true;
-                        // An exception, such as a 25 s read timeout, ends the exchange. The item
-                        // is already taken and is not sent again.
+                        // An exception, such as a 25 s read timeout or a port that is not open,
+                        // ends the exchange. The item goes back into the queue and is sent again
+                        // after the 3 s pause the other path takes.
                         try
                         {
                             // Resends the same frame after each "NG" and stops at "OK". Other
@@ -265,7 +266,12 @@ namespace SynoLin
                                 } while (indata != "OK" && indata != "NG");
                             }
                         }
-                        catch (Exception) { }
+                        catch (Exception)
+                        {
+                            _queue.Add(val);
+                            if (!_liveThreadStop)
+                                Thread.Sleep(3000);
+                        }
                         finally { _ddActive = false; }
                     }
                 }
