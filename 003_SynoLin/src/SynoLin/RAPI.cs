@@ -519,6 +519,16 @@ namespace SynoLin
             return message;
         }
         /// <summary>
+        /// Opens a RAPI session. CeRapiInitEx returns at once, so the session counts as open only
+        /// when its event is signalled within 5 s, as ActiveSyncCheck waits for it.
+        /// </summary>
+        private static bool CeRapiInitAndWait(ref RAPIINIT rapiInit)
+        {
+            return CeRapiInitEx(ref rapiInit) == HRESULT.S_OK
+                && WaitForSingleObjectEx((IntPtr)rapiInit.heRapiInit, 5000, true) == WAIT_OBJECT_0;
+        }
+
+        /// <summary>
         ///接続確認処理です。
         ///WindowsMobile端末と通信ができるかを確認します。
         /// </summary>
@@ -607,8 +617,7 @@ namespace SynoLin
                     return RAPIW_FILE_NO_PATH;
                 }
                 // 通信接続
-                if (CeRapiInitEx(ref rapiInit) != HRESULT.S_OK
-                    || WaitForSingleObjectEx((IntPtr)rapiInit.heRapiInit, 5000, true) != WAIT_OBJECT_0)
+                if (!CeRapiInitAndWait(ref rapiInit))
                 {
                     // Rapi の解放処理
                     CeRapiUninit();
@@ -701,8 +710,7 @@ namespace SynoLin
                 uint fileSizeHigh = 0;
 
                 // Rapi 通信準備
-                if (CeRapiInitEx(ref rapiInit) != HRESULT.S_OK
-                    || WaitForSingleObjectEx((IntPtr)rapiInit.heRapiInit, 5000, true) != WAIT_OBJECT_0)
+                if (!CeRapiInitAndWait(ref rapiInit))
                 {
                     // Rapi の解放処理
                     CeRapiUninit();
@@ -799,8 +807,7 @@ namespace SynoLin
                 uint sizeHigh = 0;
 
                 // Rapi 通信準備
-                if (CeRapiInitEx(ref rapiInit) != HRESULT.S_OK
-                    || WaitForSingleObjectEx((IntPtr)rapiInit.heRapiInit, 5000, true) != WAIT_OBJECT_0)
+                if (!CeRapiInitAndWait(ref rapiInit))
                 {
                     // Rapi の解放処理
                     CeRapiUninit();
@@ -877,8 +884,7 @@ namespace SynoLin
 
                 // FileSize_PdaFile has already closed its own session, so a new one is opened for
                 // the delete.
-                if (CeRapiInitEx(ref rapiInit) != HRESULT.S_OK
-                    || WaitForSingleObjectEx((IntPtr)rapiInit.heRapiInit, 5000, true) != WAIT_OBJECT_0)
+                if (!CeRapiInitAndWait(ref rapiInit))
                 {
                     // Rapi の解放処理
                     CeRapiUninit();
@@ -921,8 +927,7 @@ namespace SynoLin
                 uint fileSizeHigh = 0;
 
                 // Rapi 通信準備
-                if (CeRapiInitEx(ref rapiInit) != HRESULT.S_OK
-                    || WaitForSingleObjectEx((IntPtr)rapiInit.heRapiInit, 5000, true) != WAIT_OBJECT_0)
+                if (!CeRapiInitAndWait(ref rapiInit))
                 {
                     CeRapiUninit();
                     return RAPIW_PDA_NO_CONNECT;
@@ -1056,8 +1061,7 @@ namespace SynoLin
                 uint fileSizeHigh = 0;
 
                 // Rapi 通信準備
-                if (CeRapiInitEx(ref rapiInit) != HRESULT.S_OK
-                    || WaitForSingleObjectEx((IntPtr)rapiInit.heRapiInit, 5000, true) != WAIT_OBJECT_0)
+                if (!CeRapiInitAndWait(ref rapiInit))
                 {
                     // Rapi の解放処理
                     CeRapiUninit();
